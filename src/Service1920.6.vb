@@ -1,0 +1,21 @@
+Imports System.ServiceModel
+Imports System.Data.SqlClient
+Imports GalmelioDal
+Imports GalmelioMais.Core
+Imports GalmelioMais.Xml
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Shared
+Imports GalmelioDal.DALENSINO_ESPECIALVocacional
+Imports GalmelioDal.DALENSINOBasico
+Imports GalmelioDal.DALENSINOSECUNDARIO
+Imports GalmelioDal.DALENSINOPROFISSIONAL
+Imports GalmelioDal.DALENSINORECORRENTE
+Imports GalmelioDal.DALCONTROLOFERTAEDUCATIVAFORMATIVA
+Imports GalmelioDal.DALENSINOARTISTICOESPECIALIZADO
+Imports GalmelioDal.DALMISI
+Imports GalmelioServices
+Imports GalmelioServices.MSEProfissional
+Imports ExportacaoMISI.SharedVars
+Partial Public Class Service1920
+
+End Class
