@@ -1,6 +1,6 @@
 Imports System.Xml.Linq
-Imports GalmelioMais.Core.Extensions.Collections
-Imports GalmelioMais.Core.Extensions.String
+Imports InovarMais.Core.Extensions.Collections
+Imports InovarMais.Core.Extensions.String
 
 Public Class EncEducacao2122
     Implements IExportXML
@@ -13,7 +13,7 @@ Public Class EncEducacao2122
     ''' </summary>
     Public Sub New(parentesco As String, naturalidade As String, nacionalidade As String, formacaoAcademica As String, profissao As String, situacaoEmprego As String, nome As String, tipoBI As String, digitoControloBI As String, BI As String, dataNascimento As Date, sexo As String, nif As String, morada As String, cpCompleto As String, codFreguesia As String, codConcelho As String, codDistrito As String, telefone As String, email As String)
 
-        Dim util = New GalmelioServices.GLOBAL_.UtilService()
+        Dim util = New InovarServices.GLOBAL_.UtilService()
         Dim childsBI = New List(Of XElement)
 
         ' An empty sex defaults to "F", so a Sexo element is always written in both branches.
@@ -98,7 +98,7 @@ Public Class EncEducacao2122
     ''' wrapper.
     ''' </summary>
     Public Sub New(parentesco As String, naturalidade As String, nacionalidade As String, formacaoAcademica As String, profissao As String, situacaoEmprego As String, nome As String, tipoBI As String, digitoControloBI As String, BI As String, dataNascimento As Date, sexo As String, nif As String, morada As String, cpCompleto As String, codConcelho As String)
-        Dim util = New GalmelioServices.GLOBAL_.UtilService()
+        Dim util = New InovarServices.GLOBAL_.UtilService()
         Dim childsBI = New List(Of XElement)
 
         If String.IsNullOrEmpty(sexo) Then

@@ -1,5 +1,5 @@
 Imports System.Xml.Linq
-Imports GalmelioServices.GLOBAL_
+Imports InovarServices.GLOBAL_
 
 ''' <summary>
 ''' Builds the EncarregadoEducacao element. The element order below is the order written to the

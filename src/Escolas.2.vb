@@ -1,5 +1,5 @@
 Imports ExportacaoMISI.Comum
-Imports GalmelioDal
+Imports InovarDal
 Partial Public Class Escolas
     ''' <summary>
     ''' One school row for the export; encerrada flags a closed school.

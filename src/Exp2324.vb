@@ -1,18 +1,18 @@
 Imports System.Data.SqlClient
-Imports GalmelioDal
-Imports GalmelioDal.SubSonicHelper
-Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Extensions.Collections.Lists
-Imports GalmelioMais.Core.Extensions.Data.DataRows
-Imports GalmelioMais.Core.Extensions.Data.DataTables
-Imports GalmelioMais.Core.Extensions.Dates
-Imports GalmelioMais.Core.SQL
-Imports GalmelioServices
-Imports GalmelioServices.DALDTOs
+Imports InovarDal
+Imports InovarDal.SubSonicHelper
+Imports InovarMais.Core
+Imports InovarMais.Core.Extensions.Collections.Lists
+Imports InovarMais.Core.Extensions.Data.DataRows
+Imports InovarMais.Core.Extensions.Data.DataTables
+Imports InovarMais.Core.Extensions.Dates
+Imports InovarMais.Core.SQL
+Imports InovarServices
+Imports InovarServices.DALDTOs
 Imports SubSonic
-Imports Services = GalmelioServices
-Imports DALProfissional = GalmelioProfissionalDAL.DAL
-Imports DALRecorrente = GalmelioRecorrenteDAL.DAL
+Imports Services = InovarServices
+Imports DALProfissional = InovarProfissionalDAL.DAL
+Imports DALRecorrente = InovarRecorrenteDAL.DAL
 
 ''' <summary>
 ''' Turns enrolments from the vocational, adult-education and DecLei357 databases into
@@ -726,9 +726,9 @@ Public Class Exp2324
         ' DataMaxima as in the vocational export.
         Stm &= "WHERE (" & DALRecorrente.Tables.OfertaCurricular & "." & DALRecorrente.OfertaCurricular.Columns.Fk_Escola & " = @IDEscola) AND (" & DALRecorrente.Turma.AnoLectivoColumn.QualifiedName & " = @AnoLectivo)" &
                         " AND (" & UtilService.SQLIsBetweenParam(DALRecorrente.Matricula.DataMatriculaColumn.QualifiedName, "dataInicioParaFiltro", "DataMaxima") & ") AND (" & DALRecorrente.Tables.Turma & "." & DALRecorrente.Turma.ExportarMISIColumn.ColumnName & " <> 0) AND (" & DALRecorrente.Tables.LinhaMatricula & "." & DALRecorrente.LinhaMatricula.Fk_SituacaoMatriculaColumn.ColumnName & " <> 10) AND (" & DALRecorrente.Tables.Matricula & "." & DALRecorrente.Matricula.ExportarAlunoMISIColumn.ColumnName & " <> 0) "
-        ' The connection string comes from the "SubSonicProviderGalmelioRecorrente" provider,
+        ' The connection string comes from the "SubSonicProviderInovarRecorrente" provider,
         ' so that provider must be configured for this export to run.
-        Dim Dt As DataTable = SQL.Q(DataService.GetInstance("SubSonicProviderGalmelioRecorrente").DefaultConnectionString, Stm,
+        Dim Dt As DataTable = SQL.Q(DataService.GetInstance("SubSonicProviderInovarRecorrente").DefaultConnectionString, Stm,
                                     Parameter("IDEscola", IDEscola), Parameter("AnoLectivo", AnoLectivo),
                                     Parameter("dataInicioParaFiltro", DataInicioAnoLectivo.Date),
                                     Parameter("DataMaxima", Services.GLOBAL_.UtilService.CDateMinha(DataMaxima).Date))

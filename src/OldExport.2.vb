@@ -1,5 +1,5 @@
-Imports GalmelioDal
-Imports GalmelioServices
+Imports InovarDal
+Imports InovarServices
 
 
 Partial Public Class OldExport

@@ -1,6 +1,6 @@
-Imports GalmelioServices
-Imports GalmelioServices.GLOBAL_
-Imports GalmelioServices.DALDTOs
+Imports InovarServices
+Imports InovarServices.GLOBAL_
+Imports InovarServices.DALDTOs
 
 Partial Public Class OldExport
 
@@ -164,7 +164,7 @@ Partial Public Class OldExport
                         ' Code 4 replaces the end-of-year date with the course certificate date
                         ' when one is recorded.
                         If (codSituacao = 4) Then
-                            Dim hab = New GalmelioProfissionalDAL.DAL.Habilitacao(GalmelioProfissionalDAL.DAL.Habilitacao.Columns.Fk_Matricula, IDMatricula)
+                            Dim hab = New InovarProfissionalDAL.DAL.Habilitacao(InovarProfissionalDAL.DAL.Habilitacao.Columns.Fk_Matricula, IDMatricula)
                             If hab.DataCartaCursoHasValue Then
                                 dataSituacao = hab.DataCartaCurso
                             End If
@@ -177,7 +177,7 @@ Partial Public Class OldExport
                         If (codSituacao = 4) Then
                             ' Here the qualification is looked up by student, not by matricula. A
                             ' 1900-01-01 certificate date counts as no date.
-                            Dim hab = New GalmelioRecorrenteDAL.DAL.HabilitacoesRecorrente(GalmelioRecorrenteDAL.DAL.HabilitacoesRecorrente.Columns.Fk_Aluno, IDAluno)
+                            Dim hab = New InovarRecorrenteDAL.DAL.HabilitacoesRecorrente(InovarRecorrenteDAL.DAL.HabilitacoesRecorrente.Columns.Fk_Aluno, IDAluno)
                             If hab.DataCartaCursoHasValue AndAlso hab.DataCartaCurso <> New Date(1900, 1, 1) Then
                                 dataSituacao = hab.DataCartaCurso
                             End If
@@ -188,7 +188,7 @@ Partial Public Class OldExport
 
                             ' For secondary, both the code and the date come from the service.
                             ' DataFimAnoLectivo is only the reference date passed in.
-                            situacao = New GalmelioServices.EnsinoSecundario.MISIService().VerificaSituacaoAluno(IDMatricula, DataFimAnoLectivo)
+                            situacao = New InovarServices.EnsinoSecundario.MISIService().VerificaSituacaoAluno(IDMatricula, DataFimAnoLectivo)
                             codSituacao = situacao.CodigoSituacaoMISI
                             dataSituacao = situacao.DataSituacao
                         Else
@@ -281,21 +281,21 @@ Partial Public Class OldExport
             ' passed as 8.
             infoCurso = SecundarioRecorrente(CodCursoProfissional_ME, regime, IDAno - 4)
         Else
-            Dim servTurmaNOVO = New GalmelioServices.EnsinoBasico.TurmaServiceNovoLayout
+            Dim servTurmaNOVO = New InovarServices.EnsinoBasico.TurmaServiceNovoLayout
             Dim dicNivelTurma = servTurmaNOVO.VerificaNivelPeloAno(IDAno)
 
             ' CEF and vocational years are tested before Secundario. A year that is CEF or
             ' vocational never reaches RegularSecundario here.
-            If GalmelioServices.GLOBAL_.UtilService.VerificaSeAnoCEF(IDAno) Then
+            If InovarServices.GLOBAL_.UtilService.VerificaSeAnoCEF(IDAno) Then
                 infoCurso = RegularCEF(IDTurma, IDAno)
-            ElseIf dicNivelTurma(GalmelioServices.EnsinoBasico.NivelEnsino.ensinoVocacional) = True Then
+            ElseIf dicNivelTurma(InovarServices.EnsinoBasico.NivelEnsino.ensinoVocacional) = True Then
                 infoCurso = RegularVocacional(IDTurma, IDAno)
             ElseIf Secundario Then
                 infoCurso = RegularSecundario(IDAno, IDTurma, IDMatricula, UtilService.CDateMinha(DataMaxima))
             ElseIf alunoPIEF Then
                 infoCurso = RegularPIEFEB(IDTurma, idAnoNaTurmaMatricula)
             Else  ' Ensino Basico
-                If New GalmelioDal.DALENSINOBASICO.Matricula(IDMatricula).EnsinoArtisticoIntegrado Then
+                If New InovarDal.DALENSINOBASICO.Matricula(IDMatricula).EnsinoArtisticoIntegrado Then
                     infoCurso = RegularEBEnsinoArticuladoIntegrado(IDMatricula)
                 Else
                     infoCurso = RegularEB(IDAno)
@@ -360,21 +360,21 @@ Partial Public Class OldExport
             Dim regime = DaRegimeAlunoRecorrente(IDMatricula)
             infoCurso = SecundarioRecorrente(CodCursoProfissional_ME, regime, IDAno - 4)
         Else
-            Dim servTurmaNOVO = New GalmelioServices.EnsinoBasico.TurmaServiceNovoLayout
+            Dim servTurmaNOVO = New InovarServices.EnsinoBasico.TurmaServiceNovoLayout
             Dim dicNivelTurma = servTurmaNOVO.VerificaNivelPeloAno(IDAno)
 
             ' Unlike Matricula, Secundario is tested first here. A secondary year that is also CEF
             ' or vocational gets RegularSecundario.
             If Secundario Then
                 infoCurso = RegularSecundario(IDAno, IDTurma, IDMatricula, UtilService.CDateMinha(DataMaxima))
-            ElseIf GalmelioServices.GLOBAL_.UtilService.VerificaSeAnoCEF(IDAno) Then
+            ElseIf InovarServices.GLOBAL_.UtilService.VerificaSeAnoCEF(IDAno) Then
                 infoCurso = RegularCEF(IDTurma, IDAno)
-            ElseIf dicNivelTurma(GalmelioServices.EnsinoBasico.NivelEnsino.ensinoVocacional) = True Then
+            ElseIf dicNivelTurma(InovarServices.EnsinoBasico.NivelEnsino.ensinoVocacional) = True Then
                 infoCurso = RegularVocacional(IDTurma, IDAno)
             ElseIf alunoPIEF Then
                 infoCurso = RegularPIEFEB(IDTurma, idAnoNaTurmaMatricula)
             Else  ' Ensino Basico
-                If New GalmelioDal.DALENSINOBASICO.Matricula(IDMatricula).EnsinoArtisticoIntegrado Then
+                If New InovarDal.DALENSINOBASICO.Matricula(IDMatricula).EnsinoArtisticoIntegrado Then
                     infoCurso = RegularEBEnsinoArticuladoIntegrado(IDMatricula)
                 Else
                     infoCurso = RegularEB(IDAno)

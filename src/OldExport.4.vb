@@ -1,15 +1,15 @@
-Imports GalmelioDal
-Imports GalmelioDal.DALSEGE
-Imports GalmelioDal.DALENSINOBASICO
-Imports GalmelioDal.DALIDENT
-Imports GalmelioServices
-Imports GalmelioServices.DALDTOs
-Imports GalmelioServices.EnsinoBasico
-Imports GalmelioServices.GLOBAL_
+Imports InovarDal
+Imports InovarDal.DALSEGE
+Imports InovarDal.DALENSINOBASICO
+Imports InovarDal.DALIDENT
+Imports InovarServices
+Imports InovarServices.DALDTOs
+Imports InovarServices.EnsinoBasico
+Imports InovarServices.GLOBAL_
 Imports System.Xml.Schema
 Imports SubSonic
-Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Constants
+Imports InovarMais.Core
+Imports InovarMais.Core.Constants
 
 Partial Public Class OldExport
 

@@ -1,12 +1,12 @@
-Imports GalmelioServices.GLOBAL_
+Imports InovarServices.GLOBAL_
 
-Imports GalmelioServices
+Imports InovarServices
 Imports System.Xml.Linq
-Imports GalmelioServices.GLOBAL_.ExportacaoMISI
-Imports GalmelioServices.DALDTOs
+Imports InovarServices.GLOBAL_.ExportacaoMISI
+Imports InovarServices.DALDTOs
 Imports System.Collections.Generic
-Imports GalmelioDal.DALIDENT
-Imports GalmelioDal.DALGES
+Imports InovarDal.DALIDENT
+Imports InovarDal.DALGES
 
 Partial Public Class OldExport1920
 

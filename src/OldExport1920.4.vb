@@ -1,23 +1,23 @@
 Imports System.Data.SqlClient
-Imports GalmelioServices.Funcoes
-Imports GalmelioServices.GLOBAL_.UtilService
-Imports GalmelioServices.GLOBAL_
-Imports GalmelioServices.UtilXml
-Imports GalmelioServices.DALDTOs
-Imports GalmelioServices.UtilConnectionString.UtilConnectionString
-Imports GalmelioMais.Core.Extensions.Enumerables
-Imports GalmelioMais.Core.Extensions.Collections
-Imports GalmelioMais.Core.Extensions.Dates
-Imports GalmelioServices.EnsinoBasico
-Imports GalmelioServices.EnsinoBasico.Funcoes
-Imports GalmelioServices.EnsinoSecundario
-Imports GalmelioDal.DALENSINOBASICO
-Imports GalmelioDal.DALGlobal
-Imports GalmelioDal
-Imports GalmelioDal.Turma
-Imports GalmelioDal.Custom.Table
-Imports GalmelioDal.PeriodoLectivo
-Imports GalmelioDal.Matricula
+Imports InovarServices.Funcoes
+Imports InovarServices.GLOBAL_.UtilService
+Imports InovarServices.GLOBAL_
+Imports InovarServices.UtilXml
+Imports InovarServices.DALDTOs
+Imports InovarServices.UtilConnectionString.UtilConnectionString
+Imports InovarMais.Core.Extensions.Enumerables
+Imports InovarMais.Core.Extensions.Collections
+Imports InovarMais.Core.Extensions.Dates
+Imports InovarServices.EnsinoBasico
+Imports InovarServices.EnsinoBasico.Funcoes
+Imports InovarServices.EnsinoSecundario
+Imports InovarDal.DALENSINOBASICO
+Imports InovarDal.DALGlobal
+Imports InovarDal
+Imports InovarDal.Turma
+Imports InovarDal.Custom.Table
+Imports InovarDal.PeriodoLectivo
+Imports InovarDal.Matricula
 
 Partial Public Class OldExport1920
 
@@ -99,7 +99,7 @@ Partial Public Class OldExport1920
                 '####### CÓDIGO PARA A PARTE DO EB!! ###################
                 XmlEnsinoMatricula = RegularPIEFEB(IDTurma, idAnoNaTurmaMatricula)
 
-            ElseIf New GalmelioDal.DALENSINOBASICO.Matricula(IDMatricula).EnsinoArtisticoIntegrado Then
+            ElseIf New InovarDal.DALENSINOBASICO.Matricula(IDMatricula).EnsinoArtisticoIntegrado Then
                 '####### CÓDIGO PARA ENSINO ARTÍSTICO ESPECALISADO #####
                 XmlEnsinoMatricula = RegularEBEnsinoArticuladoIntegrado(IDMatricula)
 

@@ -1,15 +1,15 @@
 Imports System.Xml.Serialization
 Imports System.Xml.Linq
-Imports GalmelioServices.EnsinoBasico
-Imports GalmelioServices.GLOBAL_
-Imports GalmelioServices
-Imports GalmelioServices.DALDTOs
-Imports GalmelioServices.GLOBAL_.MatriculaService
-Imports GalmelioServices.GLOBAL_.IniciarPassoService
-Imports GalmelioServices.GLOBAL_.RegimeExclusividadeService
-Imports GalmelioServices.GLOBAL_.CursoService
-Imports GalmelioDal.DALENSINOBASICO
-Imports GalmelioMais.Core.Extensions.Data
+Imports InovarServices.EnsinoBasico
+Imports InovarServices.GLOBAL_
+Imports InovarServices
+Imports InovarServices.DALDTOs
+Imports InovarServices.GLOBAL_.MatriculaService
+Imports InovarServices.GLOBAL_.IniciarPassoService
+Imports InovarServices.GLOBAL_.RegimeExclusividadeService
+Imports InovarServices.GLOBAL_.CursoService
+Imports InovarDal.DALENSINOBASICO
+Imports InovarMais.Core.Extensions.Data
 Imports System.Linq
 Imports System.Reflection.Emit
 
@@ -205,23 +205,23 @@ Partial Public Class OldExport1920
     ''' </summary>
     Public Function RegularEBEnsinoArticuladoIntegrado(ByVal pkMatricula As Integer) As XElement
 
-        Dim CursoArtisticoService As New GalmelioServices.GLOBAL_.MISI.CursoArtistico
-        Dim TurmaService As New GalmelioServices.EnsinoBasico.TurmaServiceNovoLayout
+        Dim CursoArtisticoService As New InovarServices.GLOBAL_.MISI.CursoArtistico
+        Dim TurmaService As New InovarServices.EnsinoBasico.TurmaServiceNovoLayout
 
-        Dim matricula As New GalmelioDal.DALENSINOBASICO.Matricula(pkMatricula)
+        Dim matricula As New InovarDal.DALENSINOBASICO.Matricula(pkMatricula)
 
-        Dim curso As GalmelioServices.GLOBAL_.MISI.CursoArtistico.CursoArtisticoDetalhes
+        Dim curso As InovarServices.GLOBAL_.MISI.CursoArtistico.CursoArtisticoDetalhes
         curso = CursoArtisticoService.GetCursoDaTurma(matricula.Fk_Turma)
 
         Dim verificaNivel = TurmaService.VerificaNivelPeloAno(matricula.Fk_Nivel)
 
         ' The cycle stays 0 when the level matches none of the three basic-education cycles.
         Dim codigoCiclo As Integer = 0
-        If verificaNivel(GalmelioServices.EnsinoBasico.NivelEnsino.PrimeiroCiclo) Then
+        If verificaNivel(InovarServices.EnsinoBasico.NivelEnsino.PrimeiroCiclo) Then
             codigoCiclo = 1
-        ElseIf verificaNivel(GalmelioServices.EnsinoBasico.NivelEnsino.SegundoCiclo) Then
+        ElseIf verificaNivel(InovarServices.EnsinoBasico.NivelEnsino.SegundoCiclo) Then
             codigoCiclo = 2
-        ElseIf verificaNivel(GalmelioServices.EnsinoBasico.NivelEnsino.TerceiroCiclo) Then
+        ElseIf verificaNivel(InovarServices.EnsinoBasico.NivelEnsino.TerceiroCiclo) Then
             codigoCiclo = 3
         End If
 
@@ -353,7 +353,7 @@ Partial Public Class OldExport1920
             ' From here on, ListaTurmaAgrupadasMISI must not be Nothing. Only the year 14 to
             ' 16 case checks for it.
             If ListaTurmaAgrupadasMISI.ContainsKey(IDTurma) Then
-                Dim tur As GalmelioProfissionalDAL.DAL.Turma = New GalmelioProfissionalDAL.DAL.Turma(CInt(ListaTurmaAgrupadasMISI(IDTurma)(0)))
+                Dim tur As InovarProfissionalDAL.DAL.Turma = New InovarProfissionalDAL.DAL.Turma(CInt(ListaTurmaAgrupadasMISI(IDTurma)(0)))
                 ' The code is rebuilt from the grouped turma's own AnoLectivo and key.
                 ' Otherwise the CodigoTurmaMisi passed in is kept.
                 CodigoTurmaMisi = ServiceGLOBAL.ConstroiCodigoTurmaParaMISI(tur.AnoLectivo, tur.Pk_Turma, True, False, False)
@@ -392,11 +392,11 @@ Partial Public Class OldExport1920
 
                 ' This selects every distinct enrolment, year and turma for the student in the
                 ' export year, keeping only enrolments whose ExportarAlunoMISI is not 0.
-                Dim ListaDatatableMatricula As DataTable = GalmelioRecorrenteDAL.DAL.DB.Select("DISTINCT " & GalmelioRecorrenteDAL.DAL.Matricula.Columns.Pk_Matricula,
-                                                                                      GalmelioRecorrenteDAL.DAL.Turma.Columns.Fk_Ano,
-                                                                                      GalmelioRecorrenteDAL.DAL.Turma.Columns.Pk_Turma).From(GalmelioRecorrenteDAL.DAL.Turma.Schema).InnerJoin(GalmelioRecorrenteDAL.DAL.OfertaCurricular.Fk_TurmaColumn, GalmelioRecorrenteDAL.DAL.Turma.Pk_TurmaColumn).InnerJoin(GalmelioRecorrenteDAL.DAL.OfertaTurno.Fk_OfertaCurricularColumn, GalmelioRecorrenteDAL.DAL.OfertaCurricular.Pk_OfertaCurricularColumn).InnerJoin(GalmelioRecorrenteDAL.DAL.LinhaMatricula.Fk_OfertaTurnoColumn, GalmelioRecorrenteDAL.DAL.OfertaTurno.Pk_OfertaTurnoColumn).InnerJoin(GalmelioRecorrenteDAL.DAL.Matricula.Pk_MatriculaColumn, GalmelioRecorrenteDAL.DAL.LinhaMatricula.Fk_MatriculaColumn).Where(GalmelioRecorrenteDAL.DAL.Matricula.Columns.Fk_Aluno).IsEqualTo(IDAluno).And(GalmelioRecorrenteDAL.DAL.Turma.Columns.AnoLectivo).IsEqualTo(SharedVars.AnoExportar).And(GalmelioRecorrenteDAL.DAL.Matricula.Columns.ExportarAlunoMISI).IsNotEqualTo(0).ExecuteDataSet.Tables(0)
+                Dim ListaDatatableMatricula As DataTable = InovarRecorrenteDAL.DAL.DB.Select("DISTINCT " & InovarRecorrenteDAL.DAL.Matricula.Columns.Pk_Matricula,
+                                                                                      InovarRecorrenteDAL.DAL.Turma.Columns.Fk_Ano,
+                                                                                      InovarRecorrenteDAL.DAL.Turma.Columns.Pk_Turma).From(InovarRecorrenteDAL.DAL.Turma.Schema).InnerJoin(InovarRecorrenteDAL.DAL.OfertaCurricular.Fk_TurmaColumn, InovarRecorrenteDAL.DAL.Turma.Pk_TurmaColumn).InnerJoin(InovarRecorrenteDAL.DAL.OfertaTurno.Fk_OfertaCurricularColumn, InovarRecorrenteDAL.DAL.OfertaCurricular.Pk_OfertaCurricularColumn).InnerJoin(InovarRecorrenteDAL.DAL.LinhaMatricula.Fk_OfertaTurnoColumn, InovarRecorrenteDAL.DAL.OfertaTurno.Pk_OfertaTurnoColumn).InnerJoin(InovarRecorrenteDAL.DAL.Matricula.Pk_MatriculaColumn, InovarRecorrenteDAL.DAL.LinhaMatricula.Fk_MatriculaColumn).Where(InovarRecorrenteDAL.DAL.Matricula.Columns.Fk_Aluno).IsEqualTo(IDAluno).And(InovarRecorrenteDAL.DAL.Turma.Columns.AnoLectivo).IsEqualTo(SharedVars.AnoExportar).And(InovarRecorrenteDAL.DAL.Matricula.Columns.ExportarAlunoMISI).IsNotEqualTo(0).ExecuteDataSet.Tables(0)
 
-                Dim listDistinctYear As List(Of Integer) = ListaDatatableMatricula.Distinct(Of Integer)(GalmelioRecorrenteDAL.DAL.Turma.Columns.Fk_Ano)
+                Dim listDistinctYear As List(Of Integer) = ListaDatatableMatricula.Distinct(Of Integer)(InovarRecorrenteDAL.DAL.Turma.Columns.Fk_Ano)
 
                 ' Max throws on an empty sequence. When the query returns no rows for the
                 ' student and AnoExportar, this line raises InvalidOperationException.
@@ -405,16 +405,16 @@ Partial Public Class OldExport1920
                 ' The principal turma is the first row whose Fk_Ano equals the highest year.
                 ' If several turmas share that year, only that first row's turma is marked
                 ' Principal="true".
-                Dim PKTurmaMax As Integer = ListaDatatableMatricula.Select(GalmelioRecorrenteDAL.DAL.Turma.Columns.Fk_Ano & " = " & maxYear).First.Try(GalmelioRecorrenteDAL.DAL.Turma.Columns.Pk_Turma, 0)
+                Dim PKTurmaMax As Integer = ListaDatatableMatricula.Select(InovarRecorrenteDAL.DAL.Turma.Columns.Fk_Ano & " = " & maxYear).First.Try(InovarRecorrenteDAL.DAL.Turma.Columns.Pk_Turma, 0)
 
                 ' This writes one Turma per query row. Grades are fetched by that row's
                 ' PKMatricula, so an enrolment spread over several turmas repeats its grades
                 ' in each.
                 For Each Drow As DataRow In ListaDatatableMatricula.Rows
 
-                    Dim PKMatricula As Integer = Drow.Try(GalmelioRecorrenteDAL.DAL.Matricula.Columns.Pk_Matricula, 0)
+                    Dim PKMatricula As Integer = Drow.Try(InovarRecorrenteDAL.DAL.Matricula.Columns.Pk_Matricula, 0)
 
-                    Dim PKTurma As Integer = Drow.Try(GalmelioRecorrenteDAL.DAL.Turma.Columns.Pk_Turma, 0)
+                    Dim PKTurma As Integer = Drow.Try(InovarRecorrenteDAL.DAL.Turma.Columns.Pk_Turma, 0)
 
                     Dim ListclassRec As List(Of XElement) = Classificacoes(False, TipoAval, PKMatricula, ListaClassificacoes, ListaFaltasRecorrente)
 
@@ -422,7 +422,7 @@ Partial Public Class OldExport1920
                     Dim ListclassEXRec As List(Of XElement) = Nothing
 
                     If ListaTurmaAgrupadasMISI.ContainsKey(PKTurma) Then
-                        Dim tur As GalmelioRecorrenteDAL.DAL.Turma = New GalmelioRecorrenteDAL.DAL.Turma(CInt(ListaTurmaAgrupadasMISI(PKTurma)(0)))
+                        Dim tur As InovarRecorrenteDAL.DAL.Turma = New InovarRecorrenteDAL.DAL.Turma(CInt(ListaTurmaAgrupadasMISI(PKTurma)(0)))
                         CodigoTurmaMisi = ServiceGLOBAL.ConstroiCodigoTurmaParaMISI(tur.AnoLectivo, tur.Pk_Turma, False, False, True)
                     Else
                         ' A turma that is not grouped is coded with the export year, not with
@@ -468,7 +468,7 @@ Partial Public Class OldExport1920
             Dim ListclassEX As List(Of XElement) = Nothing
 
             If ListaTurmaAgrupadasMISI.ContainsKey(IDTurma) Then
-                Dim tur As GalmelioRecorrenteDAL.DAL.Turma = New GalmelioRecorrenteDAL.DAL.Turma(CInt(ListaTurmaAgrupadasMISI(IDTurma)(0)))
+                Dim tur As InovarRecorrenteDAL.DAL.Turma = New InovarRecorrenteDAL.DAL.Turma(CInt(ListaTurmaAgrupadasMISI(IDTurma)(0)))
                 CodigoTurmaMisi = ServiceGLOBAL.ConstroiCodigoTurmaParaMISI(tur.AnoLectivo, tur.Pk_Turma, False, False, True)
             End If
 

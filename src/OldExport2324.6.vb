@@ -1,21 +1,21 @@
-Imports GalmelioDal
-Imports GalmelioServices
-Imports GalmelioServices.GLOBAL_
-Imports GalmelioMais.Core.Extensions
-Imports GalmelioMais.Core.Extensions.Data
-Imports GalmelioServices.EducacaoFormacaoAdultos
-Imports GalmelioServices.EnsinoSecundario
-Imports GalmelioServices.ExportSeguros
-Imports GalmelioServices.DALDTOs
-Imports GalmelioDal.DALEXTERNAL
+Imports InovarDal
+Imports InovarServices
+Imports InovarServices.GLOBAL_
+Imports InovarMais.Core.Extensions
+Imports InovarMais.Core.Extensions.Data
+Imports InovarServices.EducacaoFormacaoAdultos
+Imports InovarServices.EnsinoSecundario
+Imports InovarServices.ExportSeguros
+Imports InovarServices.DALDTOs
+Imports InovarDal.DALEXTERNAL
 
-Imports SPD = GalmelioDal.DALSPD
-Imports ENS = GalmelioDal.DALENSINOBASICO
-Imports FR = GalmelioDal.DALFormacaoRecorrente
-Imports PROF = GalmelioProfissionalDAL.DAL
-Imports SIE = GalmelioDal.DALensinoSecundarioIEFP
-Imports EFA = GalmelioDal.DALEDUCACAOFORMACAOADULTOS
-Imports REC = GalmelioRecorrenteDAL.DAL
+Imports SPD = InovarDal.DALSPD
+Imports ENS = InovarDal.DALENSINOBASICO
+Imports FR = InovarDal.DALFormacaoRecorrente
+Imports PROF = InovarProfissionalDAL.DAL
+Imports SIE = InovarDal.DALensinoSecundarioIEFP
+Imports EFA = InovarDal.DALEDUCACAOFORMACAOADULTOS
+Imports REC = InovarRecorrenteDAL.DAL
 
 
 Partial Public Class OldExport2324
@@ -44,7 +44,7 @@ Partial Public Class OldExport2324
         ' Principal is "true" only when the class returned for this enrolment at DataMaxima is
         ' IDTurma. It is kept as a lowercase string because it is written straight into the XML
         ' attribute.
-        AlunoPrincipalTurma = If((New GalmelioServices.EnsinoBasico.MatriculaService).ListarPKTurmaPrincipalAlunoNEE(IDMatricula, DataMaxima) = IDTurma, "true", "false")
+        AlunoPrincipalTurma = If((New InovarServices.EnsinoBasico.MatriculaService).ListarPKTurmaPrincipalAlunoNEE(IDMatricula, DataMaxima) = IDTurma, "true", "false")
 
         ' The early return only happens when neither programme flag is set. With a flag set and an
         ' empty TipoAval, control falls through to the programme branches below.

@@ -6,13 +6,13 @@ Imports System.Xml.Schema
 
 Imports SubSonic
 
-Imports GalmelioServices.GLOBAL_
-Imports GalmelioServices.DALDTOs
-Imports GalmelioServices.Utils
+Imports InovarServices.GLOBAL_
+Imports InovarServices.DALDTOs
+Imports InovarServices.Utils
 
-Imports GalmelioDal
+Imports InovarDal
 
-Imports GalmelioRecorrenteDAL
+Imports InovarRecorrenteDAL
 
 
 
@@ -40,7 +40,7 @@ Partial Public Class OldExport2425
                              ByVal ListaTurmaAgrupadasMISI_Rec As Dictionary(Of Integer, List(Of String))) As List(Of XElement)
 
         Dim ListaRaizes As New List(Of XElement)
-        Dim esc As New GalmelioDal.DALIDENT.Escola(IDEscola)
+        Dim esc As New InovarDal.DALIDENT.Escola(IDEscola)
         ' Worked out once per call from the school row and passed to every vocational and
         ' recurrent enrolment.
         Dim IsCooperativa As Boolean = (esc.Fk_Dre = 6)

@@ -1,7 +1,7 @@
-Imports GalmelioServices.EnsinoBasico
-Imports GalmelioServices.DALDTOs
-Imports GalmelioDal.DALENSINOBASICO
-Imports GalmelioRecorrenteDAL.DALRECORRENTE
+Imports InovarServices.EnsinoBasico
+Imports InovarServices.DALDTOs
+Imports InovarDal.DALENSINOBASICO
+Imports InovarRecorrenteDAL.DALRECORRENTE
 
 Partial Public Class OldExport2425
 
@@ -185,9 +185,9 @@ Partial Public Class OldExport2425
         Dim TipoAval As String = "FN"
 
         ' These are loaded once per call and only used by the year 8 and 13 score branches.
-        Dim ano = New GalmelioDal.DALIDENT.NomeAnoEscolar(IdAno)
-        Dim matricula = New GalmelioDal.DALENSINOBASICO.Matricula(IDMatricula)
-        Dim turma = New GalmelioDal.DALENSINOBASICO.Turma(matricula.Fk_Turma)
+        Dim ano = New InovarDal.DALIDENT.NomeAnoEscolar(IdAno)
+        Dim matricula = New InovarDal.DALENSINOBASICO.Matricula(IDMatricula)
+        Dim turma = New InovarDal.DALENSINOBASICO.Turma(matricula.Fk_Turma)
 
         Dim exameService As New ExamesService()
 
@@ -226,10 +226,10 @@ Partial Public Class OldExport2425
                         detalheNota = If(Classificao.Nota_Exame Is Nothing, "", Classificao.Nota_Exame)
                     Case IdAno = 13
                         If (New Integer() {4, 5, 168}).Contains(Classificao.FK_Disciplina) Then
-                            detalheNota = New Global.GalmelioServices.GLOBAL_.UtilService().TryGetValue(Of String)(exameService.GetFinalScoreByMatricula(Classificao.Nota_Exame, Classificao.NotaExameFaseDois, acores, ano.Fk_NivelEnsino, Classificao.Externo, turma.AnoLectivo, matricula.Pk_Matricula, Classificao.FK_Disciplina, Classificao.PK_GrupoOpcaoDisciplinar), "")
+                            detalheNota = New Global.InovarServices.GLOBAL_.UtilService().TryGetValue(Of String)(exameService.GetFinalScoreByMatricula(Classificao.Nota_Exame, Classificao.NotaExameFaseDois, acores, ano.Fk_NivelEnsino, Classificao.Externo, turma.AnoLectivo, matricula.Pk_Matricula, Classificao.FK_Disciplina, Classificao.PK_GrupoOpcaoDisciplinar), "")
                         End If
                     Case IdAno = 8
-                        detalheNota = New Global.GalmelioServices.GLOBAL_.UtilService().TryGetValue(Of String)(exameService.GetFinalScoreByMatricula(Classificao.Nota_Exame, Classificao.NotaExameFaseDois, acores, ano.Fk_NivelEnsino, Classificao.Externo, turma.AnoLectivo, matricula.Pk_Matricula, Classificao.FK_Disciplina, Classificao.PK_GrupoOpcaoDisciplinar), "")
+                        detalheNota = New Global.InovarServices.GLOBAL_.UtilService().TryGetValue(Of String)(exameService.GetFinalScoreByMatricula(Classificao.Nota_Exame, Classificao.NotaExameFaseDois, acores, ano.Fk_NivelEnsino, Classificao.Externo, turma.AnoLectivo, matricula.Pk_Matricula, Classificao.FK_Disciplina, Classificao.PK_GrupoOpcaoDisciplinar), "")
                     Case Else
                 End Select
 

@@ -3,7 +3,7 @@ Imports InovarMais.Core.Extensions.Collections
 Imports InovarMais.Core.Extensions.Data
 Imports InovarDal
 Imports InovarServices
-Imports MomentoXInfo2122
+Imports ExportacaoMISI.MomentoXInfo2122
 Imports InovarServices.EnsinoBasico.Vocacional
 Imports InovarServices.Semestres
 Imports SubSonic

@@ -1,14 +1,14 @@
 Imports System.Text.RegularExpressions
-Imports GalmelioDal
-Imports GalmelioDal.DataStructRegular
-Imports GalmelioDal.DALENSINOBASICO
-Imports GalmelioDal.DALIDENT
-Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Extensions.Data
-Imports GalmelioMais.Core.Shared
-Imports GalmelioMais.Core.TypeBinding
-Imports GalmelioServices
-Imports GalmelioServices.GLOBAL_
+Imports InovarDal
+Imports InovarDal.DataStructRegular
+Imports InovarDal.DALENSINOBASICO
+Imports InovarDal.DALIDENT
+Imports InovarMais.Core
+Imports InovarMais.Core.Extensions.Data
+Imports InovarMais.Core.Shared
+Imports InovarMais.Core.TypeBinding
+Imports InovarServices
+Imports InovarServices.GLOBAL_
 Partial Public Class Service2324
     Private Function GenerateListagemTurmas() As List(Of MomentoXInfo2122.TurmasEscola)
         Dim exportService = New ExportacaoMISIService()

@@ -1,14 +1,14 @@
-Imports GalmelioMais.Core.Extensions.Data
-Imports GalmelioMais.Core.Extensions.Collections
-Imports Modelos = GalmelioDal.DALENSINOBASICO
-Imports GalmelioMais.Core
+Imports InovarMais.Core.Extensions.Data
+Imports InovarMais.Core.Extensions.Collections
+Imports Modelos = InovarDal.DALENSINOBASICO
+Imports InovarMais.Core
 
 Partial Public Class Service2324
 
     Private Function GetNotasExame(ByVal lIdMatricula As List(Of Int32)) As Dictionary(Of Int32, ClassificacaoExameEFinal)
 
         Dim dic As New Dictionary(Of Int32, ClassificacaoExameEFinal)
-        Dim util As New GalmelioServices.GLOBAL_.UtilService
+        Dim util As New InovarServices.GLOBAL_.UtilService
 
         '//Buscar as notas de exame e finais a todas as disciplinas dos alunos exportados
 
@@ -118,10 +118,10 @@ Partial Public Class Service2324
             ' alone, so a row from another year can only match a record of this year.
             Dim anoLe As Int32 = dtSec.Rows(0).Try(Modelos.Turma.Columns.AnoLectivo, CType(0, Int32))
 
-            Dim historicos = New GalmelioDal.DALENSINOBASICO.RegistoExameCollection() _
+            Dim historicos = New InovarDal.DALENSINOBASICO.RegistoExameCollection() _
                                     .Where(Modelos.RegistoExame.Columns.AnoLectivo, anoLe).Load().GetList()
 
-            Dim dome As New GalmelioServices.EnsinoBasico.ExamesService
+            Dim dome As New InovarServices.EnsinoBasico.ExamesService
 
             For Each rw As DataRow In dtSec.Rows
                 Dim idLM As Int32 = rw.Try(Modelos.LinhaMatricula.Columns.Pk_LinhaMatricula, CType(0, Int32))
@@ -219,7 +219,7 @@ Partial Public Class Service2324
             Dim historicos = New Modelos.RegistoExameCollection() _
                              .Where(Modelos.RegistoExame.Columns.AnoLectivo, anoLe).Load().GetList()
 
-            Dim dome As New GalmelioServices.EnsinoBasico.ExamesService
+            Dim dome As New InovarServices.EnsinoBasico.ExamesService
 
             For Each rw As DataRow In dtSec.Rows
                 Dim idLM As Int32 = rw.Try(Modelos.LinhaMatricula.Columns.Pk_LinhaMatricula, CType(0, Int32))
@@ -279,7 +279,7 @@ Partial Public Class Service2324
 
 
         str &= " where " & Modelos.Matricula.Columns.Fk_Aluno & " in (" & lIdAlunos.ToCsv & ") " & _
-                         "and " & New GalmelioServices.GLOBAL_.UtilService().SQLDateLessOrEqual(Modelos.Matricula.DataMatriculaColumn.QualifiedName, "@DataExportacao")
+                         "and " & New InovarServices.GLOBAL_.UtilService().SQLDateLessOrEqual(Modelos.Matricula.DataMatriculaColumn.QualifiedName, "@DataExportacao")
 
         ' Only the date part of the export date is sent, so its time of day plays no part.
         Return SQL.Q(, str, SQL.Parameter(Of Date)("DataExportacao", SharedVars.DataExportacao.Date))

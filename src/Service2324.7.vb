@@ -1,5 +1,5 @@
 Imports ExportacaoMISI.General
-Imports MomentoXInfo2122.AlunosExportacaoMomentoX
+Imports ExportacaoMISI.MomentoXInfo2122.AlunosExportacaoMomentoX
 Imports InovarServices.EnsinoBasico.Vocacional
 Imports InovarMais.Core.Extensions
 Imports InovarMais.Core.Extensions.Collections

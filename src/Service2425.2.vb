@@ -6,7 +6,7 @@ Imports InovarRecorrenteDAL.Idents
 Imports SubSonic
 Imports InovarServices
 Imports InovarServices.Semestres
-Imports MomentoXInfo2122
+Imports ExportacaoMISI.MomentoXInfo2122
 Imports ExportacaoMISI.Niveis
 Imports InovarServices.EnsinoBasico.Vocacional
 Imports InovarServices.EnsinoBasico.Vocacional.AvaliacaoService

@@ -1,11 +1,11 @@
 Imports ExportacaoMISI.Niveis
-Imports GalmelioDal.DALENSINOBASICO
-Imports GalmelioDal.DALIDENT
-Imports GalmelioServices
-Imports GalmelioMais.Core.Extensions
-Imports GalmelioMais.Core.Extensions.Data
-Imports GalmelioMais.Core.Extensions.Collections
-Imports GalmelioServices.GLOBAL_
+Imports InovarDal.DALENSINOBASICO
+Imports InovarDal.DALIDENT
+Imports InovarServices
+Imports InovarMais.Core.Extensions
+Imports InovarMais.Core.Extensions.Data
+Imports InovarMais.Core.Extensions.Collections
+Imports InovarServices.GLOBAL_
 
 Partial Public Class Service2425
 
@@ -15,12 +15,12 @@ Partial Public Class Service2425
     ''' </summary>
     Public Function LoadDataMomentoZero(ano As Integer, versao As String, responsavel As String, email As String, telefone As String, fax As String) As MomentoZeroInfo
 
-        Dim escola = New GalmelioDal.DALIDENT.Escola(1)
+        Dim escola = New InovarDal.DALIDENT.Escola(1)
         Dim codAgrup As String = UtilXml.ColocaZerosAEsquerda(New ExportacaoMISIService().VerificaCodigoEscolaCodigoAgrupamento(escola.CodigoEscola), 6)
 
         'Inserir um ExportacaoMISI com momento zero
-        Dim exportacao As GalmelioDal.DALENSINOBASICO.ExportacaoMISI = GalmelioDal.DALENSINOBASICO.DB.Select().From(GalmelioDal.DALENSINOBASICO.ExportacaoMISI.Schema).Where(GalmelioDal.DALENSINOBASICO.ExportacaoMISI.Columns.AnoLectivoInteiro).IsEqualTo(AnoExportar).And(GalmelioDal.DALENSINOBASICO.ExportacaoMISI.Columns.Momento).IsEqualTo(0).ExecuteAsCollection(Of ExportacaoMISICollection)().FirstOrDefault()
-        exportacao = New GalmelioDal.DALENSINOBASICO.ExportacaoMISI()
+        Dim exportacao As InovarDal.DALENSINOBASICO.ExportacaoMISI = InovarDal.DALENSINOBASICO.DB.Select().From(InovarDal.DALENSINOBASICO.ExportacaoMISI.Schema).Where(InovarDal.DALENSINOBASICO.ExportacaoMISI.Columns.AnoLectivoInteiro).IsEqualTo(AnoExportar).And(InovarDal.DALENSINOBASICO.ExportacaoMISI.Columns.Momento).IsEqualTo(0).ExecuteAsCollection(Of ExportacaoMISICollection)().FirstOrDefault()
+        exportacao = New InovarDal.DALENSINOBASICO.ExportacaoMISI()
         exportacao.Momento = 0
         exportacao.VersaoSoftware = versao
         exportacao.NomeResponsavel = responsavel
@@ -139,12 +139,12 @@ Partial Public Class Service2425
         ' for 2024 the window starts on 2024-06-01.
         Dim selecao = New DateTime(AnoExportar, 6, 1)
         ' Records must also be flagged for export and not soft-deleted.
-        Dim rees = GalmelioDal.DALENSINOBASICO.DB.Select().From(RegistoDeEnsinoDomestico.Schema).Where(RegistoDeEnsinoDomestico.Columns.AnoLetivo).IsEqualTo(AnoExportar).And(RegistoDeEnsinoDomestico.Columns.ExportarParaMisi).IsNotEqualTo(0).And(RegistoDeEnsinoDomestico.Columns.DeletedOn).IsNull.And(RegistoDeEnsinoDomestico.Columns.DataInscricao).IsBetweenAnd(selecao, DataExportacao).ExecuteAsCollection(Of RegistoDeEnsinoDomesticoCollection)
+        Dim rees = InovarDal.DALENSINOBASICO.DB.Select().From(RegistoDeEnsinoDomestico.Schema).Where(RegistoDeEnsinoDomestico.Columns.AnoLetivo).IsEqualTo(AnoExportar).And(RegistoDeEnsinoDomestico.Columns.ExportarParaMisi).IsNotEqualTo(0).And(RegistoDeEnsinoDomestico.Columns.DeletedOn).IsNull.And(RegistoDeEnsinoDomestico.Columns.DataInscricao).IsBetweenAnd(selecao, DataExportacao).ExecuteAsCollection(Of RegistoDeEnsinoDomesticoCollection)
 
         If rees.Count = 0 Then Return res
 
         Dim ids = rees.Distinct(RegistoDeEnsinoDomestico.Columns.NumeroDeProcesso)
-        Dim mats = GalmelioDal.DALIDENT.DB.Select(New String() {IdentAluno.Columns.Pk_IdentAluno, IdentAluno.Columns.Nome, IdentAluno.Columns.Id_TipoDocIdent, IdentAluno.Columns.OutroDocIdent, IdentAluno.Columns.Data_Bi, IdentAluno.Columns.Nascimento, IdentAluno.Columns.Sexo, IdentAluno.Columns.SubsidioEntidade, IdentAluno.Columns.SubsidioNumero, IdentAluno.Columns.NumeroProcesso, IdentAluno.Columns.NFiscal}).From(IdentAluno.Schema).Where(IdentAluno.Columns.NumeroProcesso).In(ids).ExecuteDataSet().Tables(0)
+        Dim mats = InovarDal.DALIDENT.DB.Select(New String() {IdentAluno.Columns.Pk_IdentAluno, IdentAluno.Columns.Nome, IdentAluno.Columns.Id_TipoDocIdent, IdentAluno.Columns.OutroDocIdent, IdentAluno.Columns.Data_Bi, IdentAluno.Columns.Nascimento, IdentAluno.Columns.Sexo, IdentAluno.Columns.SubsidioEntidade, IdentAluno.Columns.SubsidioNumero, IdentAluno.Columns.NumeroProcesso, IdentAluno.Columns.NFiscal}).From(IdentAluno.Schema).Where(IdentAluno.Columns.NumeroProcesso).In(ids).ExecuteDataSet().Tables(0)
 
         Dim alunosNiveis = (New Niveis.Loader()).GetAllNivelDomesticoIndividual2425(AnoExportar).ToList
 
@@ -196,12 +196,12 @@ Partial Public Class Service2425
     ''' </summary>
     Public Function LoadDataMomento(versao As String, momento As Integer, responsavel As String, email As String, telefone As String, fax As String) As MomentoXInfo2122
 
-        Dim escola = New GalmelioDal.DALIDENT.Escola(1)
+        Dim escola = New InovarDal.DALIDENT.Escola(1)
         Dim codAgrup As String = UtilXml.ColocaZerosAEsquerda(New ExportacaoMISIService().VerificaCodigoEscolaCodigoAgrupamento(escola.CodigoEscola), 6)
 
         'Inserir um ExportacaoMISI com o momento indicado
-        Dim exportacao As GalmelioDal.DALENSINOBASICO.ExportacaoMISI = GalmelioDal.DALENSINOBASICO.DB.Select().From(GalmelioDal.DALENSINOBASICO.ExportacaoMISI.Schema).Where(GalmelioDal.DALENSINOBASICO.ExportacaoMISI.Columns.AnoLectivoInteiro).IsEqualTo(AnoExportar).And(GalmelioDal.DALENSINOBASICO.ExportacaoMISI.Columns.Momento).IsEqualTo(momento).ExecuteAsCollection(Of ExportacaoMISICollection)().FirstOrDefault()
-        exportacao = New GalmelioDal.DALENSINOBASICO.ExportacaoMISI()
+        Dim exportacao As InovarDal.DALENSINOBASICO.ExportacaoMISI = InovarDal.DALENSINOBASICO.DB.Select().From(InovarDal.DALENSINOBASICO.ExportacaoMISI.Schema).Where(InovarDal.DALENSINOBASICO.ExportacaoMISI.Columns.AnoLectivoInteiro).IsEqualTo(AnoExportar).And(InovarDal.DALENSINOBASICO.ExportacaoMISI.Columns.Momento).IsEqualTo(momento).ExecuteAsCollection(Of ExportacaoMISICollection)().FirstOrDefault()
+        exportacao = New InovarDal.DALENSINOBASICO.ExportacaoMISI()
         exportacao.Momento = momento
         exportacao.VersaoSoftware = versao
         exportacao.NomeResponsavel = responsavel

@@ -1,4 +1,4 @@
-Imports GalmelioMais.Core.Shared
+Imports InovarMais.Core.Shared
 
 ''' <summary>
 ''' Shared members keep one copy for the whole process, so every export reads the same settings.

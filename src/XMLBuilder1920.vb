@@ -38,7 +38,7 @@ Public Class XMLBuilder1920
     Dim CodigoEscolaRecorrente As String = ""
     Dim ListaCodigosPostais As New List(Of DALMISI.T_Codigos_Postai)
     Dim ServicoMISIExp As New ExportacaoMISIService()
-    Dim ServicoMISI1920 As New Exp1929
+    Dim ServicoMISI1920 As New Exp2122
 
     Private Sub CarregaDadosProfissional()
 

@@ -1,11 +1,11 @@
-Imports GalmelioDal.DALIDENT
-Imports Galmelio.MIS.Classes.V2021
-Imports GalmelioDal
-Imports GalmelioDal.DALMISI
-Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Shared
-Imports GalmelioServices.DALDTOs
-Imports GalmelioServices.GLOBAL_
+Imports InovarDal.DALIDENT
+Imports Inovar.MIS.Classes.V2021
+Imports InovarDal
+Imports InovarDal.DALMISI
+Imports InovarMais.Core
+Imports InovarMais.Core.Shared
+Imports InovarServices.DALDTOs
+Imports InovarServices.GLOBAL_
 
 ''' <summary>
 ''' Builds the XML for one reporting moment: moment 0 through MomentoZero, moments 1 to 4 through

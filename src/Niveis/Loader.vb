@@ -1,8 +1,8 @@
-Imports DB = GalmelioDal
-Imports GalmelioMais.Core.Extensions.Data
-Imports GalmelioMais.Core.Extensions.Collections
-Imports GalmelioMais.Core.SQL
-Imports GalmelioMais.Core.[Shared]
+Imports DB = InovarDal
+Imports InovarMais.Core.Extensions.Data
+Imports InovarMais.Core.Extensions.Collections
+Imports InovarMais.Core.SQL
+Imports InovarMais.Core.[Shared]
 Imports ExportacaoMISI.SharedVars
 
 Namespace Niveis
@@ -212,7 +212,7 @@ Public Class Loader
     If nifJalteza Then
 
       ' The IDs are spliced into the SQL text as a comma list, so the list must not be empty.
-      Dim listaArtisticos = (New GalmelioServices.Cursos.Curso).ListaCursosArtisticos().Select(Function(x) x.ID).ToList()
+      Dim listaArtisticos = (New InovarServices.Cursos.Curso).ListaCursosArtisticos().Select(Function(x) x.ID).ToList()
 
       sql = queryBase().BuildSqlStatement + " JOIN M_OfertaCurricular OC ON Pk_Turma = OC.Fk_Turma " +
                              " JOIN C_MatrizCurricular ON Fk_MatrizCurricular = Pk_MatrizCurricular " +
@@ -253,7 +253,7 @@ Public Class Loader
   Private Function GetArtisticoEB(ano As Integer) As IEnumerable(Of INivel)
     Dim result As New List(Of ArtisticoEB)
     ' The catalogue is loaded for AnoExportar, not for the ano argument.
-    Dim cursos = (New GalmelioServices.GLOBAL_.MISI.CursoArtistico()).GetCursos(AnoExportar)
+    Dim cursos = (New InovarServices.GLOBAL_.MISI.CursoArtistico()).GetCursos(AnoExportar)
     Dim sql = queryBase({DB.DALENSINOBASICO.Matricula.Columns.Pk_Matricula,
                          DB.DALENSINOBASICO.Matricula.Columns.Fk_Nivel,
                          DB.DALENSINOBASICO.Matricula.Columns.Fk_Turma,
@@ -269,7 +269,7 @@ Public Class Loader
     ' non-PIEF enrolments by course.
     If nifJalteza Then
 
-      Dim listaArtisticos = (New GalmelioServices.Cursos.Curso).ListaCursosArtisticos().Select(Function(x) x.ID).ToList()
+      Dim listaArtisticos = (New InovarServices.Cursos.Curso).ListaCursosArtisticos().Select(Function(x) x.ID).ToList()
 
       ' Fk_Turma is qualified because M_OfertaCurricular, joined as OC, also has a Fk_Turma
       ' column, and a bare name would be ambiguous.
@@ -297,7 +297,7 @@ Public Class Loader
       ' Loads the course mapping row for this enrolment's class, one lookup per row.
       Dim crsArtistico As New DB.DALMISI.CursosArtisticos_CodigoMISI(DB.DALMISI.CursosArtisticos_CodigoMISI.Columns.Fk_Turma, Fk_Turma)
 
-      Dim curso As GalmelioServices.GLOBAL_.MISI.CursoArtistico.CursoArtisticoDetalhes = cursos.Find(Function(x) x.CodCurso = crsArtistico.CodCurso)
+      Dim curso As InovarServices.GLOBAL_.MISI.CursoArtistico.CursoArtisticoDetalhes = cursos.Find(Function(x) x.CodCurso = crsArtistico.CodCurso)
 
       ' Enrolments whose class maps to no catalogue course are left out of the export.
       If curso IsNot Nothing Then
@@ -524,12 +524,12 @@ Public Class Loader
 
   Private Function GetRegularCH(ano As Integer) As IEnumerable(Of INivel)
     Dim result As New List(Of RegularCH)
-    Dim codsCH = GalmelioServices.EnsinoSecundario.CodigosCursoSecundario.CodigosCientificoHumanisticos()
+    Dim codsCH = InovarServices.EnsinoSecundario.CodigosCursoSecundario.CodigosCientificoHumanisticos()
     codsCH.Add(9128) 'Acrescentar os cursos novos (plastica, guitarra, piano, visao e comunicação)
 
     ' Codes added here that are not in GetCodCursoSecundario are sent as 0.
-    If GalmelioServices.MacauService.IsMacau Then
-      codsCH.AddRange(GalmelioServices.MacauService.GetCodigosInternosAvaliacaoQualitativa())
+    If InovarServices.MacauService.IsMacau Then
+      codsCH.AddRange(InovarServices.MacauService.GetCodigosInternosAvaliacaoQualitativa())
     End If
 
     ' Limits the habilitation lookup to students in classes of Fk_Ano 14 to 16 for this year.
@@ -598,10 +598,10 @@ Public Class Loader
 
     Dim result As New List(Of Artistico)
 
-    Dim listaArtisticos = (New GalmelioServices.Cursos.Curso).ListaCursosArtisticosArticuladosSupletivos().Select(Function(x) x.ID).ToList()
+    Dim listaArtisticos = (New InovarServices.Cursos.Curso).ListaCursosArtisticosArticuladosSupletivos().Select(Function(x) x.ID).ToList()
 
-    listaArtisticos.AddRange(GalmelioServices.EnsinoSecundario.CodigosCursoSecundario.CodigosArtisticos)
-    listaArtisticos.AddRange(GalmelioServices.EnsinoSecundario.CodigosCursoSecundario.CodigosArtisticosComuns)
+    listaArtisticos.AddRange(InovarServices.EnsinoSecundario.CodigosCursoSecundario.CodigosArtisticos)
+    listaArtisticos.AddRange(InovarServices.EnsinoSecundario.CodigosCursoSecundario.CodigosArtisticosComuns)
 
     Dim dt = queryBase({DB.DALENSINOBASICO.Matricula.Columns.Pk_Matricula,
                                    DB.DALENSINOBASICO.Matricula.Columns.Fk_Nivel,
@@ -852,7 +852,7 @@ Public Class Loader
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.ExportarParaMisi).IsNotEqualTo(0) _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.DeletedOn).IsNull() _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Fk_Nivel).NotIn(14, 15, 16) _
-        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(GalmelioServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoDomestico.ToString) _
+        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(InovarServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoDomestico.ToString) _
         .ExecuteAsCollection(Of DB.DALENSINOBASICO.RegistoDeEnsinoDomesticoCollection)().GetList()
 
     Dim n_proc = Lists.Distinct(lstr, DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.NumeroDeProcesso)
@@ -894,7 +894,7 @@ Public Class Loader
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.ExportarParaMisi).IsNotEqualTo(0) _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.DeletedOn).IsNull() _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Fk_Nivel).NotIn(14, 15, 16) _
-        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(GalmelioServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoIndividual.ToString) _
+        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(InovarServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoIndividual.ToString) _
         .ExecuteAsCollection(Of DB.DALENSINOBASICO.RegistoDeEnsinoDomesticoCollection)().GetList()
 
     Dim n_proc = Lists.Distinct(lstr, DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.NumeroDeProcesso)
@@ -934,7 +934,7 @@ Public Class Loader
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.ExportarParaMisi).IsNotEqualTo(0) _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.DeletedOn).IsNull() _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Fk_Nivel).In(14, 15, 16) _
-        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(GalmelioServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoDomestico.ToString) _
+        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(InovarServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoDomestico.ToString) _
         .ExecuteAsCollection(Of DB.DALENSINOBASICO.RegistoDeEnsinoDomesticoCollection)().GetList()
 
     Dim n_proc = Lists.Distinct(lstr, DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.NumeroDeProcesso)
@@ -966,7 +966,7 @@ Public Class Loader
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.ExportarParaMisi).IsNotEqualTo(0) _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.DeletedOn).IsNull() _
         .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Fk_Nivel).In(14, 15, 16) _
-        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(GalmelioServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoIndividual.ToString) _
+        .And(DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.Tipo).IsEqualTo(InovarServices.EnsinoDomesticoService.TipoRegistoDomestico.EnsinoIndividual.ToString) _
         .ExecuteAsCollection(Of DB.DALENSINOBASICO.RegistoDeEnsinoDomesticoCollection)().GetList()
 
     Dim n_proc = Lists.Distinct(lstr, DB.DALENSINOBASICO.RegistoDeEnsinoDomestico.Columns.NumeroDeProcesso)

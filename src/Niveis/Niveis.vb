@@ -22,7 +22,7 @@ Namespace Niveis
     ''' <summary>
     ''' Only pkMatricula is set here, so pkIdent stays at its default of 0.
     ''' </summary>
-    Sub New(duracaoCurso As Scripting.Enumeradores.DuracaoCursoVoc, ano As Scripting.Enumeradores.AnosCursoVoc, areaFormacao As Scripting.Enumeradores.AreaDeFormacaoVocSecundario, pkMatricula As Integer)
+    Sub New(duracaoCurso As DuracaoCursoVoc, ano As AnosCursoVoc, areaFormacao As AreaDeFormacaoVocSecundario, pkMatricula As Integer)
 
 
       Me.pkMatricula = pkMatricula
@@ -90,7 +90,7 @@ Namespace Niveis
     ''' This level is keyed by identity rather than enrolment: only pkIdent is set, so pkMatricula
     ''' stays 0.
     ''' </summary>
-    Sub New(modalidade As Scripting.Enumeradores.Modalidades, pkIdent As Integer)
+    Sub New(modalidade As Modalidades, pkIdent As Integer)
 
       Me.pkIdent = pkIdent
       Dim Secundario As New XElement("Secundario")
