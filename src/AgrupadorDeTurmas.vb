@@ -5,11 +5,11 @@ Imports InovarMais.Core.Extensions.Data
 Public Class AgrupadorDeTurmas
 
   Dim mapaDeTurmasAgrupadas As New Dictionary(Of Integer, Integer)
-  Dim turmasAgregadas As New List(Of Turma)
+  Dim turmasAgregadas As New List(Of MISI.Turma)
   Dim dicEquivalencias As New Dictionary(Of Integer, String)
 
   'Consoante exportação por Agrupamento ou Escola, esta lista de turmas deverá ou não ser agrupada aquando da 2ª passagem
-  Public Sub New(turmas As List(Of Turma))
+  Public Sub New(turmas As List(Of MISI.Turma))
 
     GetDicionarioDeAgrupacoes()
 
@@ -37,7 +37,7 @@ Public Class AgrupadorDeTurmas
   End Sub
 
   ' Esta função tem de ser chamada aquando da exportação para o XML do Aluno, Disciplinas(Docentes e Disciplinas) e Apoios
-  Public Function GetAgregadas() As List(Of Turma)
+  Public Function GetAgregadas() As List(Of MISI.Turma)
     Return turmasAgregadas
   End Function
 
@@ -84,9 +84,9 @@ Public Class AgrupadorDeTurmas
   ''' Changes the parent's disciplines and professor lists in place; the returned Turma takes the
   ''' parent's school, name, dt and id.
   ''' </summary>
-  Private Function UnirPaiComFilho(pai As Turma, filho As Turma) As Turma
+  Private Function UnirPaiComFilho(pai As MISI.Turma, filho As MISI.Turma) As MISI.Turma
 
-    Dim turmaCombinada As Turma
+    Dim turmaCombinada As MISI.Turma
 
     'Como sera retornado objecto combinado, concat de professores semelhantes discs. caso contrario add
     For Each disciplinaFilho In filho.Disciplinas
@@ -112,7 +112,7 @@ Public Class AgrupadorDeTurmas
 
     Next
 
-    turmaCombinada = New Turma(pai.escola, pai.turma, pai.dt, pai.Disciplinas, pai.idTurma)
+    turmaCombinada = New MISI.Turma(pai.escola, pai.turma, pai.dt, pai.Disciplinas, pai.idTurma)
 
     Return turmaCombinada
 

@@ -213,6 +213,12 @@ End Class
 Public Class EncEducacao
     Implements IExportXML
 
+    ''' <summary>The guardian's kinship codes that stand for a parent.</summary>
+    Public Enum ParentescoEE
+        Pai = 1
+        Mae = 2
+    End Enum
+
     Public Property xml As XElement
     Public Sub New(parentesco As String, naturalidade As String, nacionalidade As String, formacaoAcademica As String, profissao As String, situacaoEmprego As String)
         ' For the parentesco values that IsIn matches against 1 and 2, only Parentesco is

@@ -2,6 +2,7 @@ Imports InovarMais.Core.Extensions.Data
 
 Public Module Extensions
 
+    <System.Runtime.CompilerServices.Extension>
     Public Sub ColumnsAsReadOnly(ByRef dt As DataTable, Optional [readOnly] As Boolean = True)
         Dim colNames As List(Of String) = dt.ColumnNames
         For Each colName As String In colNames

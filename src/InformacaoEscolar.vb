@@ -7,6 +7,11 @@ Imports System.Xml.Linq
 Public Class InformacaoEscolar
     Implements IExportXML
 
+    ''' <summary>Situation codes of a student at moment zero.</summary>
+    Public Enum Codigo_situacao_aluno
+        Tranferencia = 1
+    End Enum
+
     Property xml As XElement
 
     ''' <summary>

@@ -207,7 +207,7 @@ Partial Public Class OldExport1920
     Private Function DaRegimeAlunoRecorrente(idMatricula As Integer) As Integer
 
         ' The distinct situation IDs are read from every enrolment line of this enrolment.
-        Dim ListaHistoricoLinhasMatricula = (From lm As LinhaMatricula In New LinhaMatriculaCollection().Where(LinhaMatricula.Columns.Fk_Matricula, idMatricula).Load()
+        Dim ListaHistoricoLinhasMatricula = (From lm As InovarRecorrenteDAL.DAL.LinhaMatricula In New LinhaMatriculaCollection().Where(InovarRecorrenteDAL.DAL.LinhaMatricula.Columns.Fk_Matricula, idMatricula).Load()
                                              Select lm.Fk_SituacaoMatricula).Distinct()
 
         '1 = Cumprimento

@@ -1,3 +1,4 @@
+Namespace MISI
 Public Class Professor
     Implements IExportXML
 
@@ -60,3 +61,4 @@ Public Class Professor
     End Function
 
 End Class
+End Namespace

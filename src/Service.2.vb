@@ -154,7 +154,7 @@ Partial Public Class Service
             ' January 1900.
             alunoNovo.nascimento = CDate(drAlunos.Try(Of Date)(DALIDENT.IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded)
             alunoNovo.sexo = drAlunos.Try(DALIDENT.IdentAluno.Columns.Sexo)
-            alunoNovo.nivel = lstN.Find(Function(x) x.PK_Nivel = pkMatricula)
+            alunoNovo.nivel = lstN.Find(Function(x) x.pkMatricula = pkMatricula)
             'RESIDENCIA
             alunoNovo.rContacto.morada = drAlunos.Try(DALIDENT.IdentAluno.Columns.Residencia)
 

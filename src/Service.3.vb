@@ -138,7 +138,7 @@ Partial Public Class Service
             ' A missing birth date is exported as 01/01/1900.
             aluno.nascimento = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded
             aluno.sexo = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Sexo)
-            aluno.nivel = niveisDomestico.Find(Function(a) a.pk_nivel = registo.CodigoNivel)
+            aluno.nivel = niveisDomestico.Find(Function(a) a.pkIdent = pkAlunoAtual)
             aluno.rContacto.morada = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Residencia)
             Dim aux_codPostal = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Codigo_Postal, 0)
             aluno.rContacto.cp = GetFullCP(aux_codPostal, codigosPostais)
@@ -218,7 +218,7 @@ Partial Public Class Service
             End If
 
             aluno.numeroMatriculas = 1
-            aluno.nivel = niveisDomestico.Find(Function(a) a.pk_nivel = registo.CodigoNivel)
+            aluno.nivel = niveisDomestico.Find(Function(a) a.pkIdent = pkAlunoAtual)
             aluno.dataSituacao = registo.DataInscricao
 
             ' At year-end the situation comes from averbamento, with 10 when the student has no

@@ -181,7 +181,7 @@ Partial Public Class Service
 
         ' Enrolment ids that produced no row in the first query. Each id scans every row, so the
         ' cost grows with ids times rows.
-        Dim lMatriculasSemExame = lIdMatricula.Where(Function(pk) dtAlunos.Where(Function(dr) dr.Try(Of Integer)(Matricula.Columns.Pk_Matricula, 0) = pk).Count = 0).Distinct()
+        Dim lMatriculasSemExame = lIdMatricula.Where(Function(pk) dtAlunos.Where(Function(dr) dr = pk).Count = 0).Distinct()
 
         SQLCMD = DB.Select(LinhaMatricula.Columns.Pk_LinhaMatricula,
                                Matricula.Columns.Fk_Aluno,

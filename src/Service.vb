@@ -97,7 +97,7 @@ Partial Public Class Service
             aluno.sexo = ident.Try(IdentAluno.Columns.Sexo)
             aluno.dataSituacao = a.Try(Of DateTime)(DALENSINOBASICO.Matricula.Columns.DataMatricula, New DateTime(1900, 1, 1))
             ' If the enrolment has no level data, nivel is left as Nothing.
-            aluno.nivel = niveis.Find(Function(x) x.MatriculaId = matriculaId)
+            aluno.nivel = niveis.Find(Function(x) x.pkMatricula = matriculaId)
 
             'Subsidios
             Select Case ident.Try(IdentAluno.Columns.SubsidioEntidade, 0)
@@ -182,7 +182,7 @@ Partial Public Class Service
             aluno.nascimento = Dates.To_ddmmyyyy_ZeroPadded(a.Try(Of DateTime)(IdentAluno.Columns.Nascimento, New DateTime(1900, 1, 1)))
             aluno.sexo = a.Try(IdentAluno.Columns.Sexo)
             aluno.dataSituacao = Dates.To_ddmmyyyy_ZeroPadded(domestico.DataInscricao)
-            aluno.nivel = niveis.Find(Function(x) x.MatriculaId = matriculaId)
+            aluno.nivel = niveis.Find(Function(x) x.pkIdent = matriculaId)
 
             'Subsidios
             Select Case a.Try(IdentAluno.Columns.SubsidioEntidade, 0)

@@ -186,7 +186,7 @@ Partial Public Class Service1920
                 ' List.Find yields Nothing when no level of the year has this key, leaving the
                 ' level empty.
                 aluno.nivel = NiveisDomestico.Find(
-                    Function(f) f.PkNivel = pkNivelAuxDomestico)
+                    Function(f) f.pkIdent = pkAluno)
 
                 aluno.rContacto.morada = dataRowAluno.Try(IdentAluno.Columns.Residencia)
                 Dim pkCodigoPostal = dataRowAluno.Try(IdentAluno.Columns.Id_Codigo_Postal, 0)
@@ -314,7 +314,7 @@ Partial Public Class Service1920
                 ' Always 1 for home-schooled pupils.
                 aluno.numeroMatriculas = 1 'ñ existe no ph  rExa.numeroMatriculas 
                 aluno.nivel = NiveisDomestico.Find(
-                    Function(f) f.PkNivel = ensinoDomesticoAluno.Fk_NivelInscricao)
+                    Function(f) f.pkIdent = pkAluno)
 
                 ' Outside the third term the situation is 1 and dated at registration. In the
                 ' third term it comes from the averbamentos, defaulting to 10 when the pupil has

@@ -87,7 +87,7 @@ Partial Public Class Service1920
         ' Enrolments with no secondary-school mark rows in the first query are handled below
         ' using the exam records instead. An enrolment is handled by only one of the two
         ' paths.
-        Dim lIdsMatriculasRestantes = lIdMatricula.Where(Function(x) Not dtDistinct.Any(Function(nx) CInt(nx(0)) = x)).Distinct
+        Dim lIdsMatriculasRestantes = lIdMatricula.Where(Function(x) Not dtDistinct.Any(Function(nx) nx = x)).Distinct
 
         sSql = DB.Select(LinhaMatricula.Columns.Pk_LinhaMatricula, Matricula.Columns.Fk_Aluno, MatrizCurricular.Columns.Fk_Disciplina, Turma.Columns.AnoLectivo, Curso.Columns.Fk_NivelEnsino).
                                 From(Matricula.Schema).

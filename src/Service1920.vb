@@ -144,7 +144,7 @@ Partial Public Class Service1920
             ' string.
             infoAluno.nascimento = rowNewship.Try(Of Date)(DALIDENT.IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded
             infoAluno.sexo = rowNewship.Try(DALIDENT.IdentAluno.Columns.Sexo)
-            infoAluno.nivel = allNiveis.Find(Function(f) f.Is(pk_Matricula))
+            infoAluno.nivel = allNiveis.Find(Function(f) f.pkMatricula = pk_Matricula)
             infoAluno.rContacto.morada = rowNewship.Try(DALIDENT.IdentAluno.Columns.Residencia)
             Dim codPostal = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Codigo_Postal, 0)
             infoAluno.rContacto.cp = GetFullCP(codPostal, tableCPOS)

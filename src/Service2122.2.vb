@@ -148,7 +148,7 @@ Partial Public Class Service2122
 
             ' Find returns Nothing when the registration's level is not among the home-schooling
             ' levels loaded for the year.
-            aluno.nivel = niveis.Find(Function(n) n.CODIGO_NIVEL = r.CodigoNivel)
+            aluno.nivel = niveis.Find(Function(n) n.pkIdent = pk_aluno)
 
 
             aluno.rContacto.morada = rowAlu.Try(DALIDENT.IdentAluno.Columns.Residencia)
@@ -264,7 +264,7 @@ Partial Public Class Service2122
 
             ' Each registration is exported as a single enrolment.
             aluno.numeroMatriculas = 1
-            aluno.nivel = niveis.Find(Function(n) n.CODIGO_NIVEL = r.CodigoNivel)
+            aluno.nivel = niveis.Find(Function(n) n.pkIdent = pk_aluno)
             aluno.dataSituacao = r.DataInscricao
             ' At moment 4 the status comes from the pupil's averbamento, defaulting to 10 when
             ' there is none, and is dated at the export date. Earlier moments always report 1,

@@ -227,7 +227,7 @@ Partial Public Class Service2122
             AlunoAtual.sexo = identificacao.Try(DALIDENT.IdentAluno.Columns.Sexo)
 
             'Retrieve only once
-            AlunoAtual.nivel = niveis.Find(Function(x) x.PkNivel = idMatricula)
+            AlunoAtual.nivel = niveis.Find(Function(x) x.pkMatricula = idMatricula)
 
             '------------------------
             'Dados de Contacto

@@ -167,7 +167,7 @@ Partial Public Class Service2324
             ' A missing birth date is sent as 1900-01-01 in the ddmmyyyy format.
             aluno.nascimento = dRowIden.Try(DALIDENT.IdentAluno.Columns.Nascimento, New DateTime(1900, 1, 1)).To_ddmmyyyy_ZeroPadded()
             aluno.sexo = dRowIden.Try(DALIDENT.IdentAluno.Columns.Sexo)
-            aluno.nivel = listaNiveis.Find(Function(x) x.id = alunoID)
+            aluno.nivel = listaNiveis.Find(Function(x) x.pkMatricula = matriculaID)
 
 
             aluno.rContacto.morada = dRowIden.Try(DALIDENT.IdentAluno.Columns.Residencia)

@@ -150,7 +150,7 @@ Partial Public Class Service2324
             ' the time part.
             ItemLista.nascimento = CDate(ds.Try(Of Date)(IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded())
             ItemLista.sexo = ds.Try(IdentAluno.Columns.Sexo)
-            ItemLista.nivel = rNiveis.Find(Function(t) t.id = AnoParaCodigoMISI(pk.Ano))
+            ItemLista.nivel = rNiveis.Find(Function(t) t.pkIdent = pkAluno)
 
             ' Centralizar os dados do aluno
             ItemLista.rContacto.morada = ds.Try(IdentAluno.Columns.Residencia)
@@ -263,9 +263,8 @@ Partial Public Class Service2324
 
             ' Every home-schooled registration counts as exactly one enrolment.
             ItemLista.numeroMatriculas = 1
-            ' This replaces the nivel set earlier from AnoParaCodigoMISI, so the exported level
-            ' always comes from TipoDeEnsinoParaMISI(pk.Ano).
-            ItemLista.nivel = rNiveis.Find(Function(t) t.id = TipoDeEnsinoParaMISI(pk.Ano))
+            ' The same lookup as the nivel set earlier: the level of the student's registration.
+            ItemLista.nivel = rNiveis.Find(Function(t) t.pkIdent = pkAluno)
             ItemLista.dataSituacao = pk.DataInscricao
 
             ' At Momento_4 the situation comes from the student's averbamento, or SemResultado if

@@ -129,7 +129,7 @@ Partial Public Class Service2324
                 .dataSituacao = Data.DataRows.Try(Of Date)(row, DALENSINOBASICO.Matricula.Columns.DataMatricula, New Date(1900, 1, 1))
 
                 'load the nivel with the momento
-                .nivel = listNiveisData.Find(Function(x) x.Id = BuscaFormacaoMatricula(idMatricula))
+                .nivel = listNiveisData.Find(Function(x) x.pkMatricula = BuscaFormacaoMatricula(idMatricula))
 
                 Dim idServiceSocial As Integer = Data.DataRows.Try(row_Ident, DALIDENT.IdentAluno.Columns.SubsidioEntidade, 0)
 
@@ -221,7 +221,7 @@ Partial Public Class Service2324
                 .sexo = Data.DataRows.Try(row_Ident, DALIDENT.IdentAluno.Columns.Sexo)
                 .dataSituacao = To_ddmmyyyy_ZeroPadded(matriculas.DataInscricao)
                 'load the nivel with the momento
-                .nivel = listOfNiveis.Find(Function(x) x.Id = BuscaFormacaoDomestico(idAluno))
+                .nivel = listOfNiveis.Find(Function(x) x.pkIdent = BuscaFormacaoDomestico(idAluno))
 
                 Dim idServiceSocial As Integer = Data.DataRows.Try(row_Ident, DALIDENT.IdentAluno.Columns.SubsidioEntidade, 0)
 

@@ -189,7 +189,7 @@ Partial Public Class Service2425
             o.sexo = drIdent.Try(InovarDal.DALIDENT.IdentAluno.Columns.Sexo)
 
             ' Nivel deve ser obtido na informacao de matricula n carregada na tabela da matricula
-            o.nivel = lNiveis.Find(Function(x) x.NivelTab = pkMatricula)
+            o.nivel = lNiveis.Find(Function(x) x.pkMatricula = pkMatricula)
 
             'Morada comeca aqui
             o.rContacto.morada = drIdent.Try(InovarDal.DALIDENT.IdentAluno.Columns.Residencia)

@@ -156,7 +156,7 @@ Partial Public Class Service2425
                 ' rather than left empty.
                 preenchido.nascimento = Dates.To_ddmmyyyy_ZeroPadded(rowInfoAluno.Try(IdentAluno.Columns.Nascimento, New DateTime(1900, 1, 1)))
                 preenchido.sexo = rowInfoAluno.Try(IdentAluno.Columns.Sexo)
-                preenchido.nivel = niveis.Find(Function(x) x.PkId = pk.Fk_Nivel)
+                preenchido.nivel = niveis.Find(Function(x) x.pkIdent = alunoDataRow)
 
                 preenchido.rContacto.morada = rowInfoAluno.Try(IdentAluno.Columns.Residencia)
                 Dim fkCP = rowInfoAluno.Try(IdentAluno.Columns.Id_Codigo_Postal, 0)
@@ -270,7 +270,7 @@ Partial Public Class Service2425
                 End If
                 ' A home-schooling registration always counts as exactly one enrolment.
                 preenchido.numeroMatriculas = 1
-                preenchido.nivel = niveis.Find(Function(x) x.PkId = pk.Fk_Nivel)
+                preenchido.nivel = niveis.Find(Function(x) x.pkIdent = alunoDataRow)
 
                 preenchido.dataSituacao = pk.DataInscricao
                 If momento = 4 Then

@@ -38,19 +38,19 @@ Partial Public Class Service2425
         ' The left join on LinhaCompCurricular together with the later "is null" test keeps only
         ' enrolment lines that have no complementary curricular line.
         query &=
-            " Join " & Tables.DisciplinaTurmaMISI &
+            " Join " & DALENSINOBASICO.Tables.DisciplinaTurmaMISI &
             " ON " & OfertaCurricular.Fk_MatrizCurricularColumn.QualifiedName &
             " = " & DisciplinaTurmaMISI.Fk_MatrizCurricularColumn.QualifiedName &
             " and " & Turma.Columns.Pk_Turma &
             " = " & DisciplinaTurmaMISI.Fk_TurmaColumn.QualifiedName &
-            " LEFT OUTER JOIN " & Tables.LinhaCompCurricular &
+            " LEFT OUTER JOIN " & DALENSINOBASICO.Tables.LinhaCompCurricular &
             " ON " & LinhaCompCurricular.Fk_LinhaMatriculaColumn.QualifiedName &
             " = " & LinhaMatricula.Pk_LinhaMatriculaColumn.QualifiedName
 
         ' The load is matched on both shift offer and teacher, so each row carries that teacher's
         ' load in that shift; with no match it reads as 0.
         query &=
-            " LEFT OUTER JOIN " & Tables.ProfessorCargaHorarium &
+            " LEFT OUTER JOIN " & DALENSINOBASICO.Tables.ProfessorCargaHorarium &
             " ON " & ProfessorCargaHorarium.Fk_OfertaTurnoColumn.QualifiedName &
             " = " & OfertaTurno.Pk_OfertaTurnoColumn.QualifiedName &
             " AND " & ProfessorCargaHorarium.Fk_ProfessorColumn.QualifiedName &

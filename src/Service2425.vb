@@ -103,7 +103,7 @@ Partial Public Class Service2425
             aluno.dataSituacao = Linha.Try(Of DateTime)(Matricula.Columns.DataMatricula, New DateTime(1900, 1, 1))
             ' Levels are matched by enrolment id, so nivel stays Nothing for an enrolment without
             ' a level row.
-            aluno.nivel = alunosNiveis.Find(Function(x) x.st = idMatricula)
+            aluno.nivel = alunosNiveis.Find(Function(x) x.pkMatricula = idMatricula)
             Dim tipoSubs As Integer = d.Try(Of Integer)(IdentAluno.Columns.SubsidioEntidade, 0)
             ' Entity 2 fills niss and entity 3 fills ncga; any other value fills neither.
             If tipoSubs = 2 Then
@@ -173,7 +173,7 @@ Partial Public Class Service2425
             aluno.sexo = d.Try(Of String)(IdentAluno.Columns.Sexo)
             aluno.dataSituacao = CDate(ree.DataInscricao.To_ddmmyyyy_ZeroPadded())
             ' Home-schooled levels are matched by the IdentAluno key, not by an enrolment id.
-            aluno.nivel = alunosNiveis.Find(Function(x) x.st = idIdentAluno)
+            aluno.nivel = alunosNiveis.Find(Function(x) x.pkIdent = idIdentAluno)
             Dim tipoSubs As Integer = d.Try(Of Integer)(IdentAluno.Columns.SubsidioEntidade, 0)
             If tipoSubs = 2 Then
                 aluno.niss = d.Try(Of String)(IdentAluno.Columns.SubsidioNumero)

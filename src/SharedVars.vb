@@ -14,6 +14,7 @@ Public Class SharedVars
     Public Shared Property nifIxrenix As Boolean
     Public Shared Property nifBrirelin As Boolean
     Public Shared Property nifJalteza As Boolean
+    Public Shared Property nifCamoes As Boolean
     ''' <summary>
     ''' Starts as Nothing and must be assigned before entries are read.
     ''' </summary>

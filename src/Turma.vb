@@ -1,3 +1,4 @@
+Namespace MISI
 Public Class Turma
     Implements IExportXML
 
@@ -56,3 +57,4 @@ Public Class Turma
     End Function
 
 End Class
+End Namespace

@@ -248,7 +248,7 @@ Public Class XMLBuilder2324
                 ' professor list replaces the earlier one.
                 itensParaTurma(disciplina.disciplina) = itemProfessor
             Next
-            Dim ListaProfessores As IEnumerable(Of Professor) = Professor.GenerateProfessores(itensParaTurma)
+            Dim ListaProfessores As IEnumerable(Of MISI.Professor) = MISI.Professor.GenerateProfessores(itensParaTurma)
             turmas.Add(New Turma(item.escola, item.id, item.dt, ListaProfessores, item.pkTurma))
         Next
 

@@ -300,7 +300,7 @@ Public Class XMLBuilder2425
 
             Next
 
-            Dim professores = Professor.GenerateProfessores(y)
+            Dim professores = MISI.Professor.GenerateProfessores(y)
             listaTurmas.Add(New Turma(t.escola, t.id, t.dt, professores, t.pkTurma))
 
         Next

@@ -84,19 +84,27 @@ Namespace InovarMais.Core
             Return Parameter(name, CObj(value))
         End Function
 
-        Public Function Q(bd As [Shared].BdItem, sqlText As String, parameters As SqlParameter()) As DataTable
-            Return Q(SubSonic.DataService.Providers(HostStandIn.SqliteHost.ProviderOf(bd)).DefaultConnectionString, sqlText, parameters)
+        ''' <summary>Runs the SQL text on a database (the basic-education one when omitted) with the
+        ''' given parameters: each argument a parameter or an array of them.</summary>
+        Public Function Q(Optional bd As [Shared].BdItem = [Shared].BdItem.EnsinoBasico, Optional sqlText As String = Nothing,
+                          Optional p1 As Object = Nothing, Optional p2 As Object = Nothing, Optional p3 As Object = Nothing,
+                          Optional p4 As Object = Nothing, Optional p5 As Object = Nothing, Optional p6 As Object = Nothing,
+                          Optional p7 As Object = Nothing, Optional p8 As Object = Nothing) As DataTable
+            Return Q(SubSonic.DataService.Providers(HostStandIn.SqliteHost.ProviderOf(bd)).DefaultConnectionString, sqlText, p1, p2, p3, p4, p5, p6, p7, p8)
         End Function
 
-        Public Function Q(bd As [Shared].BdItem, sqlText As String, first As SqlParameter, ParamArray others As SqlParameter()) As DataTable
-            Return Q(bd, sqlText, {first}.Concat(others).ToArray())
-        End Function
-
-        Public Function Q(connectionString As String, sqlText As String, first As SqlParameter, ParamArray others As SqlParameter()) As DataTable
-            Return Q(connectionString, sqlText, {first}.Concat(others).ToArray())
-        End Function
-
-        Public Function Q(connectionString As String, sqlText As String, parameters As SqlParameter()) As DataTable
+        Public Function Q(connectionString As String, sqlText As String,
+                          Optional p1 As Object = Nothing, Optional p2 As Object = Nothing, Optional p3 As Object = Nothing,
+                          Optional p4 As Object = Nothing, Optional p5 As Object = Nothing, Optional p6 As Object = Nothing,
+                          Optional p7 As Object = Nothing, Optional p8 As Object = Nothing) As DataTable
+            Dim parameters As New List(Of SqlParameter)
+            For Each p In {p1, p2, p3, p4, p5, p6, p7, p8}
+                If TypeOf p Is SqlParameter Then
+                    parameters.Add(CType(p, SqlParameter))
+                ElseIf TypeOf p Is IEnumerable(Of SqlParameter) Then
+                    parameters.AddRange(CType(p, IEnumerable(Of SqlParameter)))
+                End If
+            Next
             Return HostStandIn.SqliteHost.Query(connectionString, sqlText, parameters.Select(Function(p) New KeyValuePair(Of String, Object)(p.ParameterName, p.Value)))
         End Function
 

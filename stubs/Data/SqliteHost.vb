@@ -44,8 +44,9 @@ Namespace HostStandIn
 
         Private Function Command(connectionString As String, sqlText As String, parameters As IEnumerable(Of KeyValuePair(Of String, Object))) As SqliteCommand
             If String.IsNullOrWhiteSpace(connectionString) Then Throw New InvalidOperationException("The database's connection string is not set.")
-            Dim cmd = Connection(connectionString).CreateCommand()
-            cmd.CommandText = Rewrite(sqlText)
+            Dim conn = Connection(connectionString)
+            Dim cmd = conn.CreateCommand()
+            cmd.CommandText = QualifyJoinColumns(conn, Rewrite(sqlText))
             For Each p In parameters
                 Dim name = If(p.Key.StartsWith("@"), p.Key, "@" & p.Key)
                 cmd.Parameters.AddWithValue(name, ToSqlite(p.Value))
@@ -65,11 +66,26 @@ Namespace HostStandIn
         Private Function Connection(connectionString As String) As SqliteConnection
             Dim conn As SqliteConnection = Nothing
             If Connections.TryGetValue(connectionString, conn) Then Return conn
+            Dim file = New SqliteConnectionStringBuilder(connectionString).DataSource
+            Dim isNew = Not IO.File.Exists(file)
             conn = New SqliteConnection(connectionString)
             conn.Open()
             RegisterFunctions(conn)
+            Using cmd = conn.CreateCommand()
+                ' Result columns are named as the SQL text writes them, as SQL Server names them.
+                cmd.CommandText = "PRAGMA short_column_names = 0"
+                cmd.ExecuteNonQuery()
+            End Using
             CreateSchema(conn, connectionString)
             Connections(connectionString) = conn
+            ' A new database is filled from the SQL script of the same name beside it, if there is one.
+            Dim script = IO.Path.ChangeExtension(file, ".sql")
+            If isNew AndAlso IO.File.Exists(script) Then
+                Using cmd = conn.CreateCommand()
+                    cmd.CommandText = IO.File.ReadAllText(script)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End If
             ' The other databases are attached, so that a table of another database is still found
             ' where the host's SQL text reaches it; a table of this database comes first.
             Dim n = 0
@@ -109,9 +125,12 @@ Namespace HostStandIn
             If value Is Nothing Then Return Nothing
             Dim text = Convert.ToString(value, CultureInfo.InvariantCulture)
             If type.ToUpperInvariant().Contains("DATE") Then
-                Dim formats = If(style = 105, {"dd-MM-yyyy", "d-M-yyyy"}, If(style = 103, {"dd/MM/yyyy", "d/M/yyyy"}, {"yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd"}))
+                Dim formats = If(style = 105, {"dd-MM-yyyy", "d-M-yyyy"}, If(style = 103, {"dd/MM/yyyy", "d/M/yyyy"}, {"yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd"}))
                 Dim d As Date
-                If Date.TryParseExact(text.Trim(), formats, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then Return ToSqlite(d)
+                If Date.TryParseExact(text.Trim(), formats, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
+                    ' DATE drops the time of day; DATETIME keeps it.
+                    Return ToSqlite(If(type.Trim().ToUpperInvariant() = "DATE", d.Date, d))
+                End If
                 Return Nothing
             End If
             Return text
@@ -128,29 +147,74 @@ Namespace HostStandIn
             Return s
         End Function
 
+        Private ReadOnly JoinedTable As New Regex("\b(FROM|JOIN)\s+\[?(\w+)\]?(?:\s+(?:AS\s+)?(?!(?:ON|JOIN|WHERE|INNER|LEFT|RIGHT|OUTER|CROSS|FULL|GROUP|ORDER|HAVING|UNION)\b)(\w+))?(\s+ON\s)?", RegexOptions.IgnoreCase)
+        Private ReadOnly ClauseEnd As New Regex("\b(INNER|LEFT|RIGHT|FULL|CROSS|JOIN|WHERE|GROUP|ORDER|HAVING|UNION)\b|\)", RegexOptions.IgnoreCase)
+        Private ReadOnly BareName As New Regex("(?<![\w.\[@])\[?([A-Za-z_]\w*)\]?(?![\w.(])")
+
+        ''' <summary>SQL Server resolves a bare column of a JOIN's ON clause among the tables joined so
+        ''' far, SQLite among all the tables of the FROM: such a column is qualified with the one table
+        ''' joined so far that has it.</summary>
+        Private Function QualifyJoinColumns(conn As SqliteConnection, sqlText As String) As String
+            Dim soFar As New List(Of (Name As String, Columns As HashSet(Of String)))
+            Dim edits As New List(Of (Start As Integer, Length As Integer, Text As String))
+            For Each m As Match In JoinedTable.Matches(sqlText)
+                If m.Groups(1).Value.Equals("FROM", StringComparison.OrdinalIgnoreCase) Then soFar.Clear()
+                soFar.Add((If(m.Groups(3).Success, m.Groups(3).Value, m.Groups(2).Value), ColumnsOf(conn, m.Groups(2).Value)))
+                If Not m.Groups(4).Success Then Continue For
+                Dim start = m.Index + m.Length
+                Dim clauseStop = ClauseEnd.Match(sqlText, start)
+                Dim length = If(clauseStop.Success, clauseStop.Index, sqlText.Length) - start
+                Dim tables = soFar.ToList()
+                Dim qualified = BareName.Replace(sqlText.Substring(start, length),
+                    Function(n)
+                        Dim owners = tables.Where(Function(t) t.Columns.Contains(n.Groups(1).Value)).ToList()
+                        Return If(owners.Count = 1, "[" & owners(0).Name & "].[" & n.Groups(1).Value & "]", n.Value)
+                    End Function)
+                edits.Add((start, length, qualified))
+            Next
+            For Each e In edits.OrderByDescending(Function(x) x.Start)
+                sqlText = sqlText.Remove(e.Start, e.Length).Insert(e.Start, e.Text)
+            Next
+            Return sqlText
+        End Function
+
+        Private Function ColumnsOf(conn As SqliteConnection, table As String) As HashSet(Of String)
+            Dim result As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Using cmd = conn.CreateCommand()
+                cmd.CommandText = "SELECT name FROM pragma_table_info(@t)"
+                cmd.Parameters.AddWithValue("@t", table)
+                Using r = cmd.ExecuteReader()
+                    While r.Read()
+                        result.Add(r.GetString(0))
+                    End While
+                End Using
+            End Using
+            Return result
+        End Function
+
         Private ReadOnly IsoDate As New Regex("^\d{4}-\d{2}-\d{2}( \d{2}:\d{2}:\d{2}(\.\d+)?)?$")
 
         ''' <summary>The rows of a reader, each column typed from its declared type, else from its values.</summary>
         Private Function ToTable(reader As SqliteDataReader) As DataTable
             Dim rows As New List(Of Object())
             Dim declared(reader.FieldCount - 1) As String
+            For i = 0 To reader.FieldCount - 1
+                declared(i) = DeclaredType(reader, i)
+            Next
             While reader.Read()
                 Dim values(reader.FieldCount - 1) As Object
                 reader.GetValues(values)
                 If rows.Count = 0 Then
                     For i = 0 To reader.FieldCount - 1
-                        Try
-                            declared(i) = reader.GetDataTypeName(i).ToUpperInvariant()
-                        Catch ex As Exception
-                            declared(i) = ""
-                        End Try
+                        If declared(i) = "" Then declared(i) = DeclaredType(reader, i)
                     Next
                 End If
                 rows.Add(values)
             End While
             Dim table As New DataTable()
             For i = 0 To reader.FieldCount - 1
-                Dim name = reader.GetName(i)
+                ' A column written with its table (T.Col, [T].[Col]) is named by its column alone.
+                Dim name = Regex.Replace(reader.GetName(i), "^(?:\[?\w+\]?\.)+\[?(\w+)\]?$|^\[(\w+)\]$", "$1$2")
                 Dim unique = name
                 Dim k = 0
                 While table.Columns.Contains(unique)
@@ -169,6 +233,14 @@ Namespace HostStandIn
             Next
             table.AcceptChanges()
             Return table
+        End Function
+
+        Private Function DeclaredType(reader As SqliteDataReader, i As Integer) As String
+            Try
+                Return reader.GetDataTypeName(i).ToUpperInvariant()
+            Catch ex As Exception
+                Return ""
+            End Try
         End Function
 
         Private Function ColumnType(declared As String, values As IEnumerable(Of Object)) As Type

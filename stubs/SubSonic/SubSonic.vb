@@ -512,10 +512,10 @@ Namespace SubSonic
             If IsNew Then
                 Dim keyValue = GetColumnValue(pk.ColumnName)
                 Dim insertCols = cols.Where(Function(c) Not (c Is pk AndAlso (keyValue Is Nothing OrElse Convert.ToInt64(keyValue) = 0))).ToList()
-                sql = "INSERT INTO [" & Schema.TableName & "] (" & String.Join(", ", insertCols.Select(Function(c) "[" & c.ColumnName & "]")) &
-                      ") VALUES (" & String.Join(", ", insertCols.Select(Function(c) "@c" & cols.IndexOf(c))) & ")"
+                sql = "INSERT INTO [" & Schema.TableName & "] " & If(insertCols.Count = 0, "DEFAULT VALUES", "(" & String.Join(", ", insertCols.Select(Function(c) "[" & c.ColumnName & "]")) &
+                      ") VALUES (" & String.Join(", ", insertCols.Select(Function(c) "@c" & cols.IndexOf(c))) & ")")
                 Dim id = HostStandIn.SqliteHost.Execute(Schema.ConnectionString, sql, values)
-                If insertCols.Count < cols.Count Then SetColumnValue(pk.ColumnName, If(pk.DataType Is GetType(Long), id, CInt(id)))
+                If insertCols.Count < cols.Count Then SetColumnValue(pk.ColumnName, If(pk.DataType Is GetType(Long), CObj(id), CObj(CInt(id))))
                 IsNew = False
             Else
                 sql = "UPDATE [" & Schema.TableName & "] SET " & String.Join(", ", cols.Select(Function(c, i) "[" & c.ColumnName & "] = @c" & i)) &
