@@ -78,14 +78,16 @@ Namespace HostStandIn
             End Using
             CreateSchema(conn, connectionString)
             Connections(connectionString) = conn
-            ' A new database is filled from the SQL script of the same name beside it, if there is one.
-            Dim script = IO.Path.ChangeExtension(file, ".sql")
-            If isNew AndAlso IO.File.Exists(script) Then
+            ' A new database is filled from the SQL scripts beside it: <name>.sql, then <name>.*.sql.
+            Dim name = IO.Path.GetFileNameWithoutExtension(file)
+            Dim folder = IO.Path.GetDirectoryName(file)
+            Dim scripts = If(isNew, IO.Directory.GetFiles(folder, name & ".sql").Concat(IO.Directory.GetFiles(folder, name & ".*.sql").OrderBy(Function(f) f, StringComparer.Ordinal)), {})
+            For Each script In scripts
                 Using cmd = conn.CreateCommand()
                     cmd.CommandText = IO.File.ReadAllText(script)
                     cmd.ExecuteNonQuery()
                 End Using
-            End If
+            Next
             ' The other databases are attached, so that a table of another database is still found
             ' where the host's SQL text reaches it; a table of this database comes first.
             Dim n = 0
