@@ -12,7 +12,7 @@ Public Module Program
     Private Const Usage As String =
         "uso: Example <pasta-das-bases> <comando>" & vbLf &
         "  momento <base|1920|2122|2324|2425> <ano> <0..4> [--profissional] [--efa] [--recorrente] [--versao V] [--responsavel R] [--email E] [--telefone T] [--fax F] [--nif N]" & vbLf &
-        "  domestico <2122|2324|2425> <momento>" & vbLf &
+        "  domestico <2122|2324|2425> <ano> <1..4> [opções de momento]" & vbLf &
         "  validar <ano> <momento>" & vbLf &
         "  xsd <ficheiro.xml> <estrutura.xsd> <tipos.xsd>" & vbLf &
         "  agrupamentos"
@@ -29,7 +29,7 @@ Public Module Program
         Select Case args(1)
             Case "momento" : Console.WriteLine(Momento(a(0), CInt(a(1)), CInt(a(2)), a.Skip(3).ToArray()))
             Case "domestico"
-                Dim r = Domestico(a(0), CInt(a(1)))
+                Dim r = Domestico(a(0), CInt(a(1)), CInt(a(2)), a.Skip(3).ToArray())
                 For Each x In r.Item1
                     Console.WriteLine(x)
                 Next
@@ -80,34 +80,44 @@ Public Module Program
     End Function
 
     Function Momento(formato As String, ano As Integer, n As Integer, rest As String()) As XElement
-        Dim prof = rest.Contains("--profissional"), efa = rest.Contains("--efa"), rec = rest.Contains("--recorrente")
-        Dim versao = Opt(rest, "versao", "1"), resp = Opt(rest, "responsavel"), email = Opt(rest, "email")
-        Dim tel = Opt(rest, "telefone"), fax = Opt(rest, "fax"), nif = Opt(rest, "nif")
         Select Case formato
-            Case "base"
-                Dim b As New XMLBuilder()
-                Return If(n = 0, b.MomentoZero(ano, versao, prof, efa, rec, resp, email, tel, fax), b.Momento(ano, versao, n, prof, efa, rec, resp, email, tel, fax, nif))
-            Case "1920"
-                Dim b As New XMLBuilder1920()
-                Return If(n = 0, b.MomentoZero(ano, versao, prof, efa, rec, resp, email, tel, fax), b.Momento(ano, versao, n, prof, efa, rec, resp, email, tel, fax, nif))
-            Case "2122"
-                Dim b As New XMLBuilder2122()
-                Return If(n = 0, b.MomentoZero(ano, versao, prof, rec, resp, email, tel, fax), b.Momento(ano, versao, n, prof, rec, resp, email, tel, fax, nif))
-            Case "2324"
-                Dim b As New XMLBuilder2324()
-                Return If(n = 0, b.MomentoZero(ano, versao, prof, rec, resp, email, tel, fax), b.Momento(ano, versao, n, prof, rec, resp, email, tel, fax, nif))
-            Case "2425"
-                Dim b As New XMLBuilder2425()
-                Return If(n = 0, b.MomentoZero(ano, versao, prof, rec, resp, email, tel, fax), b.Momento(ano, versao, n, prof, rec, resp, email, tel, fax, nif))
+            Case "base" : Return Momento(New XMLBuilder(), ano, n, rest)
+            Case "1920" : Return Momento(New XMLBuilder1920(), ano, n, rest)
+            Case "2122" : Return Momento(New XMLBuilder2122(), ano, n, rest)
+            Case "2324" : Return Momento(New XMLBuilder2324(), ano, n, rest)
+            Case "2425" : Return Momento(New XMLBuilder2425(), ano, n, rest)
         End Select
         Throw New ArgumentException("formato: base, 1920, 2122, 2324 ou 2425")
     End Function
 
-    Function Domestico(formato As String, n As Integer) As Tuple(Of List(Of XElement), List(Of String))
+    ''' <summary>MomentoZero (n = 0) or Momento of a builder; the base and 1920 builders also take the EFA flag.</summary>
+    Function Momento(b As Object, ano As Integer, n As Integer, rest As String()) As XElement
+        Dim prof = rest.Contains("--profissional"), efa = rest.Contains("--efa"), rec = rest.Contains("--recorrente")
+        Dim versao = Opt(rest, "versao", "1"), resp = Opt(rest, "responsavel"), email = Opt(rest, "email")
+        Dim tel = Opt(rest, "telefone", "0"), fax = Opt(rest, "fax", "0"), nif = Opt(rest, "nif")
+        Dim comEFA = TypeOf b Is XMLBuilder OrElse TypeOf b Is XMLBuilder1920
+        If n = 0 Then
+            Return If(comEFA, b.MomentoZero(ano, versao, prof, efa, rec, resp, email, tel, fax), b.MomentoZero(ano, versao, prof, rec, resp, email, tel, fax))
+        End If
+        Return If(comEFA, b.Momento(ano, versao, n, prof, efa, rec, resp, email, tel, fax, nif), b.Momento(ano, versao, n, prof, rec, resp, email, tel, fax, nif))
+    End Function
+
+    ''' <summary>The home-schooled students' XML of a moment. As in the host, it follows that moment's
+    ''' export on the same builder, which sets the year and the export window it reads.</summary>
+    Function Domestico(formato As String, ano As Integer, n As Integer, rest As String()) As Tuple(Of List(Of XElement), List(Of String))
         Select Case formato
-            Case "2122" : Return New XMLBuilder2122().GetXMLPrivado_Domestico(n)
-            Case "2324" : Return New XMLBuilder2324().GetXMLPrivado_Domestico(n)
-            Case "2425" : Return New XMLBuilder2425().GetXMLPrivado_Domestico(n)
+            Case "2122"
+                Dim b As New XMLBuilder2122()
+                Momento(b, ano, n, rest)
+                Return b.GetXMLPrivado_Domestico(n)
+            Case "2324"
+                Dim b As New XMLBuilder2324()
+                Momento(b, ano, n, rest)
+                Return b.GetXMLPrivado_Domestico(n)
+            Case "2425"
+                Dim b As New XMLBuilder2425()
+                Momento(b, ano, n, rest)
+                Return b.GetXMLPrivado_Domestico(n)
         End Select
         Throw New ArgumentException("formato: 2122, 2324 ou 2425")
     End Function
@@ -134,7 +144,18 @@ Public Module Program
         Next
     End Sub
 
+    ''' <summary>The record that has the error: its id and name (and a teacher's tax number).</summary>
     Private Function Describe(o As Object) As String
+        If TypeOf o Is InovarDal.DALIDENT.IdentAluno Then
+            Dim a = CType(o, InovarDal.DALIDENT.IdentAluno)
+            Return a.Pk_IdentAluno & " '" & a.Nome & "'"
+        ElseIf TypeOf o Is Validacao.Professor Then
+            Dim p = CType(o, Validacao.Professor)
+            Return p.pk & " '" & p.nome & "' NIF '" & p.nif & "'"
+        ElseIf TypeOf o Is Validacao.Turma Then
+            Dim t = CType(o, Validacao.Turma)
+            Return t.pk & " '" & t.turma & "'"
+        End If
         Return o.ToString()
     End Function
 
