@@ -81,7 +81,7 @@ Public Class AgrupadorDeTurmas
   End Sub
 
   ''' <summary>
-  ''' Changes the parent's disciplines and professor lists in place; the returned Turma takes the
+  ''' Changes the parent's discipline list in place; the returned Turma takes the
   ''' parent's school, name, dt and id.
   ''' </summary>
   Private Function UnirPaiComFilho(pai As MISI.Turma, filho As MISI.Turma) As MISI.Turma
@@ -106,7 +106,10 @@ Public Class AgrupadorDeTurmas
         ' teacher is not duplicated.
         Dim disciplinaFilhoAUnirProfessores = disciplinaFilho.professores.Where(Function(p) p.IDProf.IsIn(idProfesAUnir)).Select(Function(p) p)
 
-        disciplinaPai.professores = disciplinaPai.professores.Concat(disciplinaFilhoAUnirProfessores)
+        ' A Professor builds its XML when constructed and the parent's disciplines may be a deferred
+        ' query, so the parent discipline is replaced by a new one with the joined teachers.
+        Dim disciplinaUnida = New MISI.Professor(disciplinaPai.disciplina, disciplinaPai.professores.Concat(disciplinaFilhoAUnirProfessores).ToList)
+        pai.Disciplinas = pai.Disciplinas.Select(Function(x) If(x.disciplina = disciplinaUnida.disciplina, disciplinaUnida, x)).ToList
 
       End If
 

@@ -148,6 +148,9 @@ Partial Public Class Service
                 SharedVars.DataExportacao = anoLectivoInfo.P3DataFim
         End Select
 
+        ' The parameterless overload keeps the students that this map gives to basic education,
+        ' so it is built for this year and date, as the builders build it before an export.
+        CrossPlatformValidator.BuildStucture()
         Return GetMatriculasBasico()
     End Function
     Public Function GetMatriculasBasico() As Data.DataTable
@@ -168,7 +171,7 @@ Partial Public Class Service
          " ORDER BY " & Matricula.Columns.Fk_Aluno & ", " & Matricula.Columns.Fk_SituacaoDaMatricula & " DESC"
 
         Dim matriculas As Data.DataTable = Q(BdItem.InovarDb, query, Parameter(Of Integer)("AnoExportar", SharedVars.AnoExportar), Parameter(Of Date)("dataInicioParaFiltro", xDate.Date), Parameter(Of Date)("DataExportacao", SharedVars.DataExportacao.Date))
-        Extensions.ColumnsAsReadOnly(matriculas)
+        Extensions.ColumnsAsReadOnly(matriculas, False)
 
 
         ' All evaluations of the year load in one query and are matched in memory by enrolment

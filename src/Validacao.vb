@@ -509,7 +509,7 @@ Public Class Validacao
         Dim query As String = "SELECT " & DALIDENT.Professor.Columns.Pk_Professor & ", " &
             DALIDENT.Professor.Columns.Nome & ", " & DALIDENT.Professor.Columns.NumeroContribuinte &
             " FROM " & DALIDENT.Tables.Professor & " WHERE " & DALIDENT.Professor.Columns.Pk_Professor &
-            " IN (-1, " & Lists.ToCsv(listaPkProfessor) & ")" &
+            " IN (" & Lists.ToCsv({-1}.Concat(listaPkProfessor)) & ")" &
             " AND (" & DALIDENT.Professor.Columns.NumeroContribuinte &
             " IS NULL OR " & DALIDENT.Professor.Columns.NumeroContribuinte & " = ''" &
             " OR LEN(" & DALIDENT.Professor.Columns.NumeroContribuinte & ") <> 9" &
@@ -536,12 +536,19 @@ Public Class Validacao
     End Function
 
     ''' <summary>
-    ''' No Equals or GetHashCode override, so dictionary lookups on Turma compare instances, not pk
-    ''' values.
+    ''' Equal by pk, so ValidaTurmas gathers each class's errors under one key.
     ''' </summary>
     Public Class Turma
         Public Property pk As Integer
         Public Property turma As String
+
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Return TypeOf obj Is Turma AndAlso CType(obj, Turma).pk = pk
+        End Function
+
+        Public Overrides Function GetHashCode() As Integer
+            Return pk
+        End Function
     End Class
 
     Public Function ValidaTurmas(ByVal ano As Integer) As Dictionary(Of Turma, List(Of ErroValidacao))

@@ -40,12 +40,12 @@ Public Class XMLBuilder2122
 
     ''' <summary>
     ''' Loads vocational students, grades, classes and absences into fields for the current moment.
-    ''' Students are chosen by their EFA application entry in alunosPorAplicacao.
+    ''' Students are chosen by their Profissional application entry in alunosPorAplicacao.
     ''' </summary>
     Private Sub CarregaDadosProfissional()
         ListaTurmaAgrupadasMISI_Prof = (New MISIService()).DaListaTurmasAgrupadasParaExportacaoMISI(IDEscola, AnoLectivo, True, False)
         CodigoEscolaProfissional = ServicoMISIExp.DaCodigoEscolaProfissional
-        Dim ListaIDsAlunos = (From d In alunosPorAplicacao Where d.Value = InovarMais.Core.Shared.AppItem.EFA Select d.Key).ToList()
+        Dim ListaIDsAlunos = (From d In alunosPorAplicacao Where d.Value = InovarMais.Core.Shared.AppItem.Profissional Select d.Key).ToList()
         Dim ListaIdentificacoesExportar As DALIDENT.IdentAlunoCollection = ServicoMISIExp.DaListaIdentificacoesExportar_ProfissionalByIDAluno(ListaIDsAlunos)
 
         ListaCodigosPostais.AddRange(ServicoMISIExp.DaListaCodigosPostaisExportarProfissional(ListaIdentificacoesExportar).GetList())

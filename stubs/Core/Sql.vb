@@ -34,21 +34,24 @@ Namespace InovarMais.Core.Shared
     End Enum
 
     ''' <summary>The host's applications; a student's enrolment belongs to one of them. The names
-    ''' that stand for the same application have the same value.</summary>
+    ''' that stand for the same application have the same value. Basic education is 2: that is the
+    ''' value the class listing of Service2324 filters M_DisciplinaTurmaMISI.AppItem by, where the
+    ''' same file's grade query filters by AppItem.Basica. Recorrente is 14: XMLBuilder2122 picks
+    ''' the recurrent students by that literal value.</summary>
     Public Enum AppItem
-        Acesso = 1
+        Acesso = 2
         Basico = Acesso
         Basica = Acesso
         APP_ENSINO_BASICO = Acesso
         Acad = Acesso
         Académico = Acesso
-        Profissional = 2
+        Profissional = 1
         App_Profissional = Profissional
         EnsinoProfissional = Profissional
         EFA = 3
         App_EFA = EFA
         EnsinoEFA = EFA
-        Recorrente = 4
+        Recorrente = 14
         App_Recorrente = Recorrente
         EnsinoRecorrente = Recorrente
         SEC_RECURRENTE = Recorrente

@@ -127,7 +127,9 @@ Namespace HostStandIn
             If value Is Nothing Then Return Nothing
             Dim text = Convert.ToString(value, CultureInfo.InvariantCulture)
             If type.ToUpperInvariant().Contains("DATE") Then
-                Dim formats = If(style = 105, {"dd-MM-yyyy", "d-M-yyyy"}, If(style = 103, {"dd/MM/yyyy", "d/M/yyyy"}, {"yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd"}))
+                ' A value that is already a date (kept as ISO text here) converts whatever the style,
+                ' as SQL Server ignores the style for a datetime source.
+                Dim formats = If(style = 105, {"dd-MM-yyyy", "d-M-yyyy"}, If(style = 103, {"dd/MM/yyyy", "d/M/yyyy"}, {})).Concat({"yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd"}).ToArray()
                 Dim d As Date
                 If Date.TryParseExact(text.Trim(), formats, CultureInfo.InvariantCulture, DateTimeStyles.None, d) Then
                     ' DATE drops the time of day; DATETIME keeps it.
@@ -256,7 +258,9 @@ Namespace HostStandIn
             If declared.Contains("FLOA") OrElse declared.Contains("DOUB") Then Return GetType(Double)
             ' No declared type (an expression): from the values.
             Dim present = values.Where(Function(v) v IsNot Nothing AndAlso v IsNot DBNull.Value).ToList()
-            If present.Count = 0 Then Return If(declared = "REAL", GetType(Double), If(declared = "TEXT", GetType(String), GetType(Object)))
+            ' An empty result gives no values: text, as most of the files' expressions are (literals such
+            ' as 'A' Tipo, concatenations), so that it merges with a filled result of the same query.
+            If present.Count = 0 Then Return If(declared = "REAL", GetType(Double), GetType(String))
             If present.All(Function(v) TypeOf v Is Long) Then
                 Return If(present.All(Function(v) CLng(v) >= Integer.MinValue AndAlso CLng(v) <= Integer.MaxValue), GetType(Integer), GetType(Long))
             End If

@@ -1,0 +1,27 @@
+-- Sample school: the rows of format 1920 (XMLBuilder1920), keys 20000-29999, school year 2019.
+INSERT INTO M_Turma (Pk_Turma, Designacao, Fk_Ano, AnoLectivo, ExportarTurmaParaMISI, Fk_EscolaAgrupamento, Fk_ProfessorDirectorTurma) VALUES (20101, '10PROF', 14, 2019, 1, 20001, 20003);
+INSERT INTO C_Curso (Pk_Curso, Cod_Me) VALUES (20101, 5123);
+INSERT INTO C_MatrizCurricular (Pk_MatrizCurricular, Fk_Curso, Fk_Disciplina, CodigoMISI, ParametroMISI) VALUES (20101, 20101, 20101, 301, 0);
+INSERT INTO C_DistribuicaoCurricular (Pk_DistribuicaoCurricular, Fk_MatrizCurricular) VALUES (20101, 20101);
+INSERT INTO M_OfertaCurricular (Pk_OfertaCurricular, Fk_Turma, Fk_Escola, Fk_DistribuicaoCurricular) VALUES (20101, 20101, 1, 20101);
+INSERT INTO T_TipoContratoMEMISI (Pk_TipoContratoME, CodME) VALUES (20101, 1);
+INSERT INTO M_OfertaTurno (Pk_OfertaTurno, Fk_OfertaCurricular) VALUES (20101, 20101);
+INSERT INTO M_OfertaProfessor (Pk_OfertaProfessor, Fk_OfertaTurno, Fk_Professor, CargaHoraria) VALUES (20101, 20101, 20003, 4);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, TipoDocumentoIdentificacao) VALUES (20532, 20002, 'EE de aluno 20032', '10020532', '1980-03-03 00:00:00', 'F', '220020532', 'Av. Central 532', 20001, 20001, 20001, 20001, '920000532', 'ee532@mail.pt', 20001, 20001, 20002, 20002, 20001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, MatriculaActiva, ExportarMISI, CodigoMISI_Nee, AlunoCEI) VALUES (20032, 20032, '2019-07-15 00:00:00', 20532, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 20101, 1, 1, 0, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (20032, 20032, 20101, 1, '2019-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20321, 20032, 20101, 1, 12, NULL, NULL, '2019-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20322, 20032, 20101, 2, 13, NULL, NULL, '2020-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20323, 20032, 20101, 3, 14, 14, NULL, '2020-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20320, 20032, 20101, '2019-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20321, 20032, 20101, '2020-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20322, 20032, 20101, '2020-05-08 00:00:00', 0);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, TipoDocumentoIdentificacao) VALUES (20533, 20002, 'EE de aluno 20033', '10020533', '1980-03-03 00:00:00', 'F', '220020533', 'Av. Central 533', 20001, 20001, 20001, 20001, '920000533', 'ee533@mail.pt', 20001, 20001, 20002, 20002, 20001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, MatriculaActiva, ExportarMISI, CodigoMISI_Nee, AlunoCEI) VALUES (20033, 20033, '2019-07-15 00:00:00', 20533, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 20101, 1, 1, 0, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (20033, 20033, 20101, 1, '2019-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20331, 20033, 20101, 1, 12, NULL, NULL, '2019-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20332, 20033, 20101, 2, 13, NULL, NULL, '2020-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20333, 20033, 20101, 3, 14, 14, NULL, '2020-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20330, 20033, 20101, '2019-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20331, 20033, 20101, '2020-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20332, 20033, 20101, '2020-05-08 00:00:00', 0);

@@ -1,0 +1,27 @@
+-- Sample school: the rows of format 2324 (XMLBuilder2324), keys 40000-49999, school year 2023.
+INSERT INTO M_Turma (Pk_Turma, Designacao, Fk_Ano, AnoLectivo, ExportarTurmaParaMISI, Fk_EscolaAgrupamento, Fk_ProfessorDirectorTurma) VALUES (40101, '10PROF', 14, 2023, 1, 40001, 40003);
+INSERT INTO C_Curso (Pk_Curso, Cod_Me) VALUES (40101, 5123);
+INSERT INTO C_MatrizCurricular (Pk_MatrizCurricular, Fk_Curso, Fk_Disciplina, CodigoMISI, ParametroMISI) VALUES (40101, 40101, 40101, 301, 0);
+INSERT INTO C_DistribuicaoCurricular (Pk_DistribuicaoCurricular, Fk_MatrizCurricular) VALUES (40101, 40101);
+INSERT INTO M_OfertaCurricular (Pk_OfertaCurricular, Fk_Turma, Fk_Escola, Fk_DistribuicaoCurricular) VALUES (40101, 40101, 1, 40101);
+INSERT INTO T_TipoContratoMEMISI (Pk_TipoContratoME, CodME) VALUES (40101, 1);
+INSERT INTO M_OfertaTurno (Pk_OfertaTurno, Fk_OfertaCurricular) VALUES (40101, 40101);
+INSERT INTO M_OfertaProfessor (Pk_OfertaProfessor, Fk_OfertaTurno, Fk_Professor, CargaHoraria) VALUES (40101, 40101, 40003, 4);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, TipoDocumentoIdentificacao) VALUES (40532, 40002, 'EE de aluno 40032', '100405320ZY4', '1980-03-03 00:00:00', 'F', '220040532', 'Av. Central 532', 40001, 40001, 40001, 40001, '920000532', 'ee532@mail.pt', 40001, 40001, 40002, 40002, 40001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, MatriculaActiva, ExportarMISI, CodigoMISI_Nee, AlunoCEI) VALUES (40032, 40032, '2023-07-15 00:00:00', 40532, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 40101, 1, 1, 0, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (40032, 40032, 40101, 1, '2023-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40321, 40032, 40101, 1, 12, NULL, NULL, '2023-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40322, 40032, 40101, 2, 13, NULL, NULL, '2024-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40323, 40032, 40101, 3, 14, 14, NULL, '2024-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40320, 40032, 40101, '2023-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40321, 40032, 40101, '2024-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40322, 40032, 40101, '2024-05-08 00:00:00', 0);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, TipoDocumentoIdentificacao) VALUES (40533, 40002, 'EE de aluno 40033', '100405330ZY4', '1980-03-03 00:00:00', 'F', '220040533', 'Av. Central 533', 40001, 40001, 40001, 40001, '920000533', 'ee533@mail.pt', 40001, 40001, 40002, 40002, 40001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, MatriculaActiva, ExportarMISI, CodigoMISI_Nee, AlunoCEI) VALUES (40033, 40033, '2023-07-15 00:00:00', 40533, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 40101, 1, 1, 0, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (40033, 40033, 40101, 1, '2023-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40331, 40033, 40101, 1, 12, NULL, NULL, '2023-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40332, 40033, 40101, 2, 13, NULL, NULL, '2024-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40333, 40033, 40101, 3, 14, 14, NULL, '2024-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40330, 40033, 40101, '2023-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40331, 40033, 40101, '2024-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40332, 40033, 40101, '2024-05-08 00:00:00', 0);

@@ -1,0 +1,25 @@
+-- Sample school: the rows of format 1920 (XMLBuilder1920), keys 20000-29999, school year 2019.
+INSERT INTO M_Turma (Pk_Turma, Designacao, Fk_Ano, AnoLectivo, ExportarMISI, Fk_ProfessorDirectorTurma) VALUES (20201, '11REC', 15, 2019, 1, 20004);
+INSERT INTO C_Curso (Pk_Curso, Cod_Me, Codigo_Interno) VALUES (20201, 62, 62);
+INSERT INTO C_MatrizCurricular (Pk_MatrizCurricular, Fk_Curso, Fk_Disciplina, CodigoMISI, ParametroMISI) VALUES (20201, 20201, 20201, 302, 0);
+INSERT INTO M_OfertaCurricular (Pk_OfertaCurricular, Fk_Turma, Fk_Escola, Fk_MatrizCurricular) VALUES (20201, 20201, 1, 20201);
+INSERT INTO M_OfertaTurno (Pk_OfertaTurno, Fk_OfertaCurricular) VALUES (20201, 20201);
+INSERT INTO M_OfertaProfessor (Pk_OfertaProfessor, Fk_OfertaTurno, Fk_Professor, CargaHoraria) VALUES (20201, 20201, 20004, 4);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, IdTipoDoc) VALUES (20534, 20002, 'EE de aluno 20034', '10020534', '1980-03-03 00:00:00', 'F', '220020534', 'Av. Central 534', 20001, 20001, 20001, 20001, '920000534', 'ee534@mail.pt', 20001, 20001, 20002, 20002, 20001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, ExportarAlunoMISI, ReduzTurma) VALUES (20034, 20034, '2019-07-15 00:00:00', 20534, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 20101, 1, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (20034, 20034, 20201, 1, '2019-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20341, 20034, 20201, 1, 12, NULL, NULL, '2019-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20342, 20034, 20201, 2, 13, NULL, NULL, '2020-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20343, 20034, 20201, 3, 14, 14, NULL, '2020-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20340, 20034, 20201, '2019-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20341, 20034, 20201, '2020-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20342, 20034, 20201, '2020-05-08 00:00:00', 0);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, IdTipoDoc) VALUES (20535, 20002, 'EE de aluno 20035', '10020535', '1980-03-03 00:00:00', 'F', '220020535', 'Av. Central 535', 20001, 20001, 20001, 20001, '920000535', 'ee535@mail.pt', 20001, 20001, 20002, 20002, 20001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, ExportarAlunoMISI, ReduzTurma) VALUES (20035, 20035, '2019-07-15 00:00:00', 20535, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 20101, 1, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (20035, 20035, 20201, 1, '2019-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20351, 20035, 20201, 1, 12, NULL, NULL, '2019-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20352, 20035, 20201, 2, 13, NULL, NULL, '2020-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (20353, 20035, 20201, 3, 14, 14, NULL, '2020-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20350, 20035, 20201, '2019-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20351, 20035, 20201, '2020-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (20352, 20035, 20201, '2020-05-08 00:00:00', 0);

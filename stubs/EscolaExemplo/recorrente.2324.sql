@@ -1,0 +1,25 @@
+-- Sample school: the rows of format 2324 (XMLBuilder2324), keys 40000-49999, school year 2023.
+INSERT INTO M_Turma (Pk_Turma, Designacao, Fk_Ano, AnoLectivo, ExportarMISI, Fk_ProfessorDirectorTurma) VALUES (40201, '11REC', 15, 2023, 1, 40004);
+INSERT INTO C_Curso (Pk_Curso, Cod_Me, Codigo_Interno) VALUES (40201, 62, 62);
+INSERT INTO C_MatrizCurricular (Pk_MatrizCurricular, Fk_Curso, Fk_Disciplina, CodigoMISI, ParametroMISI) VALUES (40201, 40201, 40201, 302, 0);
+INSERT INTO M_OfertaCurricular (Pk_OfertaCurricular, Fk_Turma, Fk_Escola, Fk_MatrizCurricular) VALUES (40201, 40201, 1, 40201);
+INSERT INTO M_OfertaTurno (Pk_OfertaTurno, Fk_OfertaCurricular) VALUES (40201, 40201);
+INSERT INTO M_OfertaProfessor (Pk_OfertaProfessor, Fk_OfertaTurno, Fk_Professor, CargaHoraria) VALUES (40201, 40201, 40004, 4);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, IdTipoDoc) VALUES (40534, 40002, 'EE de aluno 40034', '100405340ZY4', '1980-03-03 00:00:00', 'F', '220040534', 'Av. Central 534', 40001, 40001, 40001, 40001, '920000534', 'ee534@mail.pt', 40001, 40001, 40002, 40002, 40001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, ExportarAlunoMISI, ReduzTurma) VALUES (40034, 40034, '2023-07-15 00:00:00', 40534, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 40101, 1, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (40034, 40034, 40201, 6, '2023-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40341, 40034, 40201, 1, 12, NULL, NULL, '2023-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40342, 40034, 40201, 2, 13, NULL, NULL, '2024-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40343, 40034, 40201, 3, 14, 14, NULL, '2024-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40340, 40034, 40201, '2023-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40341, 40034, 40201, '2024-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40342, 40034, 40201, '2024-05-08 00:00:00', 0);
+INSERT INTO M_EncarregadoEducacao (Pk_EncarregadoEducacao, Tipo, Nome, DocIdent, DataNascimento, Sexo, Nif, Residencia, Fk_CodigoPostal, Fk_Freguesia, Fk_Concelho, Fk_Distrito, Telefone, Email, Fk_Nacionalidade, Fk_Naturalidade, Fk_FormacaoProfissional, Fk_Profissao, Fk_SituacaoEmprego, IdTipoDoc) VALUES (40535, 40002, 'EE de aluno 40035', '100405350ZY4', '1980-03-03 00:00:00', 'F', '220040535', 'Av. Central 535', 40001, 40001, 40001, 40001, '920000535', 'ee535@mail.pt', 40001, 40001, 40002, 40002, 40001, 5);
+INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEducacao, EscalaoEIniciativas, EscalaoAbonoFamilia, TemComputador, TemInternet, TrabalhadorEstudante, EscalaoAse, Despacho50_2005, AlunoComNEE, Fk_ContratoME, ExportarAlunoMISI, ReduzTurma) VALUES (40035, 40035, '2023-07-15 00:00:00', 40535, 1, 3, 1, 1, 0, 'Escalão B', 0, 0, 40101, 1, 0);
+INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (40035, 40035, 40201, 7, '2023-07-15 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40351, 40035, 40201, 1, 12, NULL, NULL, '2023-12-12 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40352, 40035, 40201, 2, 13, NULL, NULL, '2024-03-19 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (40353, 40035, 40201, 3, 14, 14, NULL, '2024-06-11 00:00:00');
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40350, 40035, 40201, '2023-10-11 00:00:00', 0);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40351, 40035, 40201, '2024-02-07 00:00:00', 1);
+INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (40352, 40035, 40201, '2024-05-08 00:00:00', 0);
