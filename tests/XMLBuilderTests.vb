@@ -118,6 +118,8 @@ Public Class XMLBuilderTests
         Assert.Equal({"P3:6001=14 fj1 fi3,6002=16 fj1 fi3", "EX:6001=135 fj0 fi0,6002= fj0 fi0", "FN:6001=15 fj3 fi6,6002=16 fj3 fi6"}, Avaliacoes(Aluno(m4, "Sara Fonseca")))
         Assert.Equal({"P2:6101=14 fj1 fi1,6102=15 fj1 fi1"}, Avaliacoes(Aluno(m3, "Duarte Silva")))
         Assert.Equal({"P3:7101=13 fj1 fi2,7102=14 fj1 fi2", "EX:7101= fj0 fi0,7102= fj0 fi0", "FN:7101=14 fj3 fi3,7102=15 fj3 fi3"}, Avaliacoes(Aluno(m4, "Fábio Soares")))
+        ' a module assessment counts in the moment whose window holds its date
+        Assert.Equal({"P2:6301=15 fj1 fi1"}, Avaliacoes(Aluno(m3, "Alice Tavares")))
         ' an EFA grade counts from the moment its date is reached
         Assert.Equal({"P2:8101=C fj0 fi0,8102=VC fj0 fi0"}, Avaliacoes(Aluno(m3, "Henrique Brito")))
     End Sub

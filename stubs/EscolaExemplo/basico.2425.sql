@@ -1,14 +1,14 @@
 -- Sample school, format 2425 (XMLBuilder2425): school year 2024/2025, keys 50000-59999.
--- Courses
+-- Courses (Fk_NivelEnsino 1 basic, 2 secondary)
 INSERT INTO C_Curso (Pk_Curso, Codigo_Interno, Fk_NivelEnsino, AvaliacaoQualitativa) VALUES
- (50001, 0, 2, 0),
- (50002, 200, 3, 0),
- (50003, 0, 2, 0),
- (50004, 0, 2, 0),
- (50005, 0, 2, 0),
- (50006, 340, 3, 0),
- (50007, 0, 3, 0),
- (50008, 0, 3, 0);
+ (50001, 0, 1, 0),
+ (50002, 200, 2, 0),
+ (50003, 0, 1, 0),
+ (50004, 0, 1, 0),
+ (50005, 0, 1, 0),
+ (50006, 340, 2, 0),
+ (50007, 0, 2, 0),
+ (50008, 0, 2, 0);
 -- Classes of 2024 (Fk_Ano: 1 pre-school, 8 4th year, 9 5th, 10 6th, 11 7th, 12 8th, 14 10th) at school 50000
 INSERT INTO M_Turma (Pk_Turma, Fk_Ano, Fk_Escola, Designacao, AnoLectivo, Fk_ProfessorDirectorTurma) VALUES
  (50201, 1, 50000, 'JI-A', 2024, 50001),
@@ -471,6 +471,17 @@ INSERT INTO M_MatriculaFalta (Pk_MatriculaFalta, Fk_LinhaMatricula, Fk_TipoFalta
  (5013322, 501332, 1, '2025-02-10 00:00:00', NULL),
  (5013323, 501332, 4, '2025-05-12 00:00:00', NULL),
  (5013324, 501332, 1, '2025-05-13 00:00:00', NULL);
+-- 10A: internal final grades and one national exam (Leonor, 4110, 150 points)
+INSERT INTO C_CorrespondenciaTipoDisciplinasSecundario (Pk_CorrespondenciaTipoDisciplinasSecundario, Fk_MatrizCurricular) VALUES
+ (50001, 50061),
+ (50002, 50062);
+INSERT INTO M_LinhaMatriculaNotasSecundario (Pk_LinhaMatriculaNotasSecundario, Fk_LinhaMatriculaNotas, Nota_CE1_Pontos, Nota_CE2_Pontos, NotaCF, Nota_Cfd) VALUES
+ (501091, 501091, NULL, NULL, 15, NULL),
+ (501092, 501092, NULL, NULL, 16, NULL),
+ (501101, 501101, NULL, NULL, 15, NULL),
+ (501102, 501102, NULL, NULL, 16, NULL);
+INSERT INTO M_RegistoExame (Pk_RegistoExame, AnoLectivo, Fk_Aluno, Fk_Disciplina, Fk_Turma, Fk_NivelEnsino, NotaExame1Fase, NotaExame2Fase, AlunoExterno) VALUES
+ (50001, 2024, 50009, 4110, 0, 2, 150, 0, 0);
 -- Vocational modules of VOC8 and their grades
 INSERT INTO C_MatrizModuloVocacional (Pk_MatrizModuloVocacional, Fk_MatrizCurricular) VALUES
  (50091, 50091),
