@@ -114,10 +114,13 @@ Public Class XMLBuilderTests
         ' moment 1 has no grades; each later one that period's grades and absences, moment 4 also the year's totals
         Assert.Empty(Avaliacoes(Aluno(m1, "Eva Matos")))
         Assert.Equal({"P2:91=4 fj1 fi2,92=4 fj1 fi2"}, Avaliacoes(Aluno(m3, "Eva Matos")))
-        Assert.Equal({"P3:91=4 fj1 fi3,92=5 fj1 fi3", "EX:91= fj0 fi0,92= fj0 fi0", "FN:91= fj3 fi6,92= fj3 fi6"}, Avaliacoes(Aluno(m4, "Eva Matos")))
+        Assert.Equal({"P3:91=4 fj1 fi3,92=5 fj1 fi3", "EX:91= fj0 fi0,92= fj0 fi0", "FN:91=4 fj3 fi6,92=5 fj3 fi6"}, Avaliacoes(Aluno(m4, "Eva Matos")))
         Assert.Equal({"P3:6001=14 fj1 fi3,6002=16 fj1 fi3", "EX:6001=135 fj0 fi0,6002= fj0 fi0", "FN:6001=15 fj3 fi6,6002=16 fj3 fi6"}, Avaliacoes(Aluno(m4, "Sara Fonseca")))
         Assert.Equal({"P2:6101=14 fj1 fi1,6102=15 fj1 fi1"}, Avaliacoes(Aluno(m3, "Duarte Silva")))
         Assert.Equal({"P3:7101=13 fj1 fi2,7102=14 fj1 fi2", "EX:7101= fj0 fi0,7102= fj0 fi0", "FN:7101=14 fj3 fi3,7102=15 fj3 fi3"}, Avaliacoes(Aluno(m4, "Fábio Soares")))
+        ' the home-schooled student's classes and exams are read at moment 4 only
+        Assert.Empty(Avaliacoes(Aluno(m3, "Bernardo Cruz")))
+        Assert.Equal({"P3:22306=B fj0 fi0,46104=B fj0 fi0", "EX:22306=72 fj0 fi0,46104=55 fj0 fi0", "FN:22306=4 fj0 fi0,46104=3 fj0 fi0"}, Avaliacoes(Aluno(m4, "Bernardo Cruz")))
         ' a module assessment counts in the moment whose window holds its date
         Assert.Equal({"P2:6301=15 fj1 fi1"}, Avaliacoes(Aluno(m3, "Alice Tavares")))
         ' an EFA grade counts from the moment its date is reached

@@ -1,5 +1,5 @@
 -- Sample school, format 2425 (XMLBuilder2425): school year 2024/2025, keys 50000-59999.
--- Courses (Fk_NivelEnsino 1 basic, 2 secondary)
+-- Courses (Fk_NivelEnsino 1 basic, 2 secondary): 50001 basic, 50002 Ciencias e Tecnologias (CH), 50003 CEF (basic), 50004 vocational (basic), 50005 artistic (basic), 50006 artistic (secondary), 50007 CEF (secondary), 50008 vocational (secondary)
 INSERT INTO C_Curso (Pk_Curso, Codigo_Interno, Fk_NivelEnsino, AvaliacaoQualitativa) VALUES
  (50001, 0, 1, 0),
  (50002, 200, 2, 0),
@@ -157,6 +157,10 @@ INSERT INTO M_DisciplinaTurmaMISI (Pk_DisciplinaTurmaMISI, Fk_Turma, Fk_MatrizCu
  (50111, 50211, 50111, NULL, 4501, 'D', 1, 1),
  (50121, 50212, 50121, NULL, 62101, 'D', 1, 1),
  (50131, 50213, 50131, NULL, 82101, 'D', 1, 1);
+-- 10A has 50-minute periods; 10ART is assessed by semesters
+INSERT INTO T_DadosExtraTurma (Pk_DadosExtraTurma, Fk_Turma, Chave, Valor) VALUES
+ (50001, 50206, 9, '{"MinutosTempoLectivo": 50}'),
+ (50002, 50211, 10, 'true');
 -- 7B is grouped with 7A for the ministry
 INSERT INTO M_TurmaAgrupadaParaMISI (Pk_TurmaAgrupadaParaMISI, Fk_TurmaPrincipal, Fk_TurmaAgrupada, Regular, Profissional, Recorrente) VALUES
  (50001, 50204, 50205, 1, 0, 0);

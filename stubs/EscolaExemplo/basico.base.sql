@@ -1,4 +1,10 @@
 -- Sample school, base format (school year 2018), keys 10000-19999. Generated rows; see tests/XMLBuilderTests.vb.
+INSERT INTO C_Curso (Pk_Curso, Codigo_Interno, Fk_NivelEnsino) VALUES
+  (10005, 10005, 1),
+  (10001, 10001, 1),
+  (10002, 200, 2),
+  (10003, 346, 2),
+  (10004, 10004, 2);
 INSERT INTO M_Turma (Pk_Turma, Fk_Ano, Fk_Escola, Designacao, AnoLectivo, Fk_ProfessorDirectorTurma) VALUES
   (10001, 1, 10001, 'PE1', 2018, 10001),
   (10002, 8, 10001, '4A', 2018, 10001),
@@ -14,25 +20,25 @@ INSERT INTO M_Turma (Pk_Turma, Fk_Ano, Fk_Escola, Designacao, AnoLectivo, Fk_Pro
   (10012, 44, 10001, 'CEF6', 2018, 10001),
   (10013, 58, 10001, 'VOCS', 2018, 10002);
 INSERT INTO C_MatrizCurricular (Pk_MatrizCurricular, Fk_Curso, Fk_Disciplina) VALUES
-  (10010, NULL, 10010),
-  (10020, NULL, 10020),
-  (10021, NULL, 10021),
-  (10022, NULL, 10022),
-  (10030, NULL, 10030),
-  (10031, NULL, 10031),
-  (10040, NULL, 10040),
-  (10041, NULL, 10041),
-  (10050, NULL, 10050),
-  (10051, NULL, 10051),
-  (10060, NULL, 10060),
+  (10010, 10005, 10010),
+  (10020, 10005, 10020),
+  (10021, 10005, 10021),
+  (10022, 10005, 10022),
+  (10030, 10005, 10030),
+  (10031, 10005, 10031),
+  (10040, 10005, 10040),
+  (10041, 10005, 10041),
+  (10050, 10005, 10050),
+  (10051, 10005, 10051),
+  (10060, 10005, 10060),
   (10070, 10001, 10070),
-  (10080, NULL, 10080),
-  (10090, NULL, 10090),
+  (10080, 10005, 10080),
+  (10090, 10005, 10090),
   (10100, 10002, 10100),
   (10101, 10002, 10101),
   (10110, 10003, 10110),
   (10120, 10004, 10120),
-  (10130, NULL, 10130);
+  (10130, 10005, 10130);
 INSERT INTO M_OfertaCurricular (Pk_OfertaCurricular, Fk_Turma, Fk_MatrizCurricular) VALUES
   (10010, 10001, 10010),
   (10020, 10002, 10020),
@@ -152,6 +158,7 @@ INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, Fk_Turma, Fk_Nivel, Fk_Situacao
   (10022, 10022, 10012, 44, 1, 10022, '2018-07-10 00:00:00', 1, 2, 'A', 1, 1, 0, 0, 0, 0, 0, 0, 'Transita'),
   (10023, 10023, 10013, 58, 1, 10023, '2018-07-10 00:00:00', 1, 3, 'B', 1, 0, 0, 0, 0, 0, 0, 0, 'Transita'),
   (10024, 10024, 10013, 58, 1, 10024, '2018-07-10 00:00:00', 1, 1, 'A', 1, 1, 0, 0, 0, 0, 0, 0, 'Transita'),
+  (10025, 10025, 10002, 8, 1, 10025, '2019-05-06 00:00:00', 1, 2, 'B', 1, 0, 0, 1, 0, 0, 0, 1, 'Aprovado'),
   (10035, 10035, 10003, 9, 1, 10035, '2018-10-15 00:00:00', 1, 3, 'B', 1, 0, 0, 1, 0, 0, 0, 0, 'Transita');
 INSERT INTO M_AvaliacaoMatriculaTurma (Pk_AvaliacaoMatriculaTurma, Fk_Turma, Fk_Matricula, Fk_AvaliacaoMatricula) VALUES
   (10001, 10001, 10001, 1),
@@ -178,7 +185,8 @@ INSERT INTO M_AvaliacaoMatriculaTurma (Pk_AvaliacaoMatriculaTurma, Fk_Turma, Fk_
   (10022, 10012, 10022, 1),
   (10023, 10013, 10023, 1),
   (10024, 10013, 10024, 1),
-  (10025, 10003, 10035, 1);
+  (10025, 10002, 10025, 1),
+  (10026, 10003, 10035, 1);
 INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, MelhoriaSecundario) VALUES
   (10001, 10001, 10010, 1, 0),
   (10002, 10002, 10010, 1, 0),
@@ -214,8 +222,11 @@ INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, F
   (10032, 10022, 10120, 1, 0),
   (10033, 10023, 10130, 1, 0),
   (10034, 10024, 10130, 1, 0),
-  (10035, 10035, 10030, 1, 0),
-  (10036, 10035, 10031, 1, 0);
+  (10035, 10025, 10020, 1, 0),
+  (10036, 10025, 10021, 1, 0),
+  (10037, 10025, 10022, 1, 0),
+  (10038, 10035, 10030, 1, 0),
+  (10039, 10035, 10031, 1, 0);
 INSERT INTO M_MatriculaFalta (Pk_MatriculaFalta, Fk_LinhaMatricula, Fk_TipoFalta, DataFalta) VALUES
   (10001, 10001, 1, '2018-10-01 00:00:00'),
   (10002, 10001, 4, '2018-10-05 00:00:00'),
@@ -523,24 +534,36 @@ INSERT INTO M_MatriculaFalta (Pk_MatriculaFalta, Fk_LinhaMatricula, Fk_TipoFalta
   (10304, 10034, 1, '2019-05-02 00:00:00'),
   (10305, 10034, 1, '2019-05-03 00:00:00'),
   (10306, 10034, 4, '2019-05-05 00:00:00'),
-  (10313, 10035, 1, '2018-10-01 00:00:00'),
-  (10314, 10035, 4, '2018-10-05 00:00:00'),
-  (10315, 10035, 1, '2019-02-01 00:00:00'),
-  (10316, 10035, 1, '2019-02-02 00:00:00'),
-  (10317, 10035, 4, '2019-02-05 00:00:00'),
-  (10318, 10035, 1, '2019-05-01 00:00:00'),
-  (10319, 10035, 1, '2019-05-02 00:00:00'),
-  (10320, 10035, 1, '2019-05-03 00:00:00'),
-  (10321, 10035, 4, '2019-05-05 00:00:00'),
-  (10322, 10036, 1, '2018-10-01 00:00:00'),
-  (10323, 10036, 4, '2018-10-05 00:00:00'),
-  (10324, 10036, 1, '2019-02-01 00:00:00'),
-  (10325, 10036, 1, '2019-02-02 00:00:00'),
-  (10326, 10036, 4, '2019-02-05 00:00:00'),
-  (10327, 10036, 1, '2019-05-01 00:00:00'),
-  (10328, 10036, 1, '2019-05-02 00:00:00'),
-  (10329, 10036, 1, '2019-05-03 00:00:00'),
-  (10330, 10036, 4, '2019-05-05 00:00:00');
+  (10313, 10035, 1, '2019-05-01 00:00:00'),
+  (10314, 10035, 1, '2019-05-02 00:00:00'),
+  (10315, 10035, 1, '2019-05-03 00:00:00'),
+  (10316, 10035, 4, '2019-05-05 00:00:00'),
+  (10317, 10036, 1, '2019-05-01 00:00:00'),
+  (10318, 10036, 1, '2019-05-02 00:00:00'),
+  (10319, 10036, 1, '2019-05-03 00:00:00'),
+  (10320, 10036, 4, '2019-05-05 00:00:00'),
+  (10321, 10037, 1, '2019-05-01 00:00:00'),
+  (10322, 10037, 1, '2019-05-02 00:00:00'),
+  (10323, 10037, 1, '2019-05-03 00:00:00'),
+  (10324, 10037, 4, '2019-05-05 00:00:00'),
+  (10325, 10038, 1, '2018-10-01 00:00:00'),
+  (10326, 10038, 4, '2018-10-05 00:00:00'),
+  (10327, 10038, 1, '2019-02-01 00:00:00'),
+  (10328, 10038, 1, '2019-02-02 00:00:00'),
+  (10329, 10038, 4, '2019-02-05 00:00:00'),
+  (10330, 10038, 1, '2019-05-01 00:00:00'),
+  (10331, 10038, 1, '2019-05-02 00:00:00'),
+  (10332, 10038, 1, '2019-05-03 00:00:00'),
+  (10333, 10038, 4, '2019-05-05 00:00:00'),
+  (10334, 10039, 1, '2018-10-01 00:00:00'),
+  (10335, 10039, 4, '2018-10-05 00:00:00'),
+  (10336, 10039, 1, '2019-02-01 00:00:00'),
+  (10337, 10039, 1, '2019-02-02 00:00:00'),
+  (10338, 10039, 4, '2019-02-05 00:00:00'),
+  (10339, 10039, 1, '2019-05-01 00:00:00'),
+  (10340, 10039, 1, '2019-05-02 00:00:00'),
+  (10341, 10039, 1, '2019-05-03 00:00:00'),
+  (10342, 10039, 4, '2019-05-05 00:00:00');
 INSERT INTO M_LinhaMatriculaNota (Pk_LinhaMatriculaNota, Fk_LinhaMatricula, Nota1P, Nota2P, Nota3P) VALUES
   (10003, 10003, 'B', 'MB', 'MB'),
   (10004, 10004, 'S', 'B', 'B'),
@@ -574,8 +597,11 @@ INSERT INTO M_LinhaMatriculaNota (Pk_LinhaMatriculaNota, Fk_LinhaMatricula, Nota
   (10032, 10032, '12', '13', '14'),
   (10033, 10033, '12', '13', '14'),
   (10034, 10034, '12', '13', '14'),
-  (10035, 10035, '3', '4', '4'),
-  (10036, 10036, '4', '4', '5');
+  (10035, 10035, '', '', 'B'),
+  (10036, 10036, '', '', 'B'),
+  (10037, 10037, '', '', 'B'),
+  (10038, 10038, '3', '4', '4'),
+  (10039, 10039, '4', '4', '5');
 INSERT INTO M_TurmaAgrupadaParaMISI (Pk_TurmaAgrupadaParaMISI, Fk_TurmaPrincipal, Fk_TurmaAgrupada, Regular, Profissional, Recorrente) VALUES
   (10001, 10004, 10005, 1, 0, 0);
 INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, Fk_Turma, Fk_Nivel, Fk_SituacaoDaMatricula, Fk_EncarregadoEducacao, DataMatricula, ExportaAlunoMISI, EscalaoAbonoFamilia, EscalaoAse, TemComputador, TemInternet, TrabalhadorEstudante, AlunoComNEE, ReduzTurma, CurriculoAlternativo, Cei, Aec, TransitaExtenso, EnsinoArtisticoIntegrado) VALUES
@@ -583,11 +609,6 @@ INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, Fk_Turma, Fk_Nivel, Fk_Situacao
   (10010, 10010, 10006, 10, 1, 10010, '2018-07-10 00:00:00', 1, 2, 'A', 1, 1, 0, 1, 0, 0, 0, 0, 'Transita', 1),
   (10019, 10019, 10011, 14, 1, 10019, '2018-07-10 00:00:00', 1, 2, 'B', 1, 0, 0, 0, 0, 0, 0, 0, 'Transita', 1),
   (10020, 10020, 10011, 14, 1, 10020, '2018-07-10 00:00:00', 1, 3, 'A', 1, 1, 0, 1, 0, 0, 0, 0, 'Transita', 1);
-INSERT INTO C_Curso (Pk_Curso, Codigo_Interno, Fk_NivelEnsino) VALUES
-  (10001, 10001, 3),
-  (10002, 200, 4),
-  (10003, 346, 4),
-  (10004, 10004, 4);
 INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, Fk_Turma, Fk_Nivel, Fk_SituacaoDaMatricula, Fk_EncarregadoEducacao, DataMatricula, ExportaAlunoMISI, EscalaoAbonoFamilia, EscalaoAse, TemComputador, TemInternet, TrabalhadorEstudante, AlunoComNEE, ReduzTurma, CurriculoAlternativo, Cei, Aec, TransitaExtenso, AlunoPIEF, NivelPIEF) VALUES
   (10013, 10013, 10008, 10, 1, 10013, '2018-07-10 00:00:00', 1, 2, 'B', 1, 0, 0, 0, 0, 0, 0, 0, 'Transita', 1, 10),
   (10014, 10014, 10008, 10, 1, 10014, '2018-07-10 00:00:00', 1, 3, 'A', 1, 1, 0, 0, 0, 0, 0, 0, 'Transita', 1, 10);
@@ -612,6 +633,9 @@ INSERT INTO M_MatriculaFalta (Pk_MatriculaFalta, Fk_LinhaMatricula, Fk_TipoFalta
   (10310, 10034, 4, '2019-05-20 00:00:00', 10003),
   (10311, 10034, 1, '2019-05-20 00:00:00', 10003),
   (10312, 10034, 1, '2019-05-20 00:00:00', 10003);
+INSERT INTO M_RegistoExame (Pk_RegistoExame, AnoLectivo, Fk_Aluno, Fk_Disciplina, Fk_Turma, Fk_NivelEnsino, NotaExame1Fase, NotaExame2Fase, AlunoExterno) VALUES
+  (10001, 2018, 10025, 10020, 10002, 1, 72, -1, 1),
+  (10002, 2018, 10025, 10021, 10002, 1, 55, -1, 1);
 INSERT INTO M_RegistoDeEnsinoDomestico (Pk_RegistoDeEnsinoDomestico, NumeroDeProcesso, AnoLetivo, Ano, Tipo, Fk_Nivel, Fk_NivelInscricao, CodigoNivel, DataInscricao, ExportarParaMisi, Fk_EncarregadoDeEducacao, CodigoEscola) VALUES
   (10001, 10025, 2018, 4, 'EnsinoDomestico', 8, 8, 8, '2018-07-20 00:00:00', 1, 10025, '343500'),
   (10002, 10026, 2018, 6, 'EnsinoDomestico', 10, 10, 10, '2018-07-21 00:00:00', 1, 10026, '343500');

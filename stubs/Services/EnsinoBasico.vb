@@ -106,7 +106,8 @@ Namespace InovarServices.EnsinoBasico
     ''' exam / 10, on the 0-20 scale); basic-education exams are marked 0-100%, turned into a
     ''' level 1-5 and weigh 30% (0.7 x internal + 0.3 x level). An external student's final grade
     ''' is the exam's alone. With both phases the better result counts. The result is rounded to
-    ''' a whole number; with no exam it is the internal grade; with neither it is "".
+    ''' a whole number; with no exam it is the internal grade (a mention such as MB as given); with
+    ''' neither it is "".
     ''' </summary>
     Public Class ExamesService
 
@@ -145,7 +146,11 @@ Namespace InovarServices.EnsinoBasico
         Public Function GetFinalScoreByLinhaMatricula(notaExame As String, notaExameFaseDois As String, acores As Boolean, nivelEnsino As Integer, externo As Boolean,
                                                       idLinhaMatricula As Integer) As String
             Dim secundario = nivelEnsino = NivelEnsinoSecundario
-            Return Calcula(NotaInterna(idLinhaMatricula, secundario), notaExame, notaExameFaseDois, secundario, externo)
+            Dim final = Calcula(NotaInterna(idLinhaMatricula, secundario), notaExame, notaExameFaseDois, secundario, externo)
+            ' A grade given as a mention (MB, B, S, I in the 1st cycle) is the final one as given.
+            If final = "" Then final = DadosDaConsulta.Texto(SQL.Q(BdItem.EnsinoBasico, "SELECT " & BAS.LinhaMatriculaNota.Columns.Nota3P & " AS Nota3P FROM " & BAS.LinhaMatriculaNota.Schema.TableName &
+                " WHERE " & BAS.LinhaMatriculaNota.Fk_LinhaMatriculaColumn.ColumnName & " = @linha", SQL.Parameter("linha", idLinhaMatricula)).AsEnumerable().Select(Function(r) r("Nota3P")).FirstOrDefault()).Trim()
+            Return final
         End Function
 
         ''' <summary>The internal grade of an enrolment line: NotaCF of its secondary grades when
