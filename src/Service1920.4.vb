@@ -46,7 +46,7 @@ Partial Public Class Service1920
         ' Rows come ordered by student, with higher situation codes first within each student.
         Dim dtMatriculas As DataTable = SQL.Q(BdItem.EnsinoBasico, strSql, SQL.Parameter("AnoExportar", SharedVars.AnoExportar), SQL.Parameter("dataInicioParaFiltro", dDataInicio.Date), SQL.Parameter("DataExportacao", SharedVars.DataExportacao.Date))
 
-        dtMatriculas.ColumnsAsReadOnly()
+        dtMatriculas.ColumnsAsReadOnly(False)
 
 
         'PRENCHER AVALIAÇÃO DE TURMA NA MATRICULA (PASSO1)

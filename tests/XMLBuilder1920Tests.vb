@@ -75,6 +75,10 @@ Public Class XMLBuilder1920Tests
         Assert.Contains("9_5A", t)
         Assert.Contains("PROF_1_10PROF", t)
         Assert.Contains("RecSecTec_11_11REC", t)
+        ' 10CT has its own lesson length (T_DadosExtraTurma); the others keep 45 minutes
+        Dim duracao = Function(id As String) xml.Descendants("Turmas").Elements("Turma").Single(Function(x) x.Element("ID_Turma").Value = id).
+            Descendants("ID_Professor").Single().Attribute("DuracaoTempos").Value
+        Assert.Equal({"50", "45"}, {duracao("14_10CT"), duracao("9_5A")})
         Dim efa = xml.Descendants("Turmas").Elements("Turma").Single(Function(x) x.Element("ID_Turma").Value = "EFA_EFA-B3")
         Assert.Equal({"8101", "8102"}, efa.Descendants("Disciplina").Select(Function(d) d.Value).ToArray())
         Assert.Equal({"241000004", "241000002"}, efa.Descendants("ID_Professor").Select(Function(p) p.Value).ToArray())

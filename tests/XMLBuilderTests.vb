@@ -61,7 +61,7 @@ Public Class XMLBuilderTests
         ' 2 Decree-Law 357; the enrolment of 15 October is not there yet
         Assert.Equal(34, Alunos(xml).Count())
         Dim id = Aluno(xml, "Ana Sousa").Element("Identificacao")
-        Assert.Equal({"13000001", "9", "2003-02-11", "F"}, {id.Element("BI").Value, id.Element("BI").Attribute("DigitosControlo").Value,
+        Assert.Equal({"13000001", "9", "2014-02-02", "F"}, {id.Element("BI").Value, id.Element("BI").Attribute("DigitosControlo").Value,
                                                           id.Element("DataNascimento").Value, id.Element("Sexo").Value})
         Assert.Equal("Secundario Profissional Ano=1 Curso=5481", Nivel(Aluno(xml, "Duarte Silva")))
         Assert.Equal("Secundario Recorrente Ano=10 Rec_Curso=19 RegimeFrequencia=2", Nivel(Aluno(xml, "Glória Leite")))

@@ -1,4 +1,12 @@
--- Sample school, base format (school year 2018), keys 10000-19999. Generated rows; see tests/XMLBuilderTests.vb.
+-- Sample school, base format (school year 2018, keys 10000-19999; tests/XMLBuilderTests.vb reads it).
+-- Classes (two students each): PE1 pre-school; 4A 4th year (only subjects 22306 and 46104 graded;
+-- a home-schooled student takes its year-end assessment there); 5A 5th year (+ one student enrolled
+-- on 15 October); 7A and 7B 7th year, grouped for the ministry (7B exported as 7A); 6M artistic
+-- (integrated regime); CEF2 CEF type 2; PIEF; VOC3 vocational 3rd cycle; 10A scientific-humanistic
+-- (stored exam marks for the first student); 10AV artistic secondary; CEF6 secondary CEF; VOCS
+-- secondary vocational (the second student assessed by modules). Each subject line has grades for
+-- the three periods and absences in each (period n: n unjustified, 1 justified). Also two home-
+-- schooled registrations and two Decree-Law 357 enrolments.
 INSERT INTO C_Curso (Pk_Curso, Codigo_Interno, Fk_NivelEnsino) VALUES
   (10005, 10005, 1),
   (10001, 10001, 1),

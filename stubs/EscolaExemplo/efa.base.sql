@@ -1,4 +1,6 @@
--- Sample school, base format (school year 2018), keys 10000-19999. Generated rows; see tests/XMLBuilderTests.vb.
+-- Sample school, base format (school year 2018, keys 10000-19999; tests/XMLBuilderTests.vb reads it).
+-- One EFA class (basic, type 3) running the whole year, two subjects, two students: one evaluation per
+-- subject (1st and 2nd period).
 INSERT INTO C_Modalidade (Pk_Modalidade, TipoEFA, CodigoCursoMISI) VALUES
   (10001, 3, 762);
 INSERT INTO M_Turma (Pk_Turma, Designacao, Fk_Modalidade, Inicio, Fim, Fk_ProfessorDirectorTurma, Termo) VALUES

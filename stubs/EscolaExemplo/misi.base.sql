@@ -1,4 +1,5 @@
--- Sample school, base format (school year 2018), keys 10000-19999. Generated rows; see tests/XMLBuilderTests.vb.
+-- Sample school, base format (school year 2018, keys 10000-19999; tests/XMLBuilderTests.vb reads it).
+-- The ministry's codes that the students, guardians and classes above use.
 INSERT INTO Nacionalidade_Misi (Pk_NacionalidadeMISI, Sigla) VALUES
   (10001, 'PT'),
   (10002, 'BR');

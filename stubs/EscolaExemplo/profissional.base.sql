@@ -1,4 +1,6 @@
--- Sample school, base format (school year 2018), keys 10000-19999. Generated rows; see tests/XMLBuilderTests.vb.
+-- Sample school, base format (school year 2018, keys 10000-19999; tests/XMLBuilderTests.vb reads it).
+-- One professional class (year 10, two subjects) with two students: grades of the three periods (the
+-- final grade kept as the exam grade, as these courses keep it) and absences.
 INSERT INTO C_Curso (Pk_Curso, Cod_Me) VALUES
   (10001, 5481);
 INSERT INTO M_Turma (Pk_Turma, Designacao, Fk_Ano, AnoLectivo, ExportarTurmaParaMISI, Fk_EscolaAgrupamento, Fk_ProfessorDirectorTurma) VALUES

@@ -1,4 +1,6 @@
--- Sample school, base format (school year 2018), keys 10000-19999. Generated rows; see tests/XMLBuilderTests.vb.
+-- Sample school, base format (school year 2018, keys 10000-19999; tests/XMLBuilderTests.vb reads it).
+-- One recurrent class (year 10, scientific-humanistic, two subjects) with two students (attendance
+-- regimes 1 and 2): grades of the three periods and absences.
 INSERT INTO C_Curso (Pk_Curso, Cod_Me, Codigo_Interno) VALUES
   (10001, 19, '200');
 INSERT INTO M_Turma (Pk_Turma, Designacao, Fk_Ano, AnoLectivo, ExportarMISI, Fk_ProfessorDirectorTurma) VALUES
