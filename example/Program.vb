@@ -30,10 +30,11 @@ Public Module Program
             Case "momento" : Console.WriteLine(Momento(a(0), CInt(a(1)), CInt(a(2)), a.Skip(3).ToArray()))
             Case "domestico"
                 Dim r = Domestico(a(0), CInt(a(1)), CInt(a(2)), a.Skip(3).ToArray())
-                For Each x In r.Item1
+                ' With no home-schooled student the builders return no list.
+                For Each x In If(r.Item1, New List(Of XElement))
                     Console.WriteLine(x)
                 Next
-                For Each e In r.Item2
+                For Each e In If(r.Item2, New List(Of String))
                     Console.Error.WriteLine(e)
                 Next
             Case "validar" : Validar(CInt(a(0)), CInt(a(1)))

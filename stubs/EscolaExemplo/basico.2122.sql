@@ -1,4 +1,8 @@
 -- Sample school: the rows of format 2122 (XMLBuilder2122), keys 30000-39999, school year 2021.
+-- Two students per group: pre-school, 1st/2nd/3rd cycle (7A and 7B grouped for the ministry), 10th year,
+-- artistic EB and secondary, CEF EB and secondary, PIEF, vocational EB and secondary; home-schooled
+-- (30027-30029 and 30036-30037, 30029 also sits the 10CT exam), Decree-Law 357 (30030-30031); the professional (30032-30033)
+-- and recurrent (30034-30035) students are in profissional.2122.sql and recorrente.2122.sql.
 INSERT INTO M_Turma (Pk_Turma, Fk_Ano, Fk_Escola, Designacao, AnoLectivo, Fk_ProfessorDirectorTurma) VALUES (30001, 3, 30001, 'PRE', 2021, 30001);
 INSERT INTO C_Curso (Pk_Curso, Codigo_Interno, Fk_NivelEnsino, AvaliacaoQualitativa) VALUES (30001, 0, 3, 0);
 INSERT INTO C_MatrizCurricular (Pk_MatrizCurricular, Fk_Curso, Fk_Disciplina) VALUES (30001, 30001, 30001);
@@ -339,6 +343,8 @@ INSERT INTO M_MatriculaFalta (Pk_MatriculaFalta, Fk_LinhaMatricula, Fk_TipoFalta
 INSERT INTO M_MatriculaFalta (Pk_MatriculaFalta, Fk_LinhaMatricula, Fk_TipoFalta, DataFalta) VALUES (31265, 30026, 4, '2022-05-21 00:00:00');
 INSERT INTO M_TurmaAgrupadaParaMISI (Pk_TurmaAgrupadaParaMISI, Fk_TurmaPrincipal, Fk_TurmaAgrupada, Regular, Profissional, Recorrente) VALUES (30001, 30004, 30005, 1, 0, 0);
 INSERT INTO M_RegistoDeEnsinoDomestico (Pk_RegistoDeEnsinoDomestico, NumeroDeProcesso, AnoLetivo, Ano, Tipo, Fk_Nivel, Fk_NivelInscricao, CodigoNivel, DataInscricao, ExportarParaMisi, DeletedOn, Fk_EncarregadoDeEducacao, CodigoEscola, Ase) VALUES (30027, 30027, 2021, 2, 'EnsinoDomestico', 6, 6, 6, '2021-07-01 00:00:00', 1, NULL, 30527, '100377', 'A');
+INSERT INTO M_RegistoDeEnsinoDomestico (Pk_RegistoDeEnsinoDomestico, NumeroDeProcesso, AnoLetivo, Ano, Tipo, Fk_Nivel, Fk_NivelInscricao, CodigoNivel, DataInscricao, ExportarParaMisi, DeletedOn, Fk_EncarregadoDeEducacao, CodigoEscola, Ase) VALUES (30036, 30036, 2021, 1, 'EnsinoIndividual', 5, 5, 5, '2021-07-01 00:00:00', 1, NULL, 30536, '100377', 'A');
+INSERT INTO M_RegistoDeEnsinoDomestico (Pk_RegistoDeEnsinoDomestico, NumeroDeProcesso, AnoLetivo, Ano, Tipo, Fk_Nivel, Fk_NivelInscricao, CodigoNivel, DataInscricao, ExportarParaMisi, DeletedOn, Fk_EncarregadoDeEducacao, CodigoEscola, Ase) VALUES (30037, 30037, 2021, 10, 'EnsinoDomestico', 14, 14, 14, '2021-07-01 00:00:00', 1, NULL, 30537, '100377', 'A');
 INSERT INTO M_RegistoDeEnsinoDomestico (Pk_RegistoDeEnsinoDomestico, NumeroDeProcesso, AnoLetivo, Ano, Tipo, Fk_Nivel, Fk_NivelInscricao, CodigoNivel, DataInscricao, ExportarParaMisi, DeletedOn, Fk_EncarregadoDeEducacao, CodigoEscola, Ase) VALUES (30028, 30028, 2021, 6, 'EnsinoDomestico', 10, 10, 10, '2021-07-01 00:00:00', 1, NULL, 30528, '100377', 'A');
 INSERT INTO M_RegistoDeEnsinoDomestico (Pk_RegistoDeEnsinoDomestico, NumeroDeProcesso, AnoLetivo, Ano, Tipo, Fk_Nivel, Fk_NivelInscricao, CodigoNivel, DataInscricao, ExportarParaMisi, DeletedOn, Fk_EncarregadoDeEducacao, CodigoEscola, Ase) VALUES (30029, 30029, 2021, 11, 'EnsinoIndividual', 15, 15, 15, '2021-07-01 00:00:00', 1, NULL, 30529, '100377', 'A');
 INSERT INTO M_MatriculaDecLei357 (Pk_MatriculaDecLei357, Fk_Aluno, Fk_Modalidade, CodigoEscola, AnoLectivo, ExportarMISI, DataMatricula, DataFinalCurso, Aprovado) VALUES (30030, 30030, 1, '100377', 2021, 1, '2021-07-12 00:00:00', NULL, 0);

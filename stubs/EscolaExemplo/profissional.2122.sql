@@ -12,7 +12,7 @@ INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEduca
 INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (30032, 30032, 30101, 1, '2021-07-15 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30321, 30032, 30101, 1, 12, NULL, NULL, '2021-12-12 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30322, 30032, 30101, 2, 13, NULL, NULL, '2022-03-19 00:00:00');
-INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30323, 30032, 30101, 3, 14, 14, NULL, '2022-06-11 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30323, 30032, 30101, 3, 14, 14, 15, '2022-06-11 00:00:00');
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30320, 30032, 30101, '2021-10-11 00:00:00', 0);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30321, 30032, 30101, '2022-02-07 00:00:00', 1);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30322, 30032, 30101, '2022-05-08 00:00:00', 0);
@@ -21,7 +21,7 @@ INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEduca
 INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (30033, 30033, 30101, 1, '2021-07-15 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30331, 30033, 30101, 1, 12, NULL, NULL, '2021-12-12 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30332, 30033, 30101, 2, 13, NULL, NULL, '2022-03-19 00:00:00');
-INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30333, 30033, 30101, 3, 14, 14, NULL, '2022-06-11 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30333, 30033, 30101, 3, 14, 14, 15, '2022-06-11 00:00:00');
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30330, 30033, 30101, '2021-10-11 00:00:00', 0);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30331, 30033, 30101, '2022-02-07 00:00:00', 1);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30332, 30033, 30101, '2022-05-08 00:00:00', 0);

@@ -10,7 +10,7 @@ INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEduca
 INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (30034, 30034, 30201, 6, '2021-07-15 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30341, 30034, 30201, 1, 12, NULL, NULL, '2021-12-12 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30342, 30034, 30201, 2, 13, NULL, NULL, '2022-03-19 00:00:00');
-INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30343, 30034, 30201, 3, 14, 14, NULL, '2022-06-11 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30343, 30034, 30201, 3, 14, 14, 15, '2022-06-11 00:00:00');
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30340, 30034, 30201, '2021-10-11 00:00:00', 0);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30341, 30034, 30201, '2022-02-07 00:00:00', 1);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30342, 30034, 30201, '2022-05-08 00:00:00', 0);
@@ -19,7 +19,7 @@ INSERT INTO M_Matricula (Pk_Matricula, Fk_Aluno, DataMatricula, EncarregadoEduca
 INSERT INTO M_LinhaMatricula (Pk_LinhaMatricula, Fk_Matricula, Fk_OfertaTurno, Fk_SituacaoMatricula, DataSituacao) VALUES (30035, 30035, 30201, 7, '2021-07-15 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30351, 30035, 30201, 1, 12, NULL, NULL, '2021-12-12 00:00:00');
 INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30352, 30035, 30201, 2, 13, NULL, NULL, '2022-03-19 00:00:00');
-INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30353, 30035, 30201, 3, 14, 14, NULL, '2022-06-11 00:00:00');
+INSERT INTO M_Classificacao (Pk_Classificacao, Fk_Matricula, Fk_OfertaCurricular, Periodo, Nota, NotaFinal, NotaExame, DataAvaliacao) VALUES (30353, 30035, 30201, 3, 14, 14, 15, '2022-06-11 00:00:00');
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30350, 30035, 30201, '2021-10-11 00:00:00', 0);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30351, 30035, 30201, '2022-02-07 00:00:00', 1);
 INSERT INTO M_Falta (Pk_Falta, Fk_Matricula, Fk_OfertaCurricular, Data, Justificada) VALUES (30352, 30035, 30201, '2022-05-08 00:00:00', 0);
