@@ -8,33 +8,15 @@ Public Class XMLBuilder1920Tests
 
     ''' <summary>A fresh copy of the sample school: the school row, the 1920 rows and any extra scripts.</summary>
     Private Shared Sub EscolaExemplo(ParamArray extra As (Db As String, Sql As String)())
-        Dim dir = AppContext.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(dir, "stubs", "EscolaExemplo"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Dim pasta = Path.Combine(dir, "stubs", "EscolaExemplo")
-        School.Open({("ident", File.ReadAllText(Path.Combine(pasta, "ident.sql")))}.
-            Concat(Directory.GetFiles(pasta, "*.1920.sql").Select(Function(f) (Path.GetFileName(f).Split("."c)(0), File.ReadAllText(f)))).
-            Concat(extra).ToArray())
+        School.OpenSample("1920", extra)
     End Sub
 
     Private Shared Function Nomes(xml As XElement) As String()
         Return xml.Element("Alunos").Elements("Aluno").Select(Function(a) a.Element("Identificacao").Element("Nome").Value).ToArray()
     End Function
 
-    Private Shared Function Aluno(xml As XElement, nome As String) As XElement
-        Return xml.Element("Alunos").Elements("Aluno").Single(Function(a) a.Element("Identificacao").Element("Nome").Value = nome)
-    End Function
-
     Private Shared Function Turmas(xml As XElement) As List(Of String)
         Return xml.Descendants("Turmas").Elements("Turma").Select(Function(t) t.Element("ID_Turma").Value).ToList()
-    End Function
-
-    ''' <summary>"P1:103=3 fj1 fi1" for each assessment of the student.</summary>
-    Private Shared Function Avaliacoes(aluno As XElement) As String()
-        Return aluno.Descendants("AvaliacaoDesc").Select(Function(d) d.Element("TipoAval").Value & ":" & String.Join(",",
-            d.Elements("Classificacoes").Select(Function(c) c.Element("Disciplina").Value & "=" & c.Element("Classificacao")?.Value &
-            " fj" & c.Element("FaltasJustificadas")?.Value & " fi" & c.Element("FaltasInjustificadas")?.Value))).ToArray()
     End Function
 
     <Fact>

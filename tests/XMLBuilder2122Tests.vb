@@ -31,10 +31,6 @@ Public Class XMLBuilder2122Tests
         Return x.Element("Alunos").Elements("Aluno").Select(Function(a) a.Element("Identificacao").Element("Nome").Value).ToArray()
     End Function
 
-    Private Shared Function Aluno(x As XElement, nome As String) As XElement
-        Return x.Element("Alunos").Elements("Aluno").Single(Function(a) a.Element("Identificacao").Element("Nome").Value = nome)
-    End Function
-
     ''' <summary>The kind of enrolment: RegularEB, RegularCH, Profissional, DL357, ...</summary>
     Private Shared Function Nivel(a As XElement) As String
         Return a.Descendants("EnsinoMatricula").Single().Elements().Single().Elements().First().Name.LocalName

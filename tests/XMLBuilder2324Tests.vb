@@ -8,25 +8,8 @@ Public Class XMLBuilder2324Tests
 
     ''' <summary>A fresh copy of the sample school: the school row and the 2324 rows.</summary>
     Private Shared Sub EscolaExemplo()
-        Dim dir = AppContext.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(dir, "stubs", "EscolaExemplo"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Dim pasta = Path.Combine(dir, "stubs", "EscolaExemplo")
-        School.Open({("ident", File.ReadAllText(Path.Combine(pasta, "ident.sql")))}.
-            Concat(Directory.GetFiles(pasta, "*.2324.sql").Select(Function(f) (Path.GetFileName(f).Split("."c)(0), File.ReadAllText(f)))).ToArray())
+        School.OpenSample("2324")
     End Sub
-
-    Private Shared Function Aluno(xml As XElement, nome As String) As XElement
-        Return xml.Element("Alunos").Elements("Aluno").Single(Function(a) a.Element("Identificacao").Element("Nome").Value = nome)
-    End Function
-
-    ''' <summary>"P1:103=3 fj1 fi1" for each assessment of the student.</summary>
-    Private Shared Function Avaliacoes(aluno As XElement) As String()
-        Return aluno.Descendants("AvaliacaoDesc").Select(Function(d) d.Element("TipoAval").Value & ":" & String.Join(",",
-            d.Elements("Classificacoes").Select(Function(c) c.Element("Disciplina").Value & "=" & c.Element("Classificacao")?.Value &
-            " fj" & c.Element("FaltasJustificadas")?.Value & " fi" & c.Element("FaltasInjustificadas")?.Value))).ToArray()
-    End Function
 
     <Fact>
     Public Sub MomentoZeroPrintsTheHeaderAndEachEnrolledStudent()

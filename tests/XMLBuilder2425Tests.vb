@@ -7,29 +7,11 @@ Public Class XMLBuilder2425Tests
 
     ''' <summary>A fresh copy of the sample school (the school row and the 2425 rows), plus any extra rows.</summary>
     Private Shared Sub EscolaExemplo(ParamArray extra As (Db As String, Sql As String)())
-        Dim dir = AppContext.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(dir, "stubs", "EscolaExemplo"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Dim pasta = Path.Combine(dir, "stubs", "EscolaExemplo")
-        School.Open({("ident", File.ReadAllText(Path.Combine(pasta, "ident.sql")))}.
-            Concat(Directory.GetFiles(pasta, "*.2425.sql").Select(Function(f) (Path.GetFileName(f).Split("."c)(0), File.ReadAllText(f)))).
-            Concat(extra).ToArray())
+        School.OpenSample("2425", extra)
     End Sub
 
     Private Shared Function Alunos(xml As XElement) As IEnumerable(Of XElement)
         Return xml.Element("Alunos").Elements("Aluno")
-    End Function
-
-    Private Shared Function Aluno(xml As XElement, nome As String) As XElement
-        Return Alunos(xml).Single(Function(a) a.Element("Identificacao").Element("Nome").Value = nome)
-    End Function
-
-    ''' <summary>"P1:21101=3 fj1 fi1,21301=4 fj1 fi1" for each assessment block of the student.</summary>
-    Private Shared Function Avaliacoes(aluno As XElement) As String()
-        Return aluno.Descendants("AvaliacaoDesc").Select(Function(d) d.Element("TipoAval").Value & ":" & String.Join(",",
-            d.Elements("Classificacoes").Select(Function(c) c.Element("Disciplina").Value & "=" & c.Element("Classificacao")?.Value &
-            " fj" & c.Element("FaltasJustificadas")?.Value & " fi" & c.Element("FaltasInjustificadas")?.Value))).ToArray()
     End Function
 
     <Fact>

@@ -8,13 +8,7 @@ Public Class XMLBuilderTests
 
     ''' <summary>A fresh copy of the sample school: the school row and the base rows.</summary>
     Private Shared Sub EscolaExemplo()
-        Dim dir = AppContext.BaseDirectory
-        Do Until Directory.Exists(Path.Combine(dir, "stubs", "EscolaExemplo"))
-            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
-        Loop
-        Dim pasta = Path.Combine(dir, "stubs", "EscolaExemplo")
-        School.Open({("ident", File.ReadAllText(Path.Combine(pasta, "ident.sql")))}.
-            Concat(Directory.GetFiles(pasta, "*.base.sql").Select(Function(f) (Path.GetFileName(f).Split("."c)(0), File.ReadAllText(f)))).ToArray())
+        School.OpenSample("base")
     End Sub
 
     Private Shared Function Momento(n As Integer) As XElement
@@ -23,17 +17,6 @@ Public Class XMLBuilderTests
 
     Private Shared Function Alunos(xml As XElement) As IEnumerable(Of XElement)
         Return xml.Element("Alunos").Elements("Aluno")
-    End Function
-
-    Private Shared Function Aluno(xml As XElement, nome As String) As XElement
-        Return Alunos(xml).Single(Function(a) a.Element("Identificacao").Element("Nome").Value = nome)
-    End Function
-
-    ''' <summary>"P1:91=3 fj1 fi1" for each assessment of the student.</summary>
-    Private Shared Function Avaliacoes(aluno As XElement) As String()
-        Return aluno.Descendants("AvaliacaoDesc").Select(Function(d) d.Element("TipoAval").Value & ":" & String.Join(",",
-            d.Elements("Classificacoes").Select(Function(c) c.Element("Disciplina").Value & "=" & c.Element("Classificacao")?.Value &
-            " fj" & c.Element("FaltasJustificadas")?.Value & " fi" & c.Element("FaltasInjustificadas")?.Value))).ToArray()
     End Function
 
     ''' <summary>"Basico RegularEB CicloEB=2 AnoEB=5": the education level of the student.</summary>
