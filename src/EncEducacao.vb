@@ -24,7 +24,7 @@ Public Class EncEducacao2122
         ' For export years after 2018 the BI element is always written, even when the number
         ' or type is empty. Earlier years need a number and a type above zero.
         If SharedVars.AnoExportar > 2018 Then
-            childsBI.Add(New XElement("BI", New XAttribute("Tipo", tipoBI), New XAttribute("DigitosControlo", digitoControloBI), BI))
+            childsBI.Add(New XElement("BI", New XAttribute("Tipo", tipoBI), If(digitoControloBI Is Nothing, Nothing, New XAttribute("DigitosControlo", digitoControloBI)), BI))
             ' An unset Date has year 1, so this check leaves the birth date out instead of
             ' writing "0001-01-01".
             If dataNascimento.Year > 1900 Then
@@ -33,7 +33,7 @@ Public Class EncEducacao2122
             childsBI.Add(New XElement("Sexo", sexo))
         Else
             If Not String.IsNullOrEmpty(BI) AndAlso util.CInteger(tipoBI) > 0 Then
-                childsBI.Add(New XElement("BI", New XAttribute("Tipo", tipoBI), New XAttribute("DigitosControlo", digitoControloBI), BI))
+                childsBI.Add(New XElement("BI", New XAttribute("Tipo", tipoBI), If(digitoControloBI Is Nothing, Nothing, New XAttribute("DigitosControlo", digitoControloBI)), BI))
             End If
             If dataNascimento.Year > 1900 Then
                 childsBI.Add(New XElement("DataNascimento", dataNascimento.ToString("yyyy-MM-dd")))
@@ -106,14 +106,14 @@ Public Class EncEducacao2122
         End If
 
         If SharedVars.AnoExportar > 2018 Then
-            childsBI.Add(New XElement("DocIdent", New XAttribute("Tipo", tipoBI), New XAttribute("DigitosControlo", digitoControloBI), BI))
+            childsBI.Add(New XElement("DocIdent", New XAttribute("Tipo", tipoBI), If(digitoControloBI Is Nothing, Nothing, New XAttribute("DigitosControlo", digitoControloBI)), BI))
             If dataNascimento.Year > 1900 Then
                 childsBI.Add(New XElement("DataNascimento", dataNascimento.ToString("yyyy-MM-dd")))
             End If
             childsBI.Add(New XElement("Sexo", sexo))
         Else
             If Not String.IsNullOrEmpty(BI) AndAlso util.CInteger(tipoBI) > 0 Then
-                childsBI.Add(New XElement("BI", New XAttribute("Tipo", tipoBI), New XAttribute("DigitosControlo", digitoControloBI), BI))
+                childsBI.Add(New XElement("BI", New XAttribute("Tipo", tipoBI), If(digitoControloBI Is Nothing, Nothing, New XAttribute("DigitosControlo", digitoControloBI)), BI))
             End If
             If dataNascimento.Year > 1900 Then
                 childsBI.Add(New XElement("DataNascimento", dataNascimento.ToString("yyyy-MM-dd")))

@@ -62,6 +62,16 @@ Public Class XMLBuilder2324Tests
     End Sub
 
     <Fact>
+    Public Sub AGuardianWithAPassportIsPrintedWithoutCheckDigits()
+        EscolaExemplo()
+
+        Dim xml = Example.Program.Momento("2324", 2023, 1, Cabecalho)
+
+        Dim bi = Aluno(xml, "Dinis Pais").Descendants("DadosEE").Single().Element("BI")
+        Assert.Equal("<BI Tipo=""3"">P4052700</BI>", bi.ToString())
+    End Sub
+
+    <Fact>
     Public Sub EachMomentReadsTheGradesAndAbsencesOfItsOwnPeriod()
         EscolaExemplo()
 
