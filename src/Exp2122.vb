@@ -1051,7 +1051,7 @@ Public Class Exp2122
         Dim servUtil As New UtilService
         Dim listaAlunosComEE As New List(Of String)
 
-        Return _Lista
+        Return New ExportacaoMISIService().DaListaAlunosParaExportacaoMISI_EFA(DataInicioAnoLectivo, DataInicioPeriodo, DataFimPeriodo, ListaIDTurmas, ListaIdentificacoes, ListaCP, _ListaEE)
     End Function
 
 #End Region

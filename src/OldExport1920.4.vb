@@ -200,7 +200,7 @@ Partial Public Class OldExport1920
     ''' <remarks></remarks>
     Public Function Matricula_EFA(ByVal MomentoExportacao As Integer, ByVal AnoLectivo As Integer, ByVal IDMatricula As Integer,
                                          ByVal IDTurma As Integer, ByVal CodigoTurmaMisi As String, ByVal CodigoEscola As String, ByVal IDAluno As Integer, ByVal DataMaxima As String, ByVal DataLimiteMomentoZero As String, ByVal DataMinimaMomentoExportacao As Date, ByVal NEE As Boolean, ByVal ListaDisciplinasAlunosEFA As Dictionary(Of Integer, List(Of DTODisciplinaProfessorTurmaMISI)), ByVal ASE As Integer) As XElement
-
+        Return New OldExport2425().Matricula_EFA(MomentoExportacao, AnoLectivo, IDMatricula, IDTurma, CodigoTurmaMisi, CodigoEscola, IDAluno, DataMaxima, DataLimiteMomentoZero, DataMinimaMomentoExportacao, NEE, ListaDisciplinasAlunosEFA, ASE)
     End Function
 
     ''' <summary>

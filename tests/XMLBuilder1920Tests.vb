@@ -31,9 +31,9 @@ Public Class XMLBuilder1920Tests
                       e.Element("FaxResponsavel").Value, e.Element("Software_versao").Value})
         Assert.Equal({"100377", "2019/2020", "0"}, {xml.Element("Codigo_Agrup").Value, xml.Element("AnoEscolar").Value, xml.Element("Momento").Value})
         ' 27 basic and secondary enrolments, 5 home-schooled, 2 professional, 2 recurrent, 2
-        ' Decree-Law 357; the EFA students have no element (Exp2122's EFA list is empty)
-        Assert.Equal(38, Nomes(xml).Length)
-        Assert.DoesNotContain("Nuno Ramos", Nomes(xml))
+        ' Decree-Law 357, 2 EFA
+        Assert.Equal(40, Nomes(xml).Length)
+        Assert.Contains("Nuno Ramos", Nomes(xml))
         Dim ana = Aluno(xml, "Ana Sousa")
         Assert.Equal("20001", ana.Attribute("NumerAl").Value)
         Assert.Equal({"Ana Sousa", "30000001", "0ZZ1", "2019-05-02", "F"},
@@ -64,6 +64,9 @@ Public Class XMLBuilder1920Tests
         Dim efa = xml.Descendants("Turmas").Elements("Turma").Single(Function(x) x.Element("ID_Turma").Value = "EFA_EFA-B3")
         Assert.Equal({"8101", "8102"}, efa.Descendants("Disciplina").Select(Function(d) d.Value).ToArray())
         Assert.Equal({"241000004", "241000002"}, efa.Descendants("ID_Professor").Select(Function(p) p.Value).ToArray())
+        Dim nuno = Aluno(xml, "Nuno Ramos")
+        Assert.Equal("EFA_EFA-B3", nuno.Descendants("Turma_ID").Single().Value)
+        Assert.Equal({"P1:8101=C fj0 fi0,8102= fj0 fi0"}, Avaliacoes(nuno))
 
         Dim eva = Aluno(xml, "Eva Martins")
         Assert.Equal("EE de Eva Martins", eva.Descendants("EncarregadoEducacao").Single().Element("DadosEE").Element("Nome").Value)
