@@ -56,12 +56,17 @@ Partial Public Class OldExport
     End Function
 
     ''' <summary>
-    ''' Status from the enrolment record (1, or 4/5 once the course ended), DL357 block, no class
-    ''' enrolments. The callers pass the class key as IDModalidade, as in every later format.
+    ''' Status from the enrolment record (1, or 4/5 once the course ended) and DL357 block as in the
+    ''' 2019/20 format; at moments 2 to 4 the class enrolments are this format's own
+    ''' InscricaoTurmaDecLei357 for period P1 to P3. The callers pass the class key as IDModalidade,
+    ''' as in every later format.
     ''' </summary>
     Public Function Matricula_DecLei357(ByVal MomentoExportacao As Integer, ByVal CodigoEscola As String, ByVal AnoLectivo As Integer, ByVal IDMatricula As Integer,
                                         ByVal IDModalidade As Integer, ByVal CodigoTurmaMisi As String, ByVal DataMaxima As String, ByVal DataLimiteMomentoZero As String) As XElement
-        Return Formato1920.Matricula_DecLei357(MomentoExportacao, CodigoEscola, AnoLectivo, IDMatricula, IDModalidade, CodigoTurmaMisi, DataMaxima, DataLimiteMomentoZero)
+        Dim informacao = Formato1920.Matricula_DecLei357(MomentoExportacao, CodigoEscola, AnoLectivo, IDMatricula, IDModalidade, CodigoTurmaMisi, DataMaxima, DataLimiteMomentoZero)
+        If MomentoExportacao = 4 Then DataMaxima = CStr(UtilService.CDateMinha("31-07-" & AnoLectivo + 1))
+        If MomentoExportacao >= 2 Then informacao.Element("InscricaoTurmas").ReplaceNodes(InscricaoTurmaDecLei357(IDMatricula, CDate(DataMaxima), "P" & (MomentoExportacao - 1), CodigoTurmaMisi))
+        Return informacao
     End Function
 
     ''' <summary>

@@ -287,7 +287,8 @@ Partial Public Class OldExport1920
         '###############################################################
         '        ENSINO
         '###############################################################
-        Dim XmlTurmas As List(Of XElement) = Nothing
+        ' At moments 2 to 4 the class is listed with the subjects and grades of period P1 to P3.
+        Dim XmlTurmas As List(Of XElement) = If(MomentoExportacao >= 2, InscricaoTurmaDecLei357(IDMatricula, CDate(DataMaxima), "P" & (MomentoExportacao - 1), CodigoTurmaMisi), Nothing)
         Dim XmlEnsinoMatricula As XElement = Nothing
 
 

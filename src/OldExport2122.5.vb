@@ -34,7 +34,8 @@ Partial Public Class OldExport2122
 
         Dim situacao As XElement = Nothing
         Dim Transicao As XElement = Nothing
-        Dim lstInscricoes As List(Of XElement) = Nothing
+        ' At moments 2 to 4 the class is listed with the subjects and grades of period P1 to P3.
+        Dim lstInscricoes As List(Of XElement) = If(MomentoExportacao >= 2, InscricaoTurmaDecLei357(IDMatricula, CDate(DataMaxima), "P" & (MomentoExportacao - 1), CodigoTurmaMisi), Nothing)
 
         ' State 1 is kept unless a final course date exists.
         Dim SituacaoUltimoEstado As Integer = 1

@@ -77,16 +77,16 @@ Partial Public Class OldExport2324
                                    )
 
         Dim RegularEscolar As XElement = Nothing
-        Dim InscricoesEM As List(Of XElement) = Nothing
+        ' At moments 2 to 4 the class is listed with the subjects and grades of period P1 to P3.
+        Dim InscricoesEM As List(Of XElement) = If(MomentoExportacao >= 2, InscricaoTurmaDecLei357(IDMatricula, CDate(DataMaxima), "P" & (MomentoExportacao - 1), CodigoTurmaMisi), Nothing)
 
 
         'tipo de regime C1
         RegularEscolar = RegularDecLei357(IDModalidade)
 
 
-        ' LINQ to XML skips Nothing content, so InformacaoEscolarFutura adds nothing and
-        ' InscricaoTurmas is written as an empty element. Children are written in the order
-        ' listed.
+        ' LINQ to XML skips Nothing content, so InformacaoEscolarFutura adds nothing, and
+        ' InscricaoTurmas is empty at moments 0 and 1. Children are written in the order listed.
         InformacaoEscolar = _
             New XElement("InformacaoEscolar",
                          New XElement("Escola", CodigoEscola),

@@ -244,8 +244,8 @@ Partial Public Class OldExport2425
         SitActual = <SituacaoActual DataAnotacao=<%= UtilXml.FormataData(CDate(data)) %>><%= ExisteDataFinal %></SituacaoActual>
 
 
-        ' No class enrolments are listed for this modality, so InscricaoTurmas is written empty.
-        Dim ListaInscricoes As List(Of XElement) = Nothing
+        ' At moments 2 to 4 the class is listed with the subjects and grades of period P1 to P3.
+        Dim ListaInscricoes As List(Of XElement) = If(MomentoExportacao >= 2, InscricaoTurmaDecLei357(IDMatricula, CDate(DataMaxima), "P" & (MomentoExportacao - 1), CodigoTurmaMisi), Nothing)
         Dim Regular As XElement = Nothing
 
 

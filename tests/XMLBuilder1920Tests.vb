@@ -81,6 +81,7 @@ Public Class XMLBuilder1920Tests
         Assert.Equal({"P1:301=12 fj0 fi1"}, Avaliacoes(iris))
         Assert.Equal({"P1:302=12 fj0 fi1"}, Avaliacoes(Aluno(xml, "Lara Simoes")))
         Assert.Equal("1", Aluno(xml, "Gina Luz").Descendants("DL357").Single().Element("Modalidade").Value)
+        Assert.Equal({"P1:201=12 fj0 fi0"}, Avaliacoes(Aluno(xml, "Gina Luz")))
         Assert.Equal("2", Aluno(xml, "Dinis Pais").Descendants("AnoEB").Single().Value)
     End Sub
 

@@ -86,6 +86,7 @@ Public Class XMLBuilder2122Tests
         Assert.Equal({"P1 302 12 0/1"}, Avaliacoes(Aluno(x, "Lara Simoes")))
         Assert.Equal("DL357", Nivel(Aluno(x, "Gina Luz")))
         Assert.Equal("DomesticoEB", Nivel(Aluno(x, "Dinis Pais")))
+        Assert.Equal({"P1 201 12 0/0"}, Avaliacoes(Aluno(x, "Gina Luz")))
     End Sub
 
     <Fact>

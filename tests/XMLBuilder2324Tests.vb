@@ -49,6 +49,7 @@ Public Class XMLBuilder2324Tests
         Assert.Equal({"P1:301=12 fj0 fi1"}, Avaliacoes(Aluno(xml, "Iris Frade")))
         Assert.Equal({"P1:302=12 fj0 fi1"}, Avaliacoes(Aluno(xml, "Lara Simoes")))
         Assert.Equal("1", Aluno(xml, "Gina Luz").Descendants("DL357").Single().Element("Modalidade").Value)
+        Assert.Equal({"P1:201=12 fj0 fi0"}, Avaliacoes(Aluno(xml, "Gina Luz")))
     End Sub
 
     <Fact>

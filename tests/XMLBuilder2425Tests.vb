@@ -56,6 +56,7 @@ Public Class XMLBuilder2425Tests
         Assert.Equal({"P1:8101=12 fj0 fi1,8102=13 fj0 fi1"}, Avaliacoes(Aluno(xml, "Marta Simões Queirós")))
         Assert.Equal({"P1:4110=12 fj0 fi1,4210=13 fj0 fi1"}, Avaliacoes(Aluno(xml, "Rita Guerra Campos")))
         Assert.Equal("1", Aluno(xml, "Helena Correia Lobo").Descendants("DL357").Single().Element("Modalidade").Value)
+        Assert.Equal({"P1:4110=12 fj0 fi0"}, Avaliacoes(Aluno(xml, "Helena Correia Lobo")))
     End Sub
 
     <Fact>

@@ -81,6 +81,7 @@ Public Class XMLBuilderTests
         Assert.Equal({"P1:7101=10 fj1 fi0,7102=11 fj1 fi0"}, Avaliacoes(Aluno(xml, "Fábio Soares")))
         Assert.Equal({"P1:8101=C fj0 fi0,8102= fj0 fi0"}, Avaliacoes(Aluno(xml, "Henrique Brito")))
         Assert.Equal("Secundario DL357 Modalidade=10001", Nivel(Aluno(xml, "Jorge Sampaio")))
+        Assert.Equal({"P1:6001=14 fj0 fi0"}, Avaliacoes(Aluno(xml, "Jorge Sampaio")))
     End Sub
 
     <Fact>
