@@ -188,10 +188,10 @@ Public Class EncEducacao2324
                 End If
 
                 If mSplit1.Length > 1 Then
-                    ' Removing cp4 leaves the hyphen on the rest, e.g. "-001 LISBOA". IsNumeric
-                    ' accepts "-001" as a negative number, and the hyphen is then stripped to give
-                    ' cp3 "001".
-                    Dim pos2 As String = codigoPostalLocalidade.Replace(cp4, "").Trim
+                    ' Removing cp4 leaves the hyphen on the rest, e.g. "-001 LISBOA" or "- 252 IF".
+                    ' The leading hyphen and spaces are stripped before the split, giving cp3
+                    ' "001".
+                    Dim pos2 As String = codigoPostalLocalidade.Replace(cp4, "").Trim.TrimStart("-"c).Trim
                     Dim mLastCheck() As String = pos2.Split(" ")
                     ' When no numeric block follows cp4, cp3 stays "000" and the whole remainder
                     ' becomes the locality.
