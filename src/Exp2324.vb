@@ -1181,8 +1181,8 @@ Public Class Exp2324
         For Each dr As DataRow In Dt.Rows
 
             Dim AlunoID As Integer = CInt(dr("FK_Aluno"))
-            ' Constructing the entity makes one database read per row. A New object is never
-            ' Nothing, so the If below always runs.
+            ' Constructing the entity makes one database read per row. When no identity row
+            ' exists the object stays new, and the If below skips the enrolment.
             Dim AlunoIdent As New DALIDENT.IdentAluno(AlunoID)
 
             'Dados do Encarregado de Educação por defeito
@@ -1236,7 +1236,7 @@ Public Class Exp2324
             ' The school code comes from the enrolment row itself and also forms the class
             ' code built below.
             Dim CodigoEscola As String = dr.Try(DALENSINOBASICO.MatriculaDecLei357.Columns.CodigoEscola)
-            If AlunoIdent IsNot Nothing Then
+            If AlunoIdent IsNot Nothing AndAlso Not AlunoIdent.IsNew Then
 
 
                 'Tipo Doc Identificação
