@@ -261,7 +261,7 @@ Partial Public Class OldExport
 
                             ' Under this case only subjects 4, 5 and 168 get the exam-weighted
                             ' score. Other subjects keep Nota_Disciplina.
-                            Case Profissional = False AndAlso ((Ano.Fk_NivelEnsino = 4 AndAlso TurmaAluno.AnoLectivo >= NivelEnsinoConstants.EBProgramaAnoImplementacao) OrElse (Ano.Fk_NivelEnsino = 2))
+                            Case Profissional = False AndAlso (Ano.Fk_NivelEnsino = 4 AndAlso TurmaAluno.AnoLectivo >= NivelEnsinoConstants.EBProgramaAnoImplementacao)
 
                                 If {4, 5, 168}.Contains(DRec.FK_Disciplina) Then
                                     'TRACK #153371 - Acrescentado nota de exame de 2 fase à consignação na nota final MISI.
