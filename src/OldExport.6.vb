@@ -146,7 +146,7 @@ Partial Public Class OldExport
                     listaProfessor.Add(valor)
                 Next
                 ' Parametro is written only when it is not blank.
-                If Trim(row("Parametro")) = "" Then
+                If IsDBNull(row("Parametro")) OrElse Trim(row("Parametro")) = "" Then
                     elementoProfessor = <Professor>
                                             <Disciplina><%= CStr(row("CodigoDisciplina")) %></Disciplina>
                                             <%= listaProfessor %>
