@@ -151,7 +151,7 @@ Partial Public Class OldExport1920
 
                         ' Negative grades are exported as blank. This assigns to the record taken
                         ' from ListaClassificacoes, not to a local copy of the string.
-                        If ClassificacaoMISI.Nota_Disciplina.StartsWith("-") Then ClassificacaoMISI.Nota_Disciplina = ""
+                        If ClassificacaoMISI.Nota_Disciplina IsNot Nothing AndAlso ClassificacaoMISI.Nota_Disciplina.StartsWith("-") Then ClassificacaoMISI.Nota_Disciplina = ""
 
                         Dim ElDisc = <Classificacoes>
                                          <%= ElementoCodigoDisc %>
