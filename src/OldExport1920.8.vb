@@ -141,7 +141,7 @@ Partial Public Class OldExport1920
                 Dim ProfExternoTemp As XElement
                 ' All rows for one subject are collected here, so each subject gives one Professor
                 ' element with one ID_Professor per teacher.
-                For Each DadosProfessor As DataRow In dtDisc.Select("CodigoDisciplina = " + CStr(rw("CodigoDisciplina")) + " AND PKDisciplina = " + CStr(rw("PKDisciplina")) + "")
+                For Each DadosProfessor As DataRow In dtDisc.Select("CodigoDisciplina = '" + CStr(rw("CodigoDisciplina")).Replace("'", "''") + "' AND PKDisciplina = " + CStr(rw("PKDisciplina")) + "")
                     ProfExternoTemp = Nothing
                     ' The FormadorExterno attribute is written only for external teachers.
                     ' Internal teachers carry no such attribute at all.
