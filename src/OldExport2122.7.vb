@@ -301,7 +301,7 @@ Partial Public Class OldExport2122
                 'Profissional / 13 / 8
                 Select Case True
                     Case Profissional 'profissional
-                        scoreDiscipInSave = ClassifAlunoDisc.Nota_Exame
+                        scoreDiscipInSave = If(ClassifAlunoDisc.Nota_Exame Is Nothing, "", ClassifAlunoDisc.Nota_Exame)
                     Case IdAno = 13
                         ' In year 13 only these three disciplines take the exam-adjusted score.
                         ' The other disciplines keep Nota_Disciplina.
