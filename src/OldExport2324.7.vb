@@ -173,7 +173,7 @@ Partial Public Class OldExport2324
 
                         ' This writes the blank back into the DTO held in the shared dictionary.
                         ' Any later reader of that entry sees "" instead of the negative grade.
-                        If ClassificacaoAluno.Nota_Disciplina.StartsWith("-") Then ClassificacaoAluno.Nota_Disciplina = ""
+                        If If(ClassificacaoAluno.Nota_Disciplina, "").StartsWith("-") Then ClassificacaoAluno.Nota_Disciplina = ""
 
                         Dim ClassificacaoDisciplina As XElement = <Classificacoes>
                                                                       <%= Disciplina %>
@@ -243,7 +243,7 @@ Partial Public Class OldExport2324
                         ' over IdAno, and the exam grade replaces the subject grade.
                         Select Case True
                             Case Profissional
-                                NotaFinal = Classificacoes.Nota_Exame
+                                NotaFinal = If(Classificacoes.Nota_Exame, "")
                             ' In year 13 only subjects 4, 5 and 168 get the exam-based final
                             ' score. Other subjects keep Nota_Disciplina.
                             Case IdAno = 13
