@@ -157,8 +157,8 @@ Partial Public Class Service
 
             ' Spaces are stripped and the value must be numeric before it is used. Only the first
             ' 9 characters are kept, so "912 345 678 (casa)" is skipped, while "912 345 678"
-            ' becomes 912345678. A non-numeric phone leaves telefone unset.
-            If (IsNumeric(alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim)) Then
+            ' becomes 912345678. A non-numeric phone, or one starting with + or 00, leaves telefone unset.
+            If (IsNumeric(alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim) AndAlso Not alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("+") AndAlso Not alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("00")) Then
                 aluno.rContacto.telefone = CType(Left(alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9), Integer)
 
             End If
