@@ -253,15 +253,15 @@ Partial Public Class Service
     End Function
 
     ''' <summary>
-    ''' Any A anywhere in the text wins, checked before B, and case is ignored. So "Escalao B" still
-    ''' contains an A and gives 2, and text with neither letter gives 0.
+    ''' A letter A or B standing on its own, not inside a word, decides. A is checked before B, and
+    ''' case is ignored. So "Escalao B" gives 1, and text with neither letter alone gives 0.
     ''' </summary>
     Private Function GetIDEscalao(escalao As String) As Int32
         Dim IdEscalao As Int32
 
-        If escalao.ToUpper.Contains("A") Then
+        If Regex.IsMatch(escalao, "(?<!\p{L})A(?!\p{L})", RegexOptions.IgnoreCase) Then
             IdEscalao = 2
-        ElseIf escalao.ToUpper.Contains("B") Then
+        ElseIf Regex.IsMatch(escalao, "(?<!\p{L})B(?!\p{L})", RegexOptions.IgnoreCase) Then
             IdEscalao = 1
         Else
             IdEscalao = 0
