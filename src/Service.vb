@@ -233,11 +233,10 @@ Partial Public Class Service
         Dim identificadores = alunosV3_domestico.Select(Function(x) x.bi).Distinct.ToArray()
 
         ' Enrolled entries whose document number also appears among home-schooled entries are
-        ' dropped, so the home-schooled entry wins. Entries with an empty document match each
-        ' other, so one home-schooled student with no document removes every enrolled student
-        ' without one.
+        ' dropped, so the home-schooled entry wins. Entries with an empty document are never
+        ' matched, so enrolled students without one are kept.
         alunosV2.RemoveAll(Function(x) _
-                           identificadores.Contains(x.bi))
+                           Not String.IsNullOrEmpty(x.bi) AndAlso identificadores.Contains(x.bi))
 
         alunosV2.AddRange(alunosV3_domestico)
 
