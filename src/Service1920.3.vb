@@ -38,13 +38,13 @@ Partial Public Class Service1920
             ' Only years 14, 15 and 16 take part. This finds enrolments whose own class (TP)
             ' differs from the class that owns the offer (TS), within the same year and school
             ' year, so the offer's subjects can also be reported under the student's own class.
-            Dim includeFromTurmas As DataTable = Q(BdItem.Cnt_IDU, "select tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno from M_Matricula join M_Turma TP on FK_Turma = TP.PK_Turma join M_LinhaMatricula on PK_Matricula = FK_Matricula join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular OC on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma TS on OC.FK_Turma = TS.PK_Turma where tp.FK_Ano in (14, 15, 16) and tp.FK_Ano = ts.FK_Ano and tp.PK_Turma <> ts.PK_Turma and tp.anolectivo = @AnoExportar", Parameter(Of Integer)("AnoExportar", SharedVars.AnoExportar))
+            Dim includeFromTurmas As DataTable = Q(BdItem.Cnt_IDU, "select distinct tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno from M_Matricula join M_Turma TP on FK_Turma = TP.PK_Turma join M_LinhaMatricula on PK_Matricula = FK_Matricula join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular OC on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma TS on OC.FK_Turma = TS.PK_Turma where tp.FK_Ano in (14, 15, 16) and tp.FK_Ano = ts.FK_Ano and tp.PK_Turma <> ts.PK_Turma and tp.anolectivo = @AnoExportar", Parameter(Of Integer)("AnoExportar", SharedVars.AnoExportar))
             For Each drx As DataRow In includeFromTurmas.Rows
                 Dim PK_TurmaP As Integer = DataRows.Try(drx, "TurmaP", 0)
                 Dim PK_TurmaS As Integer = DataRows.Try(drx, "TurmaS", 0)
                 Dim PK_OfertaTurno As Integer = DataRows.Try(drx, "PK_OfertaTurno", 0)
                 Dim drTurmaPrincipal As DataRow = matriculasTurmas.Select("Pk_Turma = " & PK_TurmaP).FirstOrDefault
-                Dim rows As DataRow() = matriculasTurmas.Select("PK_OfertaTurno = " & PK_OfertaTurno)
+                Dim rows As DataRow() = matriculasTurmas.Select("PK_OfertaTurno = " & PK_OfertaTurno & " And Pk_Turma = " & PK_TurmaS)
                 For Each dr In rows
                     ' Values must be added in the same order as the columns selected above,
                     ' because Rows.Add fills the row by position. Class key, name and director
