@@ -440,9 +440,11 @@ Partial Public Class Service1920
 
                                 If jaExisteTurma IsNot Nothing Then
                                     newInscTurma = jaExisteTurma
+                                    naoAddTurma = True
+                                Else
+                                    newInscTurma = New AlunosExportacaoMomentoX.InscricaoTurma
+                                    naoAddTurma = False
                                 End If
-
-                                naoAddTurma = False
                             End If
                         End If
 
