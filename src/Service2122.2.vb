@@ -91,6 +91,7 @@ Partial Public Class Service2122
         ' Guardian parishes share the residence-parish list because GetDistritoConcelhoFreguesia
         ' is called with the same list for pupils and guardians.
         listaFregResid.AddRange(dtEEs.Distinct(DALIDENT.EncarregadoEducacao.Columns.Fk_Freguesia).ToList)
+        listaCP.AddRange(dtEEs.Distinct(DALIDENT.EncarregadoEducacao.Columns.Fk_CodigoPostal).ToList)
 
 
         ' Any key missing from these preloaded lists cannot be resolved inside the loop.
