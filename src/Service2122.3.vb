@@ -47,7 +47,7 @@ Partial Public Class Service2122
         If SharedVars.nifCamoes Then
             Dim dtTurmasPartilha = Q(
                     dbDEFAULT.DALENSINOBASICO,
-                    "select tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno" &
+                    "select distinct tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno" &
                     " from M_Matricula" &
                     " join M_Turma TP on FK_Turma = TP.PK_Turma" &
                     " join M_LinhaMatricula on PK_Matricula = FK_Matricula" &
@@ -64,7 +64,7 @@ Partial Public Class Service2122
                 Dim pkOfertaTurno As Integer = dr.Try(Of Integer)("PK_OfertaTurno", 0)
 
                 Dim drTurmaPrivada = dtMatriculas.Select("Pk_Turma = " & pkTurma).FirstOrDefault()
-                Dim drsTurmaPartilha = dtMatriculas.Select("PK_OfertaTurno = " & pkOfertaTurno)
+                Dim drsTurmaPartilha = dtMatriculas.Select("PK_OfertaTurno = " & pkOfertaTurno & " And Pk_Turma = " & pkTurmaPartilha)
 
                 For Each drTurmaPartilha In drsTurmaPartilha
 
@@ -82,7 +82,7 @@ Partial Public Class Service2122
                     newRow.Add(drTurmaPartilha.Try(Of Integer)(DALENSINOBASICO.OfertaTurno.Columns.Pk_OfertaTurno, 0))
 
                     ' Rows are added to dtMatriculas, not to the table being looped over. A later
-                    ' pair on the same offer turn will also find the rows copied here.
+                    ' pair on the same offer turn reads only the owning class's rows.
                     dtMatriculas.Rows.Add(newRow.ToArray())
                 Next
 
