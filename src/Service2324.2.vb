@@ -320,7 +320,7 @@ Partial Public Class Service2324
             End If
 
             If situacaoID = 3 Then
-                Dim datMatricTransf = listaMatriculasQueForamTransferidas.Find(Function(x) x.Pk_Matricula = matriculaID)
+                Dim datMatricTransf = listaMatriculasQueForamTransferidas.Find(Function(x) x.Fk_Matricula = matriculaID)
                 ' Caso exista uma nova matricula que tenha sido registada noutra escola no mesmo intervalor de tempo ignora esta transferencia (fica sem ser exportada).
                 Dim dRowsAltMatricula = dtMatriculas.Select(DALENSINOBASICO.Matricula.Columns.Pk_Matricula & " <> " & matriculaID & " AND " & DALENSINOBASICO.Matricula.Columns.Fk_Aluno & " = " & alunoID)
                 Dim temMaisQueUmaMatricula = dRowsAltMatricula.Any(Function(x) x.Try(Of Date)(DALENSINOBASICO.Matricula.Columns.DataMatricula, New Date(1900, 1, 1)).IsBetween(SharedVars.DataInicioExportacao, SharedVars.DataExportacao))
@@ -489,8 +489,13 @@ Partial Public Class Service2324
                                 codigoMisiAGAlterar = turmaPrincipalID
 
                                 inscricaoTurmaAlterar = rTurmas.Find(Function(x) Obter_CodigoTurmaMISI(x) = codigoMisiAGAlterar)
-                                If inscricaoTurmaAlterar IsNot Nothing Then item = inscricaoTurmaAlterar
-                                existente = False
+                                If inscricaoTurmaAlterar IsNot Nothing Then
+                                    item = inscricaoTurmaAlterar
+                                    existente = True
+                                Else
+                                    item = New MomentoXInfo2122.AlunosExportacaoMomentoX.InscricaoTurma
+                                    existente = False
+                                End If
                             End If
                         End If
 

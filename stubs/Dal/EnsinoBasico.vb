@@ -581,13 +581,6 @@ Namespace InovarDal.DALENSINOBASICO
         Public Property Fk_Matricula As Integer
         Public Property Fk_TipologiaEscolaMISI As Integer
         Public Property NomeEscola As String
-
-        ''' <summary>The transferred enrolment (callers look the record up by enrolment key).</summary>
-        Public ReadOnly Property Pk_Matricula As Integer
-            Get
-                Return Fk_Matricula
-            End Get
-        End Property
     End Class
 
     Public Class MatriculaTransferidaCollection
