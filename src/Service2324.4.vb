@@ -81,7 +81,7 @@ Partial Public Class Service2324
             ' As turmas de 3ºCiclo Regimes (anos 14, 15 e 16) que tenham directores de Turma
             ' diferente para os primeiros e segundos ciclos, são partilhadas em def.
             ' Por este motivo, é corres exportar os tempos do professor dos 2 ciclos.
-            Dim dtSets As DataTable = SQL.Q(BdItem.MISI, "select tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno" _
+            Dim dtSets As DataTable = SQL.Q(BdItem.MISI, "select distinct tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno" _
                                             + " from M_Matricula join M_Turma TP on FK_Turma = TP.PK_Turma join M_LinhaMatricula on PK_Matricula = FK_Matricula" _
                                             + " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno" _
                                             + " join M_OfertaCurricular OC on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma TS on OC.FK_Turma = TS.PK_Turma" _
@@ -97,7 +97,7 @@ Partial Public Class Service2324
                 ' Every row of that offer shift is copied under the enrolment class. The copy
                 ' keeps the teacher, subject and workload and takes the class id, designation and
                 ' director from the enrolment class.
-                Dim arRows = ds.Select("PK_OfertaTurno = " & pk_of_turno)
+                Dim arRows = ds.Select("PK_OfertaTurno = " & pk_of_turno & " AND Pk_Turma = " & pk_turma_s)
                 For Each _ro As DataRow In arRows
                     ' Values must be added in the same order as the select columns, because the
                     ' row is added by position.
