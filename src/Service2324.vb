@@ -47,10 +47,13 @@ Partial Public Class Service2324
         ' generation fails later.
         expo.Save()
 
-        ' Home-schooled students are appended with no duplicate check against regular enrolments,
-        ' unlike the later reporting periods.
+        ' Home-schooled students replace regular enrolments that share a document number, as in
+        ' the later reporting periods.
         Dim listAlunos As List(Of MomentoZeroInfo.AlunosExportacao) = GenerateDataAlunos()
-        listAlunos.AddRange(GenerateDataDomestico())
+        Dim listAlunosDoms As List(Of MomentoZeroInfo.AlunosExportacao) = GenerateDataDomestico()
+        Dim idsAlunosinDoms As String() = listAlunosDoms.Select(Function(x) x.bi).Distinct().ToArray
+        listAlunos.RemoveAll(Function(x) idsAlunosinDoms.Contains(x.bi))
+        listAlunos.AddRange(listAlunosDoms)
 
         Dim infoMomento As New MomentoZeroInfo
         With infoMomento
