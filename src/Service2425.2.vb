@@ -153,9 +153,9 @@ Partial Public Class Service2425
             Dim fkEE As Integer = drMatricula.Try(InovarDal.DALENSINOBASICO.Matricula.Columns.Fk_EncarregadoEducacao, 0)
             Dim escolaMatricula As Integer = drMatricula.Try(InovarDal.DALENSINOBASICO.Turma.Columns.Fk_Escola, 0)
 
-            ' Matches on Fk_EscolaAgrupamento; the school code read from it further down has no
+            ' Matches on Pk_EscolaAgrupamento; the school code read from it further down has no
             ' Nothing check.
-            Dim escolaAgrup As InovarDal.DALIDENT.EscolasAgrupamento = lEscolas.Find(Function(x) x.Fk_EscolaAgrupamento = escolaMatricula)
+            Dim escolaAgrup As InovarDal.DALIDENT.EscolasAgrupamento = lEscolas.Find(Function(x) x.Pk_EscolaAgrupamento = escolaMatricula)
 
             Dim drAluno As DataRow() = dtIdents.Select(InovarDal.DALIDENT.IdentAluno.Columns.Pk_IdentAluno & " = " & pkAluno)
 
@@ -567,8 +567,10 @@ Partial Public Class Service2425
 
                         If existingInscricaoTurma IsNot Nothing Then
                             i = existingInscricaoTurma
+                        Else
+                            i = New AlunosExportacaoMomentoX.InscricaoTurma
                         End If
-                        exists = False
+                        exists = existingInscricaoTurma IsNot Nothing
                     End If
 
                     i.id = exportacaoService.ConstroiCodigoTurmaParaMISI(SharedVars.AnoExportar, codigoTurmaMisi, False, False, False)

@@ -335,14 +335,6 @@ Namespace InovarDal.DALIDENT
                 Return Pk_EscolaAgrupamento
             End Get
         End Property
-
-        ''' <summary>The school's key under the name the 2024/25 callers match the classes'
-        ''' Fk_Escola with, after loading the list by Pk_EscolaAgrupamento: the same value.</summary>
-        Public ReadOnly Property Fk_EscolaAgrupamento As Integer
-            Get
-                Return Pk_EscolaAgrupamento
-            End Get
-        End Property
     End Class
 
     Public Class EscolasAgrupamentoCollection
