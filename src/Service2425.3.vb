@@ -93,6 +93,7 @@ Partial Public Class Service2425
         fkProfissoesAlunos.AddRange(dtEEs.Distinct(EncarregadoEducacao.Columns.Fk_Profissao).ToList)
         fkSituacaoEmpregoAlunos.AddRange(dtEEs.Distinct(EncarregadoEducacao.Columns.Fk_SituacaoEmprego).ToList)
         fkFregs.AddRange(dtEEs.Distinct(EncarregadoEducacao.Columns.Fk_Freguesia).ToList)
+        fkCPs.AddRange(dtEEs.Distinct(EncarregadoEducacao.Columns.Fk_CodigoPostal).ToList)
 
         Dim fkProfDataTable = New InovarDal.DALMISI.Profissao_MisiCollection().Where(InovarDal.DALMISI.Profissao_Misi.Columns.Pk_ProfissaoMISI, Comparison.In, fkProfissoesAlunos).Load()
         Dim listProfAlunos = fkProfDataTable.GetList
