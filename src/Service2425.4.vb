@@ -68,7 +68,7 @@ Partial Public Class Service2425
             ' Pairs classes of the same year (14, 15 or 16) where a student of class TP is
             ' enrolled in a shift offered by another class TS.
             Dim qExtra = SQL.Q(BdItem.Outsourcing,
-                               "select tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno from M_Matricula join M_Turma TP on FK_Turma = TP.PK_Turma join M_LinhaMatricula on PK_Matricula = FK_Matricula join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular OC on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma TS on OC.FK_Turma = TS.PK_Turma where tp.FK_Ano in (14, 15, 16) and tp.FK_Ano = ts.FK_Ano and tp.PK_Turma <> ts.PK_Turma and tp.anolectivo = @AnoExportar ",
+                               "select distinct tp.PK_Turma TurmaP, ts.PK_Turma TurmaS, PK_OfertaTurno from M_Matricula join M_Turma TP on FK_Turma = TP.PK_Turma join M_LinhaMatricula on PK_Matricula = FK_Matricula join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular OC on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma TS on OC.FK_Turma = TS.PK_Turma where tp.FK_Ano in (14, 15, 16) and tp.FK_Ano = ts.FK_Ano and tp.PK_Turma <> ts.PK_Turma and tp.anolectivo = @AnoExportar ",
                                SQL.Parameter("AnoExportar", AnoExportar))
 
             For Each rPai As DataRow In qExtra.Rows 'apenas para não alterar a nomenclatura abaixo
@@ -77,7 +77,7 @@ Partial Public Class Service2425
                 Dim offT = rPai.Try("PK_OfertaTurno", 0)
 
                 Dim rTurmaP = lista2.Select("Pk_Turma = " & pkTurma).FirstOrDefault
-                Dim rTurmasSLigadas = lista2.Select("PK_OfertaTurno = " & offT)
+                Dim rTurmasSLigadas = lista2.Select("PK_OfertaTurno = " & offT & " And Pk_Turma = " & pkTurmaS)
 
                 ' Rows of the linked shift are copied under the TP class. Class id, name and
                 ' director come from TP; year, school, teacher, subject, load and shift come from
