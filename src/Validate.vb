@@ -7,7 +7,7 @@ Public Class Validate
     Dim Reader As XmlTextReader
     Private CaminhoXML As String = "C:\D\SolucaoInovar\SolucaoInovar\Tester\validacao\xml.xml"
     ''' <summary>
-    ''' Never cleared, so repeat calls on one instance add to earlier results.
+    ''' Replaced at the start of each validation call, so repeat calls do not add to earlier results.
     ''' </summary>
     Dim LinhasErro As New List(Of Integer), ListaErros As New List(Of String), ListaErrosComXml As New List(Of String)
 
@@ -25,27 +25,38 @@ Public Class Validate
     Public Function ValidaXSDVersao2(ByVal XMLPath As String, ByVal FichStruct As String, ByVal FichGlobalTypes As String) As Tuple(Of List(Of String), IList(Of String))
 
         CaminhoXML = XMLPath
+        LinhasErro = New List(Of Integer) : ListaErros = New List(Of String) : ListaErrosComXml = New List(Of String)
         Reader = New XmlTextReader(XMLPath)
-        Dim ReaderSchemaStruct As New StreamReader(FichStruct)
-        Dim ReaderSchemaGlobalTypes As New StreamReader(FichGlobalTypes)
+        Dim ReaderSchemaStruct As StreamReader = Nothing
+        Dim ReaderSchemaGlobalTypes As StreamReader = Nothing
         Dim SchemaStruct As New XmlSchema
         Dim SchemaGlobalTypes As New XmlSchema
         Dim XMLsettings As New XmlReaderSettings
-        Dim ReaderXML As XmlReader
+        Dim ReaderXML As XmlReader = Nothing
 
-        SchemaStruct = XmlSchema.Read(ReaderSchemaStruct, AddressOf ValidacaoXSD)
-        SchemaGlobalTypes = XmlSchema.Read(ReaderSchemaGlobalTypes, AddressOf ValidacaoXSD)
+        Try
+            ReaderSchemaStruct = New StreamReader(FichStruct)
+            ReaderSchemaGlobalTypes = New StreamReader(FichGlobalTypes)
 
-        XMLsettings.ValidationType = ValidationType.Schema
-        XMLsettings.Schemas.Add(SchemaStruct)
-        XMLsettings.Schemas.Add(SchemaGlobalTypes)
+            SchemaStruct = XmlSchema.Read(ReaderSchemaStruct, AddressOf ValidacaoXSD)
+            SchemaGlobalTypes = XmlSchema.Read(ReaderSchemaGlobalTypes, AddressOf ValidacaoXSD)
 
-        AddHandler XMLsettings.ValidationEventHandler, AddressOf ValidacaoXSD
+            XMLsettings.ValidationType = ValidationType.Schema
+            XMLsettings.Schemas.Add(SchemaStruct)
+            XMLsettings.Schemas.Add(SchemaGlobalTypes)
 
-        ReaderXML = XmlReader.Create(Reader, XMLsettings)
+            AddHandler XMLsettings.ValidationEventHandler, AddressOf ValidacaoXSD
 
-        While ReaderXML.Read() AndAlso ListaErrosComXml.Count <> 100
-        End While
+            ReaderXML = XmlReader.Create(Reader, XMLsettings)
+
+            While ReaderXML.Read() AndAlso ListaErrosComXml.Count <> 100
+            End While
+        Finally
+            If ReaderXML IsNot Nothing Then ReaderXML.Close()
+            Reader.Close()
+            If ReaderSchemaGlobalTypes IsNot Nothing Then ReaderSchemaGlobalTypes.Close()
+            If ReaderSchemaStruct IsNot Nothing Then ReaderSchemaStruct.Close()
+        End Try
         ConstruirErros()
 
         ValidaXSDVersao2 = New Tuple(Of List(Of String), IList(Of String))(ListaErrosComXml, ListaErros)
