@@ -155,9 +155,9 @@ Public Class EncEducacao2122
 
     ''' <summary>
     ''' Splits "CP4-CP3 Localidade" into three parts, defaulting to "0000", "000" and "".
-    ''' Example: "1000-100 Lisboa" gives cp4 "1000"; the remainder "-100 Lisboa" has first token
-    ''' "-100", which IsNumeric accepts, so cp3 is "100" and the locality is "Lisboa". Null or
-    ''' empty input returns the defaults.
+    ''' Example: "1000-100 Lisboa" or "1000 - 100 Lisboa" gives cp4 "1000"; the remainder, without
+    ''' its leading dash and spaces, is "100 Lisboa", so cp3 is "100" and the locality is "Lisboa".
+    ''' Null or empty input returns the defaults.
     ''' </summary>
     Public Shared Function SplitCP(codigoPostalLocalidade As String) As Tuple(Of String, String, String)
 
@@ -181,7 +181,7 @@ Public Class EncEducacao2122
                 If parts.Length > 1 Then
                     ' Removes every occurrence of cp4 from the input, not only the leading
                     ' one.
-                    Dim restPart = codigoPostalLocalidade.Replace(cp4, "").Trim()
+                    Dim restPart = codigoPostalLocalidade.Replace(cp4, "").Trim().TrimStart("-"c).Trim()
 
                     Dim tpart() As String = restPart.Split(" ")
                     ' A non-numeric first token means there is no CP3, so the whole remainder
@@ -190,8 +190,6 @@ Public Class EncEducacao2122
                         cp3 = "000"
                         localidade = restPart
                     Else
-                        ' The dash is stripped because the token still carries the separator,
-                        ' as in "-100".
                         cp3 = tpart(0).Replace("-", "")
                         localidade = restPart.Replace(tpart(0), "").Trim
                     End If

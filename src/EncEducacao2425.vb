@@ -208,9 +208,9 @@ Public Class EncEducacao2425
                 ' With no second piece, cp3 stays "000" and cpLocal stays empty.
                 If cp.Length > 1 Then
                     ' Example: "4700-123 Braga" splits on "-" into "4700" and "123 Braga", so cp4
-                    ' is "4700". Removing cp4 leaves "-123 Braga", seperados(0) is "-123", cp3
-                    ' becomes "123" once the dash is stripped, and cpLocal is "Braga".
-                    Dim ssSemCP4 As String = codigoPostalLocalidade.Replace(cp4, "").Trim()
+                    ' is "4700". Removing cp4 and the leading dash and spaces leaves "123 Braga",
+                    ' so cp3 is "123" and cpLocal is "Braga"; "4700 - 123 Braga" gives the same.
+                    Dim ssSemCP4 As String = codigoPostalLocalidade.Replace(cp4, "").Trim().TrimStart("-"c).Trim()
                     Dim seperados() As String = ssSemCP4.Split(" "c)
                     If String.IsNullOrEmpty(seperados(0)) Then
                         cp3 = "000"
