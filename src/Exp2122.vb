@@ -1130,7 +1130,7 @@ Public Class Exp2122
             ' Read from the enrolment row. A blank code still yields a class code ending in "_".
             Dim CodigoEscola As String = MatDecLei.Try(DAL.MatriculaDecLei357.Columns.CodigoEscola)
 
-            If ID IsNot Nothing Then
+            If ID IsNot Nothing AndAlso Not ID.IsNew Then
 
                 If ID.Id_TipoDocIdentHasValue Then
                     TipoDocIdent = ID.Id_TipoDocIdent

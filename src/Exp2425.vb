@@ -1025,8 +1025,8 @@ Public Class Exp2425
             ' The column names FK_Aluno, Pk_MatriculaDecLei357, FK_Modalidade and CodigoEscola
             ' are read by literal name from the table's full row.
             Dim IDAluno As Integer = dr("FK_Aluno")
-            ' AlunoIdent comes from New and so is never Nothing. The check below passes for
-            ' every row.
+            ' When no identity row exists the object stays new, and the check below skips the
+            ' enrolment.
             Dim AlunoIdent As New IdentAluno(IDAluno)
 
             ' The guardian relationship, education, profession and employment codes are fixed.
@@ -1075,7 +1075,7 @@ Public Class Exp2425
 
             Dim PrimNomeEE As String = DataRows.Try(dr, BasicoDAL.MatriculaDecLei357.Columns.CodigoEscola)
 
-            If Not AlunoIdent Is Nothing Then
+            If Not AlunoIdent Is Nothing AndAlso Not AlunoIdent.IsNew Then
 
                 If AlunoIdent.Id_TipoDocIdentHasValue Then
                     IDTipoDocIdent = AlunoIdent.Id_TipoDocIdent
