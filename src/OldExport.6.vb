@@ -125,7 +125,7 @@ Partial Public Class OldExport
             If Not listaDisciplinas.Contains(row("CodigoDisciplina") & "#" & row("PKDisciplina")) Then
                 Dim elementoProfessor As XElement
                 Dim listaProfessor As New List(Of XElement)
-                For Each rowDisciplina As DataRow In dt.Select("CodigoDisciplina = " & row("CodigoDisciplina") & " AND PKDisciplina = " & row("PKDisciplina") & "")
+                For Each rowDisciplina As DataRow In dt.Select("CodigoDisciplina = '" & CStr(row("CodigoDisciplina")).Replace("'", "''") & "' AND PKDisciplina = " & row("PKDisciplina") & "")
                     Dim valor As XElement = Nothing
                     ' FormadorExterno is written only for external trainers; it is left out rather
                     ' than set to false.

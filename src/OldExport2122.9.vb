@@ -220,7 +220,7 @@ Partial Class OldExport2122
             If LE.Contains(RDisc("CodigoDisciplina") & "#" & RDisc("PKDisciplina")) = False Then
                 Dim ListaE As New List(Of XElement)
                 ' The subject parameter used below comes from the first row of the group.
-                Dim R() As Data.DataRow = D.Select("CodigoDisciplina = " & RDisc("CodigoDisciplina") & " AND PKDisciplina = " & RDisc("PKDisciplina") & "")
+                Dim R() As Data.DataRow = D.Select("CodigoDisciplina = '" & CStr(RDisc("CodigoDisciplina")).Replace("'", "''") & "' AND PKDisciplina = " & RDisc("PKDisciplina") & "")
                 For Each RL In R
                     Dim PE As XElement = Nothing
                     ' FormadorExterno appears only for external teachers; internal teachers carry

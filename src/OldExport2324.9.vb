@@ -255,7 +255,7 @@ Partial Public Class OldExport2324
 
                 ' Each row matching the group's code and PK becomes its own ID_Professor, so one
                 ' subject can list several teachers.
-                For Each P As DataRow In Tabela.Select("CodigoDisciplina = " & L("CodigoDisciplina") & " AND PKDisciplina = " & L("PKDisciplina") & "")
+                For Each P As DataRow In Tabela.Select("CodigoDisciplina = '" & CStr(L("CodigoDisciplina")).Replace("'", "''") & "' AND PKDisciplina = " & L("PKDisciplina") & "")
 
                     Dim ElemId_Prof As XElement = Nothing
 

@@ -411,7 +411,7 @@ Partial Public Class OldExport2425
             If Not LDO.Contains(CStr(DR("CodigoDisciplina")) & "#" & CStr(DR("PKDisciplina"))) Then
                 ' The code is placed in the filter unquoted, so the comparison relies on it
                 ' parsing as a number.
-                Dim DRs() As DataRow = DT.Select("CodigoDisciplina = " & CStr(DR("CodigoDisciplina")) & " AND PKDisciplina = " & CStr(DR("PKDisciplina")))
+                Dim DRs() As DataRow = DT.Select("CodigoDisciplina = '" & CStr(DR("CodigoDisciplina")).Replace("'", "''") & "' AND PKDisciplina = " & CStr(DR("PKDisciplina")))
                 Dim LXE As New List(Of XElement)
                 Dim NovoElem As XElement
 
