@@ -177,7 +177,7 @@ Partial Public Class OldExport
                         ' Negative grades are exported as empty. The change is written back into
                         ' the DTO held in ListaClassificacoes, so later calls that reuse the
                         ' dictionary see the empty grade.
-                        If DRec.Nota_Disciplina.StartsWith("-") Then
+                        If DRec.Nota_Disciplina IsNot Nothing AndAlso DRec.Nota_Disciplina.StartsWith("-") Then
                             DRec.Nota_Disciplina = ""
                         End If
 
@@ -257,7 +257,7 @@ Partial Public Class OldExport
                         Select Case True
                             Case Profissional = True
                                 'Se for profissional a nota final será o exame
-                                NotaFinal = DRec.Nota_Exame
+                                NotaFinal = If(DRec.Nota_Exame Is Nothing, "", DRec.Nota_Exame)
 
                             ' Under this case only subjects 4, 5 and 168 get the exam-weighted
                             ' score. Other subjects keep Nota_Disciplina.

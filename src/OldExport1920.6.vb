@@ -215,7 +215,7 @@ Partial Public Class OldExport1920
                         ' therefore uses Nota_Exame whatever IdAno is.
                         Select Case True
                             Case Profissional
-                                PautaFinal = ClassificacaoMISI.Nota_Exame
+                                PautaFinal = If(ClassificacaoMISI.Nota_Exame Is Nothing, "", ClassificacaoMISI.Nota_Exame)
                             ' In year 13, only disciplines 4, 5 and 168 get the exam-derived final
                             ' score. Other disciplines keep Nota_Disciplina.
                             Case IdAno = 13
