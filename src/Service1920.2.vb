@@ -205,10 +205,10 @@ Partial Public Class Service1920
                 aluno.nacionalidade = GetNacionalidade(pkNacionalidade, listaNacionalidades)
 
                 ' Spaces are stripped and only a numeric value is kept, cut to its first 9
-                ' characters. For example, "912 345 678" becomes 912345678. A non-numeric phone
-                ' leaves telefone unset.
+                ' characters. For example, "912 345 678" becomes 912345678. A non-numeric phone,
+                ' or one starting with + or 00, leaves telefone unset.
                 If IsNumeric(
-                    dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim()) Then
+                    dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim()) AndAlso Not dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim().StartsWith("+") AndAlso Not dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim().StartsWith("00") Then
                     aluno.rContacto.telefone =
                         CInt(Left(dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim(),
                                   9))

@@ -168,8 +168,8 @@ Partial Public Class Service2122
             aluno.nacionalidade = GetNacionalidade(idNacionalidade, nacionList)
 
             ' The phone is kept only if it is numeric once spaces are removed, and is cut to 9
-            ' characters. Otherwise it stays unset.
-            If IsNumeric(rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim) Then
+            ' characters. Otherwise, or when it starts with + or 00, it stays unset.
+            If IsNumeric(rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim) AndAlso Not rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("+") AndAlso Not rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("00") Then
                 aluno.rContacto.telefone = Left(rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9)
             End If
             aluno.rContacto.email = rowAlu.Try(DALIDENT.IdentAluno.Columns.Email)
