@@ -110,7 +110,7 @@ Partial Public Class Service1920
         Dim alunos = GenerateInfoAlunos(momento)
         Dim domesticos = GenerateInfoDomestico(momento)
         Dim bisDomesticos = domesticos.Select(Function(x) x.bi).Distinct.ToArray
-        alunos.RemoveAll(Function(x) bisDomesticos.Contains(x.bi))
+        alunos.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso bisDomesticos.Contains(x.bi))
         alunos.AddRange(domesticos)
         Return New MomentoXInfo1920 With {.alunos = alunos, .codAgrupamento = CodigoAgrupamento(), .anoLetivo = AnoExportar & "/" & (AnoExportar + 1),
             .dataExportacao = exportacao.DataEnvio, .responsavel = exportacao.NomeResponsavel, .responsavelEmail = exportacao.EmailResponsavel,

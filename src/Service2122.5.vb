@@ -17,7 +17,7 @@ Partial Public Class Service2122
         Dim alunos = GenerateInfoAlunos(momento)
         Dim domesticos = GenerateInfoDomestico(momento)
         Dim bisDomesticos = domesticos.Select(Function(x) x.bi).Distinct.ToArray
-        alunos.RemoveAll(Function(x) bisDomesticos.Contains(x.bi))
+        alunos.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso bisDomesticos.Contains(x.bi))
         alunos.AddRange(domesticos)
         Return New MomentoXInfo2122 With {.alunos = alunos, .codAgrupamento = Service1920.CodigoAgrupamento(), .anoLetivo = SharedVars.AnoExportar & "/" & (SharedVars.AnoExportar + 1),
             .dataExportacao = exportacao.DataEnvio, .responsavel = exportacao.NomeResponsavel, .responsavelEmail = exportacao.EmailResponsavel,

@@ -52,7 +52,7 @@ Partial Public Class Service2324
         Dim listAlunos As List(Of MomentoZeroInfo.AlunosExportacao) = GenerateDataAlunos()
         Dim listAlunosDoms As List(Of MomentoZeroInfo.AlunosExportacao) = GenerateDataDomestico()
         Dim idsAlunosinDoms As String() = listAlunosDoms.Select(Function(x) x.bi).Distinct().ToArray
-        listAlunos.RemoveAll(Function(x) idsAlunosinDoms.Contains(x.bi))
+        listAlunos.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso idsAlunosinDoms.Contains(x.bi))
         listAlunos.AddRange(listAlunosDoms)
 
         Dim infoMomento As New MomentoZeroInfo
@@ -291,7 +291,7 @@ Partial Public Class Service2324
         idsAlunosinDoms = listAlunosDoms.Select(Function(x) x.bi).Distinct().ToArray
         ' Matching uses the value after the CC split, so both lists must split document numbers
         ' the same way for duplicates to be caught.
-        listAlunos.RemoveAll(Function(x) idsAlunosinDoms.Contains(x.bi))
+        listAlunos.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso idsAlunosinDoms.Contains(x.bi))
         listAlunos.AddRange(listAlunosDoms)
 
         Dim loadMomento As New MomentoXInfo2122() With {.alunos = listAlunos, .codAgrupamento = codAgrupamento}

@@ -222,7 +222,7 @@ Partial Public Class Service2425
         Dim bisDomestico As String() = alunosDomestico.Select(Function(x) x.bi).Distinct.ToArray
         ' A pupil on the home-schooling list takes precedence: any enrolled pupil with the same bi
         ' is dropped, so that pupil is exported once, with the home-schooling data.
-        alunos.RemoveAll(Function(x) bisDomestico.Contains(x.bi))
+        alunos.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso bisDomestico.Contains(x.bi))
 
         alunos.AddRange(alunosDomestico)
 
