@@ -39,8 +39,13 @@ Partial Public Class Service
         ' The returned export date and contact fields are read back from this saved record.
         exportacao.Save()
 
+        ' Home-schooled students replace enrolled ones that share a document number, as in the
+        ' later moments.
         Dim l = GenerateDataAlunos()
-        l.AddRange(GenerateDataDomestico())
+        Dim domesticos = GenerateDataDomestico()
+        Dim identificadores = domesticos.Select(Function(x) x.bi).Distinct.ToArray()
+        l.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso identificadores.Contains(x.bi))
+        l.AddRange(domesticos)
 
         ' The ano parameter only sets the year label, for example 2023 gives "2023/2024". The
         ' record and the student queries use AnoExportar.

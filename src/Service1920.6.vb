@@ -24,13 +24,17 @@ Partial Public Class Service1920
 
     ''' <summary>
     ''' Saves a new moment 0 export record and returns the enrolled students followed by the
-    ''' home-schooled ones. The year label comes from ano (2019 gives "2019/2020"); the record and
-    ''' the queries use AnoExportar. XMLBuilder2122, 2324 and 2425 use this moment 0 as well.
+    ''' home-schooled ones, who replace the enrolled ones with the same document number. The year
+    ''' label comes from ano (2019 gives "2019/2020"); the record and the queries use AnoExportar.
+    ''' XMLBuilder2122, 2324 and 2425 use this moment 0 as well.
     ''' </summary>
     Public Function LoadDataMomentoZero(ano As Integer, versao As String, responsavel As String, email As String, telefone As String, fax As String) As MomentoZeroInfo
         Dim exportacao = GuardaExportacao(0, versao, responsavel, email, telefone, fax)
         Dim alunos = GenerateDataAlunos()
-        alunos.AddRange(GenerateDataDomestico())
+        Dim domesticos = GenerateDataDomestico()
+        Dim bisDomesticos = domesticos.Select(Function(x) x.bi).Distinct.ToArray
+        alunos.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso bisDomesticos.Contains(x.bi))
+        alunos.AddRange(domesticos)
         Return New MomentoZeroInfo With {.alunos = alunos, .codAgrupamento = CodigoAgrupamento(), .anoLetivo = ano & "/" & (ano + 1),
             .dataExportacao = exportacao.DataEnvio, .responsavel = exportacao.NomeResponsavel, .responsavelEmail = exportacao.EmailResponsavel,
             .responsavelTele = exportacao.TelefoneResponsavel, .responsavelFax = exportacao.FaxResponsavel, .versao = versao}

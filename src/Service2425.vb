@@ -37,7 +37,12 @@ Partial Public Class Service2425
         alunos = GenerateDataAlunos()
 
         'Obter os alunos domésticos
-        alunos.AddRange(GenerateDataDomestico)
+        Dim alunosDomestico = GenerateDataDomestico()
+        ' A pupil on the home-schooling list replaces any enrolled pupil with the same bi, as in
+        ' the later moments.
+        Dim bisDomestico As String() = alunosDomestico.Select(Function(x) x.bi).Distinct.ToArray
+        alunos.RemoveAll(Function(x) Not String.IsNullOrEmpty(x.bi) AndAlso bisDomestico.Contains(x.bi))
+        alunos.AddRange(alunosDomestico)
 
         ' The school year label comes from ano, e.g. 2024 gives "2024/2025".
         Dim momentoZeroInfo As MomentoZeroInfo = New MomentoZeroInfo() With {.alunos = alunos, .codAgrupamento = codAgrup, .anoLetivo = ano & "/" & CInt(ano + 1), .dataExportacao = exportacao.DataEnvio, .responsavel = exportacao.NomeResponsavel, .responsavelEmail = exportacao.EmailResponsavel, .responsavelTele = exportacao.TelefoneResponsavel, .responsavelFax = exportacao.FaxResponsavel, .versao = versao}

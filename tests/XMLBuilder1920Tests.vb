@@ -30,9 +30,9 @@ Public Class XMLBuilder1920Tests
                      {e.Element("NomeResponsavelPreenchimento").Value, e.Element("EmailResponsavel").Value, e.Element("TelefoneResponsavel").Value,
                       e.Element("FaxResponsavel").Value, e.Element("Software_versao").Value})
         Assert.Equal({"100377", "2019/2020", "0"}, {xml.Element("Codigo_Agrup").Value, xml.Element("AnoEscolar").Value, xml.Element("Momento").Value})
-        ' 27 basic and secondary enrolments, 5 home-schooled, 2 professional, 2 recurrent, 2
+        ' 26 basic and secondary enrolments, 5 home-schooled, 2 professional, 2 recurrent, 2
         ' Decree-Law 357, 2 EFA
-        Assert.Equal(40, Nomes(xml).Length)
+        Assert.Equal(39, Nomes(xml).Length)
         Assert.Contains("Nuno Ramos", Nomes(xml))
         Dim ana = Aluno(xml, "Ana Sousa")
         Assert.Equal("20001", ana.Attribute("NumerAl").Value)
@@ -180,10 +180,11 @@ Public Class XMLBuilder1920Tests
         Assert.Equal("Secundario Recorrente Ano=11 Rec_Curso=62 RegimeFrequencia=1", nivel("Lara Simoes"))
         Assert.Equal("Secundario Recorrente Ano=11 Rec_Curso=62 RegimeFrequencia=0", nivel("Mario Toste"))
         Assert.Equal("Secundario DL357 Modalidade=2", nivel("Hélio Vale"))
-        ' Fabio Lima is both enrolled (11th year) and registered for individual teaching
+        ' Fabio Lima is both enrolled (11th year) and registered for individual teaching: the
+        ' registration replaces the enrolment
         Dim fabio = xml.Element("Alunos").Elements("Aluno").Where(Function(a) a.Element("Identificacao").Element("Nome").Value = "Fabio Lima").
             Select(Function(a) String.Join(" ", a.Element("InformacaoEscolar").Element("EnsinoMatricula").Descendants().Select(Function(x) x.Name.LocalName))).ToArray()
-        Assert.Equal({"Secundario RegularCH Ano Curso", "Secundario Individual Ano"}, fabio)
+        Assert.Equal({"Secundario Individual Ano"}, fabio)
     End Sub
 
     <Fact>
