@@ -117,6 +117,7 @@ Partial Public Class Service1920
             EEs.Distinct(EncarregadoEducacao.Columns.Fk_SituacaoEmprego).ToList())
         pksFreguesias.AddRange(
             EEs.Distinct(EncarregadoEducacao.Columns.Fk_Freguesia).ToList())
+        listaPksCodigoPostal.AddRange(EEs.Distinct(EncarregadoEducacao.Columns.Fk_CodigoPostal).ToList())
 
         Dim listaProfissoes = New Profissao_MisiCollection().Where(
             Profissao_Misi.Columns.Pk_ProfissaoMISI, SubSonic.Comparison.In, pkProfissao).Load().GetList()

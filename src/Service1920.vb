@@ -94,6 +94,7 @@ Partial Public Class Service1920
         allFormacaoAcademicaAlunos.AddRange(DataTables.Distinct(allEEsT, DALIDENT.EncarregadoEducacao.Columns.Fk_FormacaoProfissional).ToList)
         allProfissoesAlunos.AddRange(DataTables.Distinct(allEEsT, DALIDENT.EncarregadoEducacao.Columns.Fk_Profissao).ToList)
         allSitEmpAlunos.AddRange(DataTables.Distinct(allEEsT, DALIDENT.EncarregadoEducacao.Columns.Fk_SituacaoEmprego).ToList)
+        allCP.AddRange(DataTables.Distinct(allEEsT, DALIDENT.EncarregadoEducacao.Columns.Fk_CodigoPostal).ToList)
 
 
         Dim tableProfissoes = New DALMISI.Profissao_MisiCollection().Where(DALMISI.Profissao_Misi.Columns.Pk_ProfissaoMISI, SubSonic.Comparison.In, allProfissoesAlunos).Load().GetList()

@@ -135,6 +135,7 @@ Partial Public Class Service2122
         idsProfissao.AddRange(InovarMais.Core.Extensions.Data.DataTables.Distinct(encarregados, DALIDENT.EncarregadoEducacao.Columns.Fk_Profissao).ToList)
         'Situacao Emprego
         idsSituacaoEmp.AddRange(InovarMais.Core.Extensions.Data.DataTables.Distinct(encarregados, DALIDENT.EncarregadoEducacao.Columns.Fk_SituacaoEmprego).ToList)
+        idsCodigosPostais.AddRange(InovarMais.Core.Extensions.Data.DataTables.Distinct(encarregados, DALIDENT.EncarregadoEducacao.Columns.Fk_CodigoPostal).ToList)
 
 
         'Only get infomration of the ones we need

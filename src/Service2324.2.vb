@@ -110,6 +110,7 @@ Partial Public Class Service2324
 
         listaProfissoesID.AddRange(dtEEs.Distinct(DALIDENT.EncarregadoEducacao.Columns.Fk_Profissao).ToList())
         listaSitEmpregoID.AddRange(dtEEs.Distinct(DALIDENT.EncarregadoEducacao.Columns.Fk_SituacaoEmprego).ToList())
+        listaCPsID.AddRange(dtEEs.Distinct(DALIDENT.EncarregadoEducacao.Columns.Fk_CodigoPostal).ToList())
 
 
         Dim listaProfissoesMisi = (New DALMISI.Profissao_MisiCollection().Where(DALMISI.Profissao_Misi.Columns.Pk_ProfissaoMISI, Comparison.In, listaProfissoesID).Load()).GetList()

@@ -98,6 +98,7 @@ Partial Public Class Service2324
         Profissao.AddRange(EEs.Distinct(EncarregadoEducacao.Columns.Fk_Profissao).ToList)
         SitEmprego.AddRange(EEs.Distinct(EncarregadoEducacao.Columns.Fk_SituacaoEmprego).ToList)
         Freguesias.AddRange(EEs.Distinct(EncarregadoEducacao.Columns.Fk_Freguesia).ToList)
+        CPs.AddRange(EEs.Distinct(EncarregadoEducacao.Columns.Fk_CodigoPostal).ToList)
 
         ' carrega a información necessária
         Dim Profissao_Misi = New Profissao_MisiCollection().Where(DALMISI.Profissao_Misi.Columns.Pk_ProfissaoMISI, Comparison.In, Profissao).Load.GetList()
