@@ -642,9 +642,11 @@ Partial Public Class Service2122
 
                         If Not turmaPrincipalAluno Is Nothing Then
                             inscricaoTurmaAluno = turmaPrincipalAluno
+                        Else
+                            inscricaoTurmaAluno = New MomentoXInfo2122.AlunosExportacaoMomentoX.InscricaoTurma
                         End If
                         ' ignorar turma secundária (já está adicionada à turma principal)
-                        alterada = False
+                        alterada = Not turmaPrincipalAluno Is Nothing
                     End If
 
                     ' These run for new and reused records alike, so a reused record takes the
