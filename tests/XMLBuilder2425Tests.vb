@@ -70,6 +70,17 @@ Public Class XMLBuilder2425Tests
     End Sub
 
     <Fact>
+    Public Sub AHomeSchooledStudentsGuardianIsPrintedWithTheirOwnPostalCode()
+        ' Ana Castro, Eva's guardian, lives at a postal code that no student has.
+        EscolaExemplo(("misi", "INSERT INTO T_Codigos_Postais (Id, Codigo, CP3, Localidade) VALUES (50003, '4710', '100', 'Braga');"),
+                      ("ident", "UPDATE EncarregadoEducacao SET Fk_CodigoPostal = 50003 WHERE Pk_EncarregadoEducacao = 50017;"))
+
+        Dim eva = Example.Program.Domestico("2425", 2024, 1, Opcoes).Item1.Single(Function(a) a.Element("Identificacao").Element("Nome").Value = "Eva Marques Castro")
+
+        Assert.Equal({"4710", "100", "Braga"}, eva.Descendants("DadosEE").Single().Element("Contacto").Element("CodigoPostal").Elements().Select(Function(e) e.Value).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub EachMomentReadsTheEnrolmentsGradesAndAbsencesOfItsOwnWindow()
         EscolaExemplo()
 
