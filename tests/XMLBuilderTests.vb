@@ -85,6 +85,17 @@ Public Class XMLBuilderTests
     End Sub
 
     <Fact>
+    Public Sub AHomeSchooledStudentWithNoDocumentNumberLeavesTheEnrolledOnesWithNoneInTheExport()
+        ' Eva Matos is enrolled and Bernardo Cruz home-schooled, neither with a document number.
+        School.OpenSample("base", ("ident", "UPDATE IdentAluno SET OutroDocIdent = NULL WHERE Pk_IdentAluno IN (10005, 10025);"))
+
+        Dim nomes = Alunos(Momento(2)).Select(Function(a) a.Element("Identificacao").Element("Nome").Value).ToList()
+
+        Assert.Contains("Eva Matos", nomes)
+        Assert.Contains("Bernardo Cruz", nomes)
+    End Sub
+
+    <Fact>
     Public Sub EachMomentTakesTheEnrolmentsGradesAndAbsencesOfItsOwnDateWindow()
         EscolaExemplo()
         Dim m1 = Momento(1)
