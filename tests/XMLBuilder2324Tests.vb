@@ -73,6 +73,18 @@ Public Class XMLBuilder2324Tests
     End Sub
 
     <Fact>
+    Public Sub ATransferredStudentIsPrintedWithTheSchoolHeWentTo()
+        ' Ana Sousa's enrolment (40001) was transferred on 2 October to another school.
+        School.OpenSample("2324", ("basico", "UPDATE M_Matricula SET Fk_SituacaoDaMatricula = 3, DataSituacaoDaMatricula = '2023-10-02 00:00:00' WHERE Pk_Matricula = 40001;
+            INSERT INTO M_MatriculaTransferida (Pk_MatriculaTransferida, Fk_Matricula, Fk_TipologiaEscolaMISI, NomeEscola) VALUES (1, 40001, 2, 'Escola de Fafe');"))
+
+        Dim xml = Example.Program.Momento("2324", 2023, 2, Cabecalho)
+
+        Dim para = Aluno(xml, "Ana Sousa").Element("InformacaoEscolar").Element("TransferidoPara")
+        Assert.Equal({"2", "Escola de Fafe"}, {para?.Attribute("Destino").Value, para?.Value})
+    End Sub
+
+    <Fact>
     Public Sub EachMomentReadsTheGradesAndAbsencesOfItsOwnPeriod()
         EscolaExemplo()
 
