@@ -96,6 +96,14 @@ Public Class XMLBuilderTests
     End Sub
 
     <Fact>
+    Public Sub TheSocialSupportBracketIsTheLetterThatStandsAlone()
+        ' Eva Matos' bracket is written out in full.
+        School.OpenSample("base", ("basico", "UPDATE M_Matricula SET EscalaoAse = 'Escalão B' WHERE Pk_Matricula = 10005;"))
+
+        Assert.Equal("1", Aluno(Momento(2), "Eva Matos").Element("InformacaoEscolar").Element("BeneficiarioSASE").Value)
+    End Sub
+
+    <Fact>
     Public Sub EachMomentTakesTheEnrolmentsGradesAndAbsencesOfItsOwnDateWindow()
         EscolaExemplo()
         Dim m1 = Momento(1)
