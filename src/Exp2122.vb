@@ -241,8 +241,8 @@ Public Class Exp2122
             Dim ResidenciaEE As String = ""
             Dim CP4EE As String = ""
             Dim FreguesiaEE As String = ""
-            Dim ConcelhoEE As String = ""
             Dim DistritoEE As String = ""
+            Dim ConcelhoEE As String = ""
             Dim TelefoneEE As String = ""
             Dim EmailEE As String = ""
 
@@ -318,16 +318,16 @@ Public Class Exp2122
                     Dim IDFreguesia As Integer = row.Try(Profissional.DAL.EncarregadoEducacao.Columns.Fk_Freguesia, 0)
                     Dim DistritoConcelhoFreguesia = servPaises.GetDistritoConcelhoFreguesia(IDFreguesia, _ListaFreguesias)
 
-                    ' Item1 is the parish, Item2 the district and Item3 the municipality. The next
+                    ' Item1 is the parish, Item2 the municipality and Item3 the district. The next
                     ' two fallbacks run only when the parish lookup leaves a part empty.
                     FreguesiaEE = DistritoConcelhoFreguesia.Item1
-                    DistritoEE = DistritoConcelhoFreguesia.Item2
-                    ConcelhoEE = DistritoConcelhoFreguesia.Item3
-                    If ConcelhoEE = "" Then
-                        ConcelhoEE = servPaises.GetDistrito(row.Try(Profissional.DAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
-                    End If
+                    ConcelhoEE = DistritoConcelhoFreguesia.Item2
+                    DistritoEE = DistritoConcelhoFreguesia.Item3
                     If DistritoEE = "" Then
-                        DistritoEE = servPaises.GetConcelho(row.Try(Profissional.DAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
+                        DistritoEE = servPaises.GetDistrito(row.Try(Profissional.DAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
+                    End If
+                    If ConcelhoEE = "" Then
+                        ConcelhoEE = servPaises.GetConcelho(row.Try(Profissional.DAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
                     End If
                     TelefoneEE = row.Try(InovarDal.DALIDENT.EncarregadoEducacao.Columns.Telefone)
                     EmailEE = row.Try(InovarDal.DALIDENT.EncarregadoEducacao.Columns.Email)
@@ -588,8 +588,8 @@ Public Class Exp2122
                                                            ResidenciaEE,
                                                            CP4EE,
                                                            FreguesiaEE,
-                                                           DistritoEE,
                                                            ConcelhoEE,
+                                                           DistritoEE,
                                                            TelefoneEE,
                                                            EmailEE,
                                                            aluno.Identificacao.NFiscal,
@@ -724,8 +724,8 @@ Public Class Exp2122
             Dim ResidenciaEE As String = ""
             Dim CP4EE As String = ""
             Dim FreguesiaEE As String = ""
-            Dim ConcelhoEE As String = ""
             Dim DistritoEE As String = ""
+            Dim ConcelhoEE As String = ""
             Dim TelefoneEE As String = ""
             Dim EmailEE As String = ""
 
@@ -789,13 +789,13 @@ Public Class Exp2122
                     Dim DistritoConcelhoFreguesia = servPaises.GetDistritoConcelhoFreguesia(IDFreguesia, _ListaFreguesias)
 
                     FreguesiaEE = DistritoConcelhoFreguesia.Item1
-                    DistritoEE = DistritoConcelhoFreguesia.Item2
-                    ConcelhoEE = DistritoConcelhoFreguesia.Item3
-                    If ConcelhoEE = "" Then
-                        ConcelhoEE = servPaises.GetDistrito(row.Try(InovarRecorrenteDAL.DAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
-                    End If
+                    ConcelhoEE = DistritoConcelhoFreguesia.Item2
+                    DistritoEE = DistritoConcelhoFreguesia.Item3
                     If DistritoEE = "" Then
-                        DistritoEE = servPaises.GetConcelho(row.Try(InovarRecorrenteDAL.DAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
+                        DistritoEE = servPaises.GetDistrito(row.Try(InovarRecorrenteDAL.DAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
+                    End If
+                    If ConcelhoEE = "" Then
+                        ConcelhoEE = servPaises.GetConcelho(row.Try(InovarRecorrenteDAL.DAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
                     End If
                     TelefoneEE = row.Try(InovarRecorrenteDAL.DAL.EncarregadoEducacao.Columns.Telefone)
                     EmailEE = row.Try(InovarRecorrenteDAL.DAL.EncarregadoEducacao.Columns.Email)
@@ -1028,8 +1028,8 @@ Public Class Exp2122
                                                            ResidenciaEE,
                                                            CP4EE,
                                                            FreguesiaEE,
-                                                           DistritoEE,
                                                            ConcelhoEE,
+                                                           DistritoEE,
                                                            TelefoneEE,
                                                            EmailEE,
                                                            aluno.Identificacao.NFiscal,
@@ -1163,8 +1163,8 @@ Public Class Exp2122
                 Dim ResidenciaEE As String = ""
                 Dim CP4EE As String = ""
 
-                Dim DistritoEE As String = ""
                 Dim ConcelhoEE As String = ""
+                Dim DistritoEE As String = ""
                 Dim FreguesiaEE As String = ""
 
                 Dim TelefoneEE As String = ""
@@ -1200,8 +1200,8 @@ Public Class Exp2122
                 Dim DistritoConcelhoFreguesia = servPaises.GetDistritoConcelhoFreguesia(ID.Id_Freguesia_Residencia, _ListaFreguesias)
 
                 FreguesiaEE = DistritoConcelhoFreguesia.Item1
-                DistritoEE = DistritoConcelhoFreguesia.Item2
-                ConcelhoEE = DistritoConcelhoFreguesia.Item3
+                ConcelhoEE = DistritoConcelhoFreguesia.Item2
+                DistritoEE = DistritoConcelhoFreguesia.Item3
                 ' The guardian phone is always the first landline, while Telefone below prefers
                 ' the mobile.
                 TelefoneEE = ID.TELEFONE1
@@ -1302,7 +1302,7 @@ Public Class Exp2122
                                                 CodDistritoResidenciaMisi, CodConcelhoResidenciaMisi, CodFregResMisi, IDServicoSocial, NumeroServicoSocial,
                                                 IDEducacao, EscalaoAbono, TComp, TIntern, transpEstudante, escA, AlunoComNee, dispEsp, AlunoTemplano, IDAnoCurricularDoAluno, IDAnoReferencia, 0, AlunoEscalaoCEI, sClubeAberto, TipoContrato, False, 2, False,
                                                 NomeEE, TipoDocCodEE, DigitoEE, DocumentoEE, NacimentoEE,
-                                                SexoEE, NifEE, ResidenciaEE, CP4EE, FreguesiaEE, DistritoEE, ConcelhoEE, TelefoneEE, EmailEE,
+                                                SexoEE, NifEE, ResidenciaEE, CP4EE, FreguesiaEE, ConcelhoEE, DistritoEE, TelefoneEE, EmailEE,
                                                ID.NFiscal, Nbenef, ID.NumUnicoMISI))
             End If
 
