@@ -231,9 +231,9 @@ Public Class Exp2425
             Dim EEMail As String = ""
             Dim EENif As String = ""
             Dim EECP As String = ""
-            Dim EECodDistNasc As String = ""
-            Dim EECodConcNasc As String = ""
-            Dim EECodFreguNasc As String = ""
+            Dim EECodFreguesia As String = ""
+            Dim EECodConcelho As String = ""
+            Dim EECodDistrito As String = ""
             Dim EEMorada As String = ""
 
             'Dados do EE
@@ -284,17 +284,17 @@ Public Class Exp2425
                         Dim IDCP As Integer = DataRows.Try(dr, ProfDAL.EncarregadoEducacao.Columns.Fk_CodigoPostal, 0)
                         EECP = Servico.GetFullCP(IDCP, ListaCodPostais)
                         Dim FreguesiaResidencia As Integer = DataRows.Try(dr, ProfDAL.EncarregadoEducacao.Columns.Fk_Freguesia, 0)
-                        ' The tuple holds the district, municipality and parish codes, in that
+                        ' The tuple holds the parish, municipality and district codes, in that
                         ' order, for the guardian's parish.
                         Dim tup = Servico.GetDistritoConcelhoFreguesia(FreguesiaResidencia, Me._ListaFreguesias)
-                        EECodDistNasc = tup.Item1
-                        EECodConcNasc = tup.Item2
-                        EECodFreguNasc = tup.Item3
+                        EECodFreguesia = tup.Item1
+                        EECodConcelho = tup.Item2
+                        EECodDistrito = tup.Item3
 
-                        If EECodFreguNasc = "" Then EECodFreguNasc = Servico.GetDistrito(DataRows.Try(dr, ProfDAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
+                        If EECodDistrito = "" Then EECodDistrito = Servico.GetDistrito(DataRows.Try(dr, ProfDAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
                         ' When the parish gives no municipality code, the guardian's own
                         ' Fk_Concelho is used instead.
-                        If EECodConcNasc = "" Then EECodConcNasc = Servico.GetConcelho(DataRows.Try(dr, ProfDAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
+                        If EECodConcelho = "" Then EECodConcelho = Servico.GetConcelho(DataRows.Try(dr, ProfDAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
 
                         EETelefone = DataRows.Try(dr, EncarregadoEducacao.Columns.Telefone)
                         EEMail = DataRows.Try(dr, EncarregadoEducacao.Columns.Email)
@@ -558,8 +558,8 @@ Public Class Exp2425
                                            TemInternet, HasTrabEstudante, IDEscalaoASE2, HasNEE, IDDespacho50, False, IDAnoFrequencia2, IDAnoFrequencia2, IDCursoParaMisi, False, "", TipoContratoME, False, DataRows.Try(dr, "ReduzTurma", 2),
                                            DataRows.Try(Of Boolean)(dr, ProfDAL.Matricula.Columns.AlunoCEI, False),
                                            EENome, EETipoDocIdent, EENumIdent, EENumDoc,
-                                           EEDataNasc, EESexo, EENif, EEMorada, EECP, EECodDistNasc,
-                                           EECodConcNasc, EECodFreguNasc, EETelefone, EEMail, AlunoIdent.NFiscal, NumBeneficiarioSS, AlunoIdent.NumUnicoMISI))
+                                           EEDataNasc, EESexo, EENif, EEMorada, EECP, EECodFreguesia,
+                                           EECodConcelho, EECodDistrito, EETelefone, EEMail, AlunoIdent.NFiscal, NumBeneficiarioSS, AlunoIdent.NumUnicoMISI))
 
                     ' The student is recorded only after the DTO is added, which is what makes
                     ' later rows for the same student skip.
@@ -701,9 +701,9 @@ Public Class Exp2425
             Dim EEMail As String = ""
             Dim EENif As String = ""
             Dim EECP As String = ""
-            Dim EECodDistNasc As String = ""
-            Dim EECodConcNasc As String = ""
-            Dim EECodFreguNasc As String = ""
+            Dim EECodFreguesia As String = ""
+            Dim EECodConcelho As String = ""
+            Dim EECodDistrito As String = ""
             Dim EEMorada As String = ""
 
             'Dados do EE
@@ -742,12 +742,12 @@ Public Class Exp2425
                         EECP = Servico.GetFullCP(IDCP, ListaCodPostais)
                         Dim FreguesiaResidencia As Integer = DataRows.Try(dr, RecDAL.EncarregadoEducacao.Columns.Fk_Freguesia, 0)
                         Dim tup = Servico.GetDistritoConcelhoFreguesia(FreguesiaResidencia, Me._ListaFreguesias)
-                        EECodDistNasc = tup.Item1
-                        EECodConcNasc = tup.Item2
-                        EECodFreguNasc = tup.Item3
+                        EECodFreguesia = tup.Item1
+                        EECodConcelho = tup.Item2
+                        EECodDistrito = tup.Item3
 
-                        If EECodFreguNasc = "" Then EECodFreguNasc = Servico.GetDistrito(DataRows.Try(dr, RecDAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
-                        If EECodConcNasc = "" Then EECodConcNasc = Servico.GetConcelho(DataRows.Try(dr, RecDAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
+                        If EECodDistrito = "" Then EECodDistrito = Servico.GetDistrito(DataRows.Try(dr, RecDAL.EncarregadoEducacao.Columns.Fk_Distrito, 0), _ListaDistritos)
+                        If EECodConcelho = "" Then EECodConcelho = Servico.GetConcelho(DataRows.Try(dr, RecDAL.EncarregadoEducacao.Columns.Fk_Concelho, 0), _ListaConcelhos)
 
                         EETelefone = DataRows.Try(dr, RecDAL.EncarregadoEducacao.Columns.Telefone)
                         EEMail = DataRows.Try(dr, RecDAL.EncarregadoEducacao.Columns.Email)
@@ -977,8 +977,8 @@ Public Class Exp2425
                                    CodigoProfissaoEE, SituacaoEmpEE, CodAlunoDistrito, CodAlunoConcelho, AlunoFreguesia, IDEntidade, NumSegSoc, EscInicia, EscAbono, TemComputador,
                                    TemInternet, HasTrabEstudante, IDEscalaoASE2, HasNEE, IDDespacho50, False, IDAnoFrequencia2, IDAnoFrequencia2, IDCursoParaMisi, False, "", TipoContratoME, False, DataRows.Try(dr, "ReduzTurma", 2), False,
                                    EENome, EETipoDocIdent, EENumIdent, EENumDoc,
-                                   EEDataNasc, EESexo, EENif, EEMorada, EECP, EECodDistNasc,
-                                   EECodConcNasc, EECodFreguNasc, EETelefone, EEMail, AlunoIdent.NFiscal, NumBeneficiarioSS, AlunoIdent.NumUnicoMISI))
+                                   EEDataNasc, EESexo, EENif, EEMorada, EECP, EECodFreguesia,
+                                   EECodConcelho, EECodDistrito, EETelefone, EEMail, AlunoIdent.NFiscal, NumBeneficiarioSS, AlunoIdent.NumUnicoMISI))
 
                     _ListaAlunosIncluidos.Add(AlunoIdent.Pk_IdentAluno)
 
@@ -1067,9 +1067,9 @@ Public Class Exp2425
             Dim EENif As String = ""
             Dim EEMorada As String = ""
             Dim EECP As String = ""
-            Dim EECodDistNasc As String = ""
-            Dim EECodConcNasc As String = ""
-            Dim EECodFreguNasc As String = ""
+            Dim EECodFreguesia As String = ""
+            Dim EECodConcelho As String = ""
+            Dim EECodDistrito As String = ""
             Dim EETelefone As String = ""
             Dim EEMail As String = ""
 
@@ -1132,9 +1132,9 @@ Public Class Exp2425
                 EECP = Servico.GetFullCP(AlunoIdent.Id_Codigo_Postal, {cpaux}.ToList())
                 Dim FreguesiaResidencia As Integer = AlunoIdent.Id_Freguesia_Residencia
                 Dim tup = Servico.GetDistritoConcelhoFreguesia(FreguesiaResidencia, Me._ListaFreguesias)
-                EECodDistNasc = tup.Item1
-                EECodConcNasc = tup.Item2
-                EECodFreguNasc = tup.Item3
+                EECodFreguesia = tup.Item1
+                EECodConcelho = tup.Item2
+                EECodDistrito = tup.Item3
 
                 EETelefone = AlunoIdent.TELEFONE1
                 EEMail = AlunoIdent.Email
@@ -1250,8 +1250,8 @@ Public Class Exp2425
                                 NumSegSoc, EscInicia, EscAbono, TemComputador, TemInternet, HasTrabEstudante, IDEscalaoASE, NEE,
                                 IDDespacho50, HasEscalaoDespacho50, IDAnoFreq, IDAnoEquiv, 0, ContratoEMFB, Morada, ContratoID, False, 2, False,
                                 EENome, EETipoDocIdent, EENumIdent, EENumDoc,
-                                EEDataNasc, EESexo, EENif, EEMorada, EECP, EECodDistNasc,
-                                EECodConcNasc, EECodFreguNasc, EETelefone, EEMail, AlunoIdent.NFiscal, NumBeneficiarioSS, AlunoIdent.NumUnicoMISI))
+                                EEDataNasc, EESexo, EENif, EEMorada, EECP, EECodFreguesia,
+                                EECodConcelho, EECodDistrito, EETelefone, EEMail, AlunoIdent.NFiscal, NumBeneficiarioSS, AlunoIdent.NumUnicoMISI))
 
             End If
 
