@@ -495,7 +495,7 @@ Namespace InovarDal.DALIDENT
         Public Property ModifiedOn As Date?
     End Class
 
-    ''' <summary>Imported (Imports InovarDal.DALIDENT.AlunoBE) by OldExport2122.7.vb, which uses none
+    ''' <summary>Imported (Imports InovarDal.DALIDENT.AlunoBE) by OldExport2122.Classificacoes.vb, which uses none
     ''' of its members; not a table.</summary>
     Public Class AlunoBE
     End Class
