@@ -264,7 +264,7 @@ Partial Public Class OldExport
                             Case Profissional = False AndAlso (Ano.Fk_NivelEnsino = 4 AndAlso TurmaAluno.AnoLectivo >= NivelEnsinoConstants.EBProgramaAnoImplementacao)
 
                                 If {4, 5, 168}.Contains(DRec.FK_Disciplina) Then
-                                    'TRACK #153371 - Acrescentado nota de exame de 2 fase à consignação na nota final MISI.
+                                    'Acrescentado nota de exame de 2 fase à consignação na nota final MISI.
                                     NotaFinal = New UtilService().TryGetValue(ServicoExames.GetFinalScoreByMatricula(DRec.Nota_Exame, DRec.NotaExameFaseDois, acores, Ano.Fk_NivelEnsino, DRec.Externo, TurmaAluno.AnoLectivo, Matricula.Pk_Matricula, DRec.FK_Disciplina, DRec.PK_GrupoOpcaoDisciplinar), "")
                                 End If
                             Case Profissional = False AndAlso Ano.Fk_NivelEnsino = 2

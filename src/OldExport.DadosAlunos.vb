@@ -40,7 +40,7 @@ Partial Public Class OldExport
         Dim escola As New DALIDENT.Escola(IDEscola)
         ' This flag is computed once per call and passed only to Matricula, for vocational and
         ' adult-return students.
-        Dim is0HD As Boolean = escola.Fk_Dre = 6
+        Dim EscolaAcores As Boolean = escola.Fk_Dre = 6
 
 
         If ListaAlunosProfissional IsNot Nothing Then
@@ -117,14 +117,14 @@ Partial Public Class OldExport
                     ' Each grouping entry must hold at least three strings, and the first two must
                     ' convert to Integer. Otherwise the index or the implicit conversion throws
                     ' and the whole export stops.
-                    Dim pkAnoletivo As Integer = ListaTurmaAgrupadasMISI_Prof(AlunoProfissional.PK_Turma)(0)
+                    Dim IDTurmaAgrupada As Integer = ListaTurmaAgrupadasMISI_Prof(AlunoProfissional.PK_Turma)(0)
                     Dim pkEscola As Integer = ListaTurmaAgrupadasMISI_Prof(AlunoProfissional.PK_Turma)(1)
                     Dim pkTurma As String = ListaTurmaAgrupadasMISI_Prof(AlunoProfissional.PK_Turma)(2)
 
                     ' Only the first entry of the grouping list goes into the rebuilt code,
                     ' together with the school year. The True, False, False flags match the
                     ' vocational flags passed first to Matricula below.
-                    codigoMisi = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, pkAnoletivo, True, False, False)
+                    codigoMisi = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
 
                 End If
 
@@ -157,7 +157,7 @@ Partial Public Class OldExport
                                                           ListaFaltasProfissional,
                                                           Nothing,
                                                           AlunoProfissional.Aluno_PIEF,
-                                                          ListaTurmaAgrupadasMISI_Prof, is0HD, AlunoProfissional.reduzTurma, AlunoProfissional.aec, AlunoProfissional.cei)
+                                                          ListaTurmaAgrupadasMISI_Prof, EscolaAcores, AlunoProfissional.reduzTurma, AlunoProfissional.aec, AlunoProfissional.cei)
 
 
                 Dim extrasProf As XElement = OutraInformacao(AlunoProfissional.Subsidio_SSCGA,
@@ -258,7 +258,7 @@ Partial Public Class OldExport
                                                          Nothing,
                                                          Nothing,
                                                          Nothing,
-                                                         ListaFaltasRecorrente, AlunoRecorrente.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, is0HD,
+                                                         ListaFaltasRecorrente, AlunoRecorrente.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores,
                                                          AlunoRecorrente.reduzTurma, AlunoRecorrente.aec,
                                                          AlunoRecorrente.cei)
 

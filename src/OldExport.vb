@@ -23,7 +23,7 @@ Partial Public Class OldExport
         Dim objEscola As New InovarDal.DALIDENT.Escola(IDEscola)
         ' The region flag is worked out once per school and passed only to Matricula for the
         ' vocational and recurrent records. The other two record kinds do not receive it.
-        Dim isRAM As Boolean = objEscola.Fk_Dre = 6
+        Dim EscolaAcores As Boolean = objEscola.Fk_Dre = 6
 
         If ListaAlunosProfissional IsNot Nothing Then
             For Each aluno As DTODadosAlunoMISI In ListaAlunosProfissional
@@ -56,20 +56,20 @@ Partial Public Class OldExport
                 ' least three items, and the first two must convert with CInt, or the conversion
                 ' throws.
                 If ListaTurmaAgrupadasMISI_Prof.ContainsKey(aluno.PK_Turma) Then
-                    Dim anoFreq As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(aluno.PK_Turma)(0))
+                    Dim IDTurmaAgrupada As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(aluno.PK_Turma)(0))
                     Dim silaAno As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(aluno.PK_Turma)(1))
                     Dim silaTur As String = CStr(ListaTurmaAgrupadasMISI_Prof(aluno.PK_Turma)(2))
                     ' For a grouped class, the student's own class code is replaced by one built
                     ' from the school year and the grade in item 0. The True, False, False flags
                     ' mark the vocational kind, the same way as in the Matricula call below.
-                    CodTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, anoFreq, True, False, False)
+                    CodTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
                 End If
 
                 Dim xmlMatricula As XElement
                 ' The flags True, False, False select the vocational kind. Classifications go in
                 ' the first dictionary slot and absences in the first absence slot, with Nothing
                 ' in the slots used by other kinds.
-                xmlMatricula = Matricula(True, False, False, aluno.FK_AnoTurma, aluno.FK_AnoTurma, aluno.PK_Matricula, aluno.PK_Turma, CodTurmaMISI, aluno.Codigo_Escola, aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, aluno.Trabalhador_Estudante, aluno.Escalao_ASE, aluno.Aluno_Deficiente, aluno.Despacho_502005, aluno.Cod_CursoME, aluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, isRAM, aluno.reduzTurma, aluno.aec, aluno.cei)
+                xmlMatricula = Matricula(True, False, False, aluno.FK_AnoTurma, aluno.FK_AnoTurma, aluno.PK_Matricula, aluno.PK_Turma, CodTurmaMISI, aluno.Codigo_Escola, aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, aluno.Trabalhador_Estudante, aluno.Escalao_ASE, aluno.Aluno_Deficiente, aluno.Despacho_502005, aluno.Cod_CursoME, aluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, aluno.reduzTurma, aluno.aec, aluno.cei)
 
                 Dim xmlOutraInformacao As XElement
                 xmlOutraInformacao = OutraInformacao(aluno.Subsidio_SSCGA, aluno.Numero_SSCGA, aluno.Escalao_EIniciativas, aluno.Escalao_AbonoFamilia, aluno.Tem_Computador, aluno.Tem_Internet)
@@ -104,7 +104,7 @@ Partial Public Class OldExport
                 ' Recurrent students keep CodigoTurma_Misi as stored, with no grouped-class code
                 ' rebuilt here. Their absences go in the second absence slot, one position after
                 ' the vocational ones.
-                xmlMatricula = Matricula(False, True, False, aluno.FK_AnoTurma, aluno.FK_AnoTurma, aluno.PK_Matricula, aluno.PK_Turma, aluno.CodigoTurma_Misi, aluno.Codigo_Escola, aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, aluno.Trabalhador_Estudante, aluno.Escalao_ASE, aluno.Aluno_Deficiente, aluno.Despacho_502005, aluno.Cod_CursoME, aluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, isRAM, aluno.reduzTurma, aluno.aec, aluno.cei)
+                xmlMatricula = Matricula(False, True, False, aluno.FK_AnoTurma, aluno.FK_AnoTurma, aluno.PK_Matricula, aluno.PK_Turma, aluno.CodigoTurma_Misi, aluno.Codigo_Escola, aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, aluno.Trabalhador_Estudante, aluno.Escalao_ASE, aluno.Aluno_Deficiente, aluno.Despacho_502005, aluno.Cod_CursoME, aluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, aluno.reduzTurma, aluno.aec, aluno.cei)
 
                 Dim xmlOutraInformacao As XElement
                 xmlOutraInformacao = OutraInformacao(aluno.Subsidio_SSCGA, aluno.Numero_SSCGA, aluno.Escalao_EIniciativas, aluno.Escalao_AbonoFamilia, aluno.Tem_Computador, aluno.Tem_Internet)

@@ -25,7 +25,7 @@ Partial Public Class OldExport1920
         Dim NovoLista As List(Of XElement) = New List(Of XElement)
 
         'Informação global
-        Dim EscolaRegular As Boolean = New Escola(IDEscola).Fk_Dre = 6
+        Dim EscolaAcores As Boolean = New Escola(IDEscola).Fk_Dre = 6
 
         'Profissional
         If ListaAlunosProfissional IsNot Nothing Then
@@ -63,12 +63,12 @@ Partial Public Class OldExport1920
                 If ListaTurmaAgrupadasMISI_Prof.ContainsKey(item.PK_Turma) Then
                     ' Each grouped-class entry must hold at least three strings, or indexing (1)
                     ' and (2) throws. Element 0 must convert to Integer.
-                    Dim CodCursoMEAgrupado As Integer = ListaTurmaAgrupadasMISI_Prof(item.PK_Turma)(0)
+                    Dim IDTurmaAgrupada As Integer = ListaTurmaAgrupadasMISI_Prof(item.PK_Turma)(0)
                     Dim CodCurriculoAlternativoAgrupado As Integer = ListaTurmaAgrupadasMISI_Prof(item.PK_Turma)(1)
                     Dim CodCursoDGEEC = ListaTurmaAgrupadasMISI_Prof(item.PK_Turma)(2)
                     ' For a grouped class, the class code built here replaces the student's own
                     ' CodigoTurma_Misi.
-                    CodigoTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, CodCursoMEAgrupado, True, False, False)
+                    CodigoTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
                 End If
 
 
@@ -77,7 +77,7 @@ Partial Public Class OldExport1920
                 ' profissional slot.
                 Dim Matricula = Me.Matricula(True, False, False, item.FK_AnoTurma, item.FK_AnoTurma, item.PK_Matricula, item.PK_Turma, CodigoTurmaMISI, item.Codigo_Escola, item.PK_Aluno, AnoLectivo, MomentoExportacao,
                                                  DataInicio, DataFim, DataMaxima, item.Trabalhador_Estudante,
-                                                 item.Escalao_ASE, item.Aluno_Deficiente, item.Despacho_502005, item.Cod_CursoME, item.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, item.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaRegular, item.reduzTurma, item.aec)
+                                                 item.Escalao_ASE, item.Aluno_Deficiente, item.Despacho_502005, item.Cod_CursoME, item.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, item.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, item.reduzTurma, item.aec)
 
                 Dim OutraInfo = OutraInformacao(item.Subsidio_SSCGA, item.Numero_SSCGA, item.Escalao_EIniciativas, item.Escalao_AbonoFamilia, item.Tem_Computador, item.Tem_Internet, item.NIF_Aluno)
 
@@ -119,7 +119,7 @@ Partial Public Class OldExport1920
                 ' though the grouped dictionary is still passed on.
                 Dim Matricula = Me.Matricula(False, True, False, item.FK_AnoTurma, item.FK_AnoTurma, item.PK_Matricula, item.PK_Turma, item.CodigoTurma_Misi, item.Codigo_Escola, item.PK_Aluno, AnoLectivo, MomentoExportacao,
                                                  DataInicio, DataFim, DataMaxima, item.Trabalhador_Estudante,
-                                                 item.Escalao_ASE, item.Aluno_Deficiente, item.Despacho_502005, item.Cod_CursoME, item.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, item.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaRegular, item.reduzTurma, item.aec)
+                                                 item.Escalao_ASE, item.Aluno_Deficiente, item.Despacho_502005, item.Cod_CursoME, item.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, item.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, item.reduzTurma, item.aec)
 
                 Dim OutraInfo = OutraInformacao(item.Subsidio_SSCGA, item.Numero_SSCGA, item.Escalao_EIniciativas, item.Escalao_AbonoFamilia, item.Tem_Computador, item.Tem_Internet, item.NIF_Aluno)
 

@@ -25,7 +25,7 @@ Partial Public Class OldExport1920
 
         ' Computed once per call, not per student. It is true only for schools whose Fk_Dre is
         ' 6, and it is passed unchanged to every professional and recurrent Matricula.
-        Dim NovoCodigoCursoMISI As Boolean = (New InovarDal.DALIDENT.Escola(IDEscola).Fk_Dre = 6)
+        Dim EscolaAcores As Boolean = (New InovarDal.DALIDENT.Escola(IDEscola).Fk_Dre = 6)
 
         If ListaAlunosProfissional IsNot Nothing Then
             For Each d In ListaAlunosProfissional
@@ -54,19 +54,19 @@ Partial Public Class OldExport1920
                 ' keep their own CodigoTurma_Misi.
                 If ListaTurmaAgrupadasMISI_Prof.ContainsKey(d.PK_Turma) Then
                     ' A grouped entry must hold at least three strings. The first two are
-                    ' converted to Integer and throw if they are not numeric. Only Nivel goes
+                    ' converted to Integer and throw if they are not numeric. Only IDTurmaAgrupada goes
                     ' into the rebuilt code.
-                    Dim Nivel As Integer = ListaTurmaAgrupadasMISI_Prof(d.PK_Turma)(0)
+                    Dim IDTurmaAgrupada As Integer = ListaTurmaAgrupadasMISI_Prof(d.PK_Turma)(0)
                     Dim AnoTurma As Integer = ListaTurmaAgrupadasMISI_Prof(d.PK_Turma)(1)
                     Dim Letra As String = ListaTurmaAgrupadasMISI_Prof(d.PK_Turma)(2)
                     ' For a class in a combined group, the combined code replaces the class
                     ' code, so every class in that group reports the same code to MISI.
-                    codigoMisi = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, Nivel, True, False, False)
+                    codigoMisi = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
                 End If
                 ' The three leading flags select the path, and the professional path sets the
                 ' first one. Professional absences go in the first absence slot and the
                 ' recurrent slot is Nothing. The recurrent call below swaps both.
-                Dim Matricula As XElement = Me.Matricula(True, False, False, d.FK_AnoTurma, d.FK_AnoTurma, d.PK_Matricula, d.PK_Turma, codigoMisi, d.Codigo_Escola, d.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, d.Trabalhador_Estudante, d.Escalao_ASE, d.Aluno_Deficiente, d.Despacho_502005, d.Cod_CursoME, d.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, d.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, NovoCodigoCursoMISI, d.reduzTurma, d.aec)
+                Dim Matricula As XElement = Me.Matricula(True, False, False, d.FK_AnoTurma, d.FK_AnoTurma, d.PK_Matricula, d.PK_Turma, codigoMisi, d.Codigo_Escola, d.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, d.Trabalhador_Estudante, d.Escalao_ASE, d.Aluno_Deficiente, d.Despacho_502005, d.Cod_CursoME, d.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, d.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, d.reduzTurma, d.aec)
                 Dim OutraInformacao As XElement = Me.OutraInformacao(d.Subsidio_SSCGA, d.Numero_SSCGA, d.Escalao_EIniciativas, d.Escalao_AbonoFamilia, d.Tem_Computador, d.Tem_Internet, d.NIF_Aluno)
                 Dim Raiz As XElement = Me.Raiz(d.ID_MatriculaMISI, Identificacao, Contacto, Pai, Mae, EncEduc, Matricula, OutraInformacao)
                 ListaRetorno.Add(Raiz)
@@ -91,7 +91,7 @@ Partial Public Class OldExport1920
                 Dim EncEduc As XElement = EncarregadoEducacao1920(d.Codigo_EE, d.Naturalidade_EE, d.Nacionalidade_EE, d.Formacao_EE, d.Profissao_EE, d.Emprego_EE, d.nomeEE, d.tipoBIEE, d.digitoControloBIEE, d.BIEE, d.dataNascimentoEE, d.sexoEE, d.nifEE, d.moradaEE, d.cpCompletoEE, d.codFreguesiaEE, d.codConcelhoEE, d.codDistritoEE, d.telefoneEE, d.emailEE)
                 ' Recurrent classes never get a combined code here. CodigoTurma_Misi is sent
                 ' as stored, and the recurrent grouping dictionary goes only to Matricula.
-                Dim Matricula As XElement = Me.Matricula(False, True, False, d.FK_AnoTurma, d.FK_AnoTurma, d.PK_Matricula, d.PK_Turma, d.CodigoTurma_Misi, d.Codigo_Escola, d.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, d.Trabalhador_Estudante, d.Escalao_ASE, d.Aluno_Deficiente, d.Despacho_502005, d.Cod_CursoME, d.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, d.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, NovoCodigoCursoMISI, d.reduzTurma, d.aec)
+                Dim Matricula As XElement = Me.Matricula(False, True, False, d.FK_AnoTurma, d.FK_AnoTurma, d.PK_Matricula, d.PK_Turma, d.CodigoTurma_Misi, d.Codigo_Escola, d.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, d.Trabalhador_Estudante, d.Escalao_ASE, d.Aluno_Deficiente, d.Despacho_502005, d.Cod_CursoME, d.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, d.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, d.reduzTurma, d.aec)
                 Dim OutraInformacao As XElement = Me.OutraInformacao(d.Subsidio_SSCGA, d.Numero_SSCGA, d.Escalao_EIniciativas, d.Escalao_AbonoFamilia, d.Tem_Computador, d.Tem_Internet, d.NIF_Aluno)
                 Dim Raiz As XElement = Me.Raiz(d.ID_MatriculaMISI, Identificacao, Contacto, Pai, Mae, EncEduc, Matricula, OutraInformacao)
                 ListaRetorno.Add(Raiz)

@@ -35,21 +35,21 @@ Partial Public Class OldExport2122
 
             TemDisciplinas = True
 
-            Dim ClassificacoesAulo As XElement = Nothing
+            Dim ElementoDisciplina As XElement = Nothing
 
             If Trim(DisciplinaMatricula.Parametro_MISI) <> "" Then
-                ClassificacoesAulo = <Disciplina Parametro=<%= DisciplinaMatricula.Parametro_MISI %>>
+                ElementoDisciplina = <Disciplina Parametro=<%= DisciplinaMatricula.Parametro_MISI %>>
                                          <%= DisciplinaMatricula.Codigo_MISI %>
                                      </Disciplina>
             Else
 
-                ClassificacoesAulo = <Disciplina>
+                ElementoDisciplina = <Disciplina>
                                          <%= DisciplinaMatricula.Codigo_MISI %>
                                      </Disciplina>
             End If
 
             ContentsClassificacoesFinais.Add(<Classificacoes>
-                                                 <%= ClassificacoesAulo %>
+                                                 <%= ElementoDisciplina %>
                                                  <Classificacao>
                                                      <%= Mid(If(DisciplinaMatricula.Nota_Avaliacao = "0", "", DisciplinaMatricula.Nota_Avaliacao), 1, 32) %>
                                                  </Classificacao>
@@ -57,10 +57,10 @@ Partial Public Class OldExport2122
                                                  <FaltasInjustificadas>0</FaltasInjustificadas>
                                              </Classificacoes>)
 
-            ' ClassificacoesAulo already belongs to the final entry, so this entry gets a clone of
+            ' ElementoDisciplina already belongs to the final entry, so this entry gets a clone of
             ' it. The empty Classificacao here is what the EX block reports for every subject.
             ContentsClassificacoesFormativas.Add(<Classificacoes>
-                                                     <%= ClassificacoesAulo %>
+                                                     <%= ElementoDisciplina %>
                                                      <Classificacao></Classificacao>
                                                      <FaltasJustificadas>0</FaltasJustificadas>
                                                      <FaltasInjustificadas>0</FaltasInjustificadas>
@@ -143,9 +143,9 @@ Partial Public Class OldExport2122
 
         If ListaClassificacoes.ContainsKey(IDMatricula) And Trim(TipoAval) <> "" Then
 
-            Dim TerInos As Boolean = False
+            Dim TemDisciplinas As Boolean = False
 
-            Dim ClassificacoesAulo As XElement = Nothing
+            Dim ElementoDisciplina As XElement = Nothing
 
             For Each ClassifAlunoDisc In ListaClassificacoes(IDMatricula)
 
@@ -165,18 +165,18 @@ Partial Public Class OldExport2122
 
                 ' This is set only after the filters pass, so a list where every subject is
                 ' skipped produces no AvaliacaoDesc.
-                TerInos = True
+                TemDisciplinas = True
 
-                ClassificacoesAulo = Nothing
+                ElementoDisciplina = Nothing
                 Dim Alinea As XElement = Nothing
 
                 If Trim(ClassifAlunoDisc.Parametro_Disciplina) <> "" Then
-                    ClassificacoesAulo = <Disciplina Parametro=<%= ClassifAlunoDisc.Parametro_Disciplina %>>
+                    ElementoDisciplina = <Disciplina Parametro=<%= ClassifAlunoDisc.Parametro_Disciplina %>>
                                              <%= ClassifAlunoDisc.CodMISI_Disc %>
                                          </Disciplina>
                 Else
 
-                    ClassificacoesAulo = <Disciplina>
+                    ElementoDisciplina = <Disciplina>
                                              <%= ClassifAlunoDisc.CodMISI_Disc %>
                                          </Disciplina>
                 End If
@@ -193,12 +193,12 @@ Partial Public Class OldExport2122
                 ' Absences are not summed for first-cycle students, so they are reported as 0.
                 If Not AlunosPrimeiroCiclo Then
                     If ListaFaltas.ContainsKey(IDMatricula) Then
-                        For Each Faluta In ListaFaltas(IDMatricula)
+                        For Each Falta In ListaFaltas(IDMatricula)
                             ' Absences add up over every row with the same curricular matrix and
                             ' term. For example, rows of 3 and 2 justified absences give 5.
-                            If Faluta.FK_MatrizCurricular = ClassifAlunoDisc.FK_MatrizCurricular AndAlso Faluta.Periodo_Lectivo = TipoAvaliPeriodo Then
-                                FaltasJust += Faluta.Faltas_Justificadas
-                                FaltasInjust += Faluta.Faltas_Injustificadas
+                            If Falta.FK_MatrizCurricular = ClassifAlunoDisc.FK_MatrizCurricular AndAlso Falta.Periodo_Lectivo = TipoAvaliPeriodo Then
+                                FaltasJust += Falta.Faltas_Justificadas
+                                FaltasInjust += Falta.Faltas_Injustificadas
                             End If
                         Next
                     End If
@@ -212,7 +212,7 @@ Partial Public Class OldExport2122
                 ' A grade of "0" is sent empty and any grade is cut to 32 characters. Each absence
                 ' count is capped at 300, so 412 is sent as 300.
                 Dim Classificacao = <Classificacoes>
-                                        <%= ClassificacoesAulo %>
+                                        <%= ElementoDisciplina %>
                                         <Classificacao>
                                             <%= Mid(If(ClassifAlunoDisc.Nota_Disciplina = "0", "", ClassifAlunoDisc.Nota_Disciplina), 1, 32) %>
                                         </Classificacao>
@@ -225,7 +225,7 @@ Partial Public Class OldExport2122
 
             Next
 
-            If TerInos Then
+            If TemDisciplinas Then
                 If Trim(TipoAval) <> "" Then
                     Dim AvaliacaoDesc = <AvaliacaoDesc>
                                             <TipoAval><%= TipoAval %></TipoAval>
@@ -262,9 +262,9 @@ Partial Public Class OldExport2122
 
         If ListaClassificacoes.ContainsKey(IDMatricula) Then
 
-            Dim TerInos As Boolean = False
+            Dim TemDisciplinas As Boolean = False
 
-            Dim ClassificacoesAulo As XElement = Nothing
+            Dim ElementoDisciplina As XElement = Nothing
 
             For Each ClassifAlunoDisc In ListaClassificacoes(IDMatricula)
 
@@ -279,18 +279,18 @@ Partial Public Class OldExport2122
                 End If
 
 
-                TerInos = True
+                TemDisciplinas = True
 
-                ClassificacoesAulo = Nothing
+                ElementoDisciplina = Nothing
                 Dim Alinea As XElement = Nothing
 
                 If Trim(ClassifAlunoDisc.Parametro_Disciplina) <> "" Then
-                    ClassificacoesAulo = <Disciplina Parametro=<%= ClassifAlunoDisc.Parametro_Disciplina %>>
+                    ElementoDisciplina = <Disciplina Parametro=<%= ClassifAlunoDisc.Parametro_Disciplina %>>
                                              <%= ClassifAlunoDisc.CodMISI_Disc %>
                                          </Disciplina>
                 Else
 
-                    ClassificacoesAulo = <Disciplina>
+                    ElementoDisciplina = <Disciplina>
                                              <%= ClassifAlunoDisc.CodMISI_Disc %>
                                          </Disciplina>
                 End If
@@ -325,12 +325,12 @@ Partial Public Class OldExport2122
 
                 If Not AlunosPrimeiroCiclo Then
                     If ListaFaltas.ContainsKey(IDMatricula) Then
-                        For Each Faluta In ListaFaltas(IDMatricula)
+                        For Each Falta In ListaFaltas(IDMatricula)
                             ' Final absences add up every row of the matrix with a period of 3 or
                             ' lower, before the 300 cap. For example, 4, 6 and 5 give 15.
-                            If Faluta.FK_MatrizCurricular = ClassifAlunoDisc.FK_MatrizCurricular And Faluta.Periodo_Lectivo <= 3 Then
-                                FaltasJust += Faluta.Faltas_Justificadas
-                                FaltasInjust += Faluta.Faltas_Injustificadas
+                            If Falta.FK_MatrizCurricular = ClassifAlunoDisc.FK_MatrizCurricular And Falta.Periodo_Lectivo <= 3 Then
+                                FaltasJust += Falta.Faltas_Justificadas
+                                FaltasInjust += Falta.Faltas_Injustificadas
                             End If
                         Next
                     End If
@@ -344,7 +344,7 @@ Partial Public Class OldExport2122
                 ' Alinea is never assigned in this function, so FN entries never carry an
                 ' Averbamento.
                 Dim Classificacao = <Classificacoes>
-                                        <%= ClassificacoesAulo %>
+                                        <%= ElementoDisciplina %>
                                         <Classificacao>
                                             <%= Mid(If(scoreDiscipInSave = "0", "", scoreDiscipInSave), 1, 32) %>
                                         </Classificacao>
@@ -357,8 +357,8 @@ Partial Public Class OldExport2122
 
             Next
 
-            ' TipoAval is fixed to FN here, so only TerInos decides whether the block is emitted.
-            If TerInos Then
+            ' TipoAval is fixed to FN here, so only TemDisciplinas decides whether the block is emitted.
+            If TemDisciplinas Then
                 Dim AvaliacaoDesc = <AvaliacaoDesc>
                                         <TipoAval><%= TipoAval %></TipoAval>
                                         <%= ClassificacoesAula %>

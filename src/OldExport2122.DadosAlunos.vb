@@ -38,9 +38,9 @@ Partial Public Class OldExport2122
 
         ' The flag is passed only to the professional and recurrent enrolments. Each call loads
         ' the school record once to read its Fk_Dre.
-        Dim EscolaWelvoLia As Boolean = False
+        Dim EscolaAcores As Boolean = False
         If New DALIDENT.Escola(IDEscola).Fk_Dre = 6 Then
-            EscolaWelvoLia = True
+            EscolaAcores = True
         End If
 
         'Alunos do Profissional
@@ -80,10 +80,10 @@ Partial Public Class OldExport2122
                 ' and 1 must convert with CInt or the export throws. The dictionary must not be
                 ' Nothing while this list has students.
                 If ListaTurmaAgrupadasMISI_Prof.ContainsKey(Aluno.PK_Turma) Then
-                    Dim CodigoAnoReferencia_Prof As Integer = CInt(ListaTurmaAgrupadasMISI_Prof.Item(Aluno.PK_Turma)(0))
+                    Dim IDTurmaAgrupada As Integer = CInt(ListaTurmaAgrupadasMISI_Prof.Item(Aluno.PK_Turma)(0))
                     Dim CodigoCursoBase_Prof As Integer = CInt(ListaTurmaAgrupadasMISI_Prof.Item(Aluno.PK_Turma)(1))
                     Dim TurmaAgrupada_Prof As String = ListaTurmaAgrupadasMISI_Prof.Item(Aluno.PK_Turma)(2)
-                    TurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, CodigoAnoReferencia_Prof, True, False, False)
+                    TurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
 
                 End If
                 ' The three leading flags select the professional path (True, False, False). The
@@ -95,7 +95,7 @@ Partial Public Class OldExport2122
                 AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, _
                 Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, _
                 Aluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, _
-                ListaFaltasProfissional, Nothing, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaWelvoLia, _
+                ListaFaltasProfissional, Nothing, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, _
                 Aluno.reduzTurma, Aluno.aec)
 
                 Dim outraInfo As XElement = OutraInformacao(Aluno.Subsidio_SSCGA, Aluno.Numero_SSCGA, _
@@ -140,7 +140,7 @@ Partial Public Class OldExport2122
                 MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, _
                 Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, _
                 Aluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, _
-                ListaFaltasRecorrente, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaWelvoLia, Aluno.reduzTurma, Aluno.aec)
+                ListaFaltasRecorrente, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, Aluno.reduzTurma, Aluno.aec)
 
                 Dim outraInfo As XElement = OutraInformacao(Aluno.Subsidio_SSCGA, Aluno.Numero_SSCGA, _
                 Aluno.Escalao_EIniciativas, Aluno.Escalao_AbonoFamilia, Aluno.Tem_Computador, Aluno.Tem_Internet, Aluno.NIF_Aluno, Aluno.SNS_Aluno, _

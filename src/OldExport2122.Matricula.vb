@@ -124,7 +124,6 @@ Partial Public Class OldExport2122
                         Dim situacao As Integer = DadosPIEF.Item1
                         Data = DadosPIEF.Item2
 
-                        'MELHORIA TAREFA 262362                     
                         If (situacao = 0) Then
                             ' A zero from the PIEF check is exported as situation 1, dated
                             ' from field 1 of the enrolment values.

@@ -25,7 +25,7 @@ Partial Public Class OldExport2122
         Dim OutraInfo As XElement
         ' The school's authority is looked up once per export and passed to every Matricula
         ' call rather than queried for each student.
-        Dim isNorteg As Boolean = (New InovarDal.DALIDENT.Escola(IDEscola)).Fk_Dre = 6
+        Dim EscolaAcores As Boolean = (New InovarDal.DALIDENT.Escola(IDEscola)).Fk_Dre = 6
         Dim codTurmaMISI As String
 
         '===========================
@@ -56,17 +56,17 @@ Partial Public Class OldExport2122
                     ' are converted from String to Integer or read here, so a short list or a
                     ' non-numeric entry throws. Going by the names, entry 0 is the entry year,
                     ' 1 the exit year and 2 the base course.
-                    Dim anoEntrada As Integer = ListaTurmaAgrupadasMISI_Prof(dadosAluno.PK_Turma)(0)
+                    Dim IDTurmaAgrupada As Integer = ListaTurmaAgrupadasMISI_Prof(dadosAluno.PK_Turma)(0)
                     Dim anoSaida As Integer = ListaTurmaAgrupadasMISI_Prof(dadosAluno.PK_Turma)(1)
                     Dim anoCursoBase As String = ListaTurmaAgrupadasMISI_Prof(dadosAluno.PK_Turma)(2)
                     ' The stored class code is replaced with one built from the entry year, so
                     ' every grade in a grouped class exports the same code. The True, False,
                     ' False flags match the regime flags passed to Matricula below.
-                    codTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, anoEntrada, True, False, False)
+                    codTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
                 End If
                 ' FK_AnoTurma is passed for both year arguments. Arguments left as Nothing
                 ' belong to the other regime.
-                DadosMatricula = Me.Matricula(True, False, False, dadosAluno.FK_AnoTurma, dadosAluno.FK_AnoTurma, dadosAluno.PK_Matricula, dadosAluno.PK_Turma, codTurmaMISI, dadosAluno.Codigo_Escola, dadosAluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, dadosAluno.Trabalhador_Estudante, dadosAluno.Escalao_ASE, dadosAluno.Aluno_Deficiente, dadosAluno.Despacho_502005, dadosAluno.Cod_CursoME, dadosAluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, dadosAluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, isNorteg, dadosAluno.reduzTurma, dadosAluno.aec)
+                DadosMatricula = Me.Matricula(True, False, False, dadosAluno.FK_AnoTurma, dadosAluno.FK_AnoTurma, dadosAluno.PK_Matricula, dadosAluno.PK_Turma, codTurmaMISI, dadosAluno.Codigo_Escola, dadosAluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, dadosAluno.Trabalhador_Estudante, dadosAluno.Escalao_ASE, dadosAluno.Aluno_Deficiente, dadosAluno.Despacho_502005, dadosAluno.Cod_CursoME, dadosAluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, dadosAluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, dadosAluno.reduzTurma, dadosAluno.aec)
 
                 OutraInfo = Me.OutraInformacao(dadosAluno.Subsidio_SSCGA, dadosAluno.Numero_SSCGA, dadosAluno.Escalao_EIniciativas, dadosAluno.Escalao_AbonoFamilia, dadosAluno.Tem_Computador, dadosAluno.Tem_Internet, dadosAluno.NIF_Aluno, dadosAluno.SNS_Aluno, dadosAluno.NumUnicoAluno)
                 txtMISI = Me.Raiz(dadosAluno.ID_MatriculaMISI, Identificacao, Contacto, Pai, Mae, EE, DadosMatricula, OutraInfo)
@@ -84,7 +84,7 @@ Partial Public Class OldExport2122
                 ' Recurrent students keep their stored class code unchanged, although their
                 ' grouped-class list is still passed on to Matricula. The second regime flag
                 ' is the one set here.
-                DadosMatricula = Me.Matricula(False, True, False, dadosAluno.FK_AnoTurma, dadosAluno.FK_AnoTurma, dadosAluno.PK_Matricula, dadosAluno.PK_Turma, dadosAluno.CodigoTurma_Misi, dadosAluno.Codigo_Escola, dadosAluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, dadosAluno.Trabalhador_Estudante, dadosAluno.Escalao_ASE, dadosAluno.Aluno_Deficiente, dadosAluno.Despacho_502005, dadosAluno.Cod_CursoME, dadosAluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, dadosAluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, isNorteg, dadosAluno.reduzTurma, dadosAluno.aec)
+                DadosMatricula = Me.Matricula(False, True, False, dadosAluno.FK_AnoTurma, dadosAluno.FK_AnoTurma, dadosAluno.PK_Matricula, dadosAluno.PK_Turma, dadosAluno.CodigoTurma_Misi, dadosAluno.Codigo_Escola, dadosAluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, dadosAluno.Trabalhador_Estudante, dadosAluno.Escalao_ASE, dadosAluno.Aluno_Deficiente, dadosAluno.Despacho_502005, dadosAluno.Cod_CursoME, dadosAluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, dadosAluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, dadosAluno.reduzTurma, dadosAluno.aec)
                 OutraInfo = Me.OutraInformacao(dadosAluno.Subsidio_SSCGA, dadosAluno.Numero_SSCGA, dadosAluno.Escalao_EIniciativas, dadosAluno.Escalao_AbonoFamilia, dadosAluno.Tem_Computador, dadosAluno.Tem_Internet, dadosAluno.NIF_Aluno, dadosAluno.SNS_Aluno, dadosAluno.NumUnicoAluno)
                 txtMISI = Me.Raiz(dadosAluno.ID_MatriculaMISI, Identificacao, Contacto, Pai, Mae, EE, DadosMatricula, OutraInfo)
                 listaTXT.Add(txtMISI)

@@ -127,13 +127,13 @@ Partial Public Class OldExport2324
         If ListaClassificacoes.ContainsKey(IDMatricula) And Trim(TipoAval) <> "" Then
 
             Dim classificao As XElement = Nothing
-            Dim NSalunosComAvaliacao As Boolean = False
+            Dim TemDisciplinas As Boolean = False
             For Each ClassificacaoAluno As DTOClassificacoesMISI In ListaClassificacoes(IDMatricula)
                 ' Subjects with a blank or "0" code are left out.
                 If Not (Trim(ClassificacaoAluno.CodMISI_Disc) = "" Or ClassificacaoAluno.CodMISI_Disc = "0") Then
                     ' For first-cycle pupils only subjects 4, 5 and 168 are exported.
                     If AlunosPrimeiroCiclo = False OrElse {4, 5, 168}.Contains(ClassificacaoAluno.FK_Disciplina) Then
-                        NSalunosComAvaliacao = True
+                        TemDisciplinas = True
 
                         Dim Disciplina As XElement = Nothing
                         Dim Averbamento As XElement = Nothing
@@ -188,7 +188,7 @@ Partial Public Class OldExport2324
             Next
             ' An AvaliacaoDesc is emitted only if at least one subject passed the filters above.
             ' Otherwise the list comes back empty.
-            If NSalunosComAvaliacao = True AndAlso Trim(TipoAval) <> "" Then
+            If TemDisciplinas = True AndAlso Trim(TipoAval) <> "" Then
                 classificao = <AvaliacaoDesc>
                                   <TipoAval><%= TipoAval %></TipoAval>
                                   <%= ResultadoClassificoes %>
@@ -220,11 +220,11 @@ Partial Public Class OldExport2324
         Dim ExamesService As New EnsinoBasico.ExamesService
 
         If ListaClassificacoes.ContainsKey(IDMatricula) Then
-            Dim NSalunosComAvaliacao As Boolean = False
+            Dim TemDisciplinas As Boolean = False
             For Each Classificacoes As DTOClassificacoesMISI In ListaClassificacoes(IDMatricula)
                 If Not (Trim(Classificacoes.CodMISI_Disc) = "" Or Classificacoes.CodMISI_Disc = "0") Then
                     If AlunosPrimeiroCiclo = False OrElse {4, 5, 168}.Contains(Classificacoes.FK_Disciplina) Then
-                        NSalunosComAvaliacao = True
+                        TemDisciplinas = True
                         Dim Disciplina As XElement = Nothing
                         Dim Averbamento As XElement = Nothing
 
@@ -291,7 +291,7 @@ Partial Public Class OldExport2324
                     End If
                 End If
             Next
-            If NSalunosComAvaliacao = True Then
+            If TemDisciplinas = True Then
 
                 Dim ResultadoAvaliacoes As XElement = <AvaliacaoDesc>
                                                           <TipoAval><%= TipoAval %></TipoAval>

@@ -14,7 +14,7 @@ Partial Public Class OldExport2324
         Dim Escola As New DALIDENT.Escola(IDEscola)
         ' True only when the school's Fk_Dre is 6; the flag is passed to Matricula for every
         ' vocational and recurrent student.
-        Dim EstaEscolaEdE = (Escola.Fk_Dre = 6)
+        Dim EscolaAcores = (Escola.Fk_Dre = 6)
         Dim CodigoTurma As String
         Dim elIdentificacao As XElement
         Dim elContacto As XElement
@@ -53,16 +53,16 @@ Partial Public Class OldExport2324
                 ' Entries 0 and 1 must convert to Integer, and the list needs at least three
                 ' entries, or this block throws.
                 If ListaTurmaAgrupadasMISI_Prof.ContainsKey(itemEle.PK_Turma) Then
-                    Dim AnoTurmaAux As Integer = ListaTurmaAgrupadasMISI_Prof(itemEle.PK_Turma)(0)
+                    Dim IDTurmaAgrupada As Integer = ListaTurmaAgrupadasMISI_Prof(itemEle.PK_Turma)(0)
                     Dim ModalidadeAux As Integer = ListaTurmaAgrupadasMISI_Prof(itemEle.PK_Turma)(1)
                     Dim LetraTurmaAux As String = ListaTurmaAgrupadasMISI_Prof(itemEle.PK_Turma)(2)
-                    CodigoTurma = Me.ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, AnoTurmaAux, True, False, False)
+                    CodigoTurma = Me.ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
                 End If
 
                 ' The three flags True, False, False mark the vocational path; only the vocational
                 ' grades and absences go in their positional slots, and the other sources are
                 ' Nothing.
-                elMatricula = Me.Matricula(True, False, False, itemEle.FK_AnoTurma, itemEle.FK_AnoTurma, itemEle.PK_Matricula, itemEle.PK_Turma, CodigoTurma, itemEle.Codigo_Escola, itemEle.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, itemEle.Trabalhador_Estudante, itemEle.Escalao_ASE, itemEle.Aluno_Deficiente, itemEle.Despacho_502005, itemEle.Cod_CursoME, itemEle.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, itemEle.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EstaEscolaEdE, itemEle.reduzTurma, itemEle.aec)
+                elMatricula = Me.Matricula(True, False, False, itemEle.FK_AnoTurma, itemEle.FK_AnoTurma, itemEle.PK_Matricula, itemEle.PK_Turma, CodigoTurma, itemEle.Codigo_Escola, itemEle.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, itemEle.Trabalhador_Estudante, itemEle.Escalao_ASE, itemEle.Aluno_Deficiente, itemEle.Despacho_502005, itemEle.Cod_CursoME, itemEle.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, itemEle.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, itemEle.reduzTurma, itemEle.aec)
                 extras = OutraInformacao(itemEle.Subsidio_SSCGA, itemEle.Numero_SSCGA, itemEle.Escalao_EIniciativas, itemEle.Escalao_AbonoFamilia, itemEle.Tem_Computador, itemEle.Tem_Internet, itemEle.NIF_Aluno, itemEle.SNS_Aluno, itemEle.NumUnicoAluno)
                 elRaiz = Me.Raiz(itemEle.ID_MatriculaMISI, elIdentificacao, elContacto, elPai, elMae, elEncarregadoEducacao, elMatricula, extras)
                 dadosAluno.Add(elRaiz)
@@ -91,7 +91,7 @@ Partial Public Class OldExport2324
                 End If
                 ' Flags False, True, False mark the recurrent path; the recurrent absences occupy
                 ' the slot after the empty vocational one.
-                elMatricula = Me.Matricula(False, True, False, itemEle.FK_AnoTurma, itemEle.FK_AnoTurma, itemEle.PK_Matricula, itemEle.PK_Turma, itemEle.CodigoTurma_Misi, itemEle.Codigo_Escola, itemEle.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, itemEle.Trabalhador_Estudante, itemEle.Escalao_ASE, itemEle.Aluno_Deficiente, itemEle.Despacho_502005, itemEle.Cod_CursoME, itemEle.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, itemEle.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EstaEscolaEdE, itemEle.reduzTurma, itemEle.aec)
+                elMatricula = Me.Matricula(False, True, False, itemEle.FK_AnoTurma, itemEle.FK_AnoTurma, itemEle.PK_Matricula, itemEle.PK_Turma, itemEle.CodigoTurma_Misi, itemEle.Codigo_Escola, itemEle.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, itemEle.Trabalhador_Estudante, itemEle.Escalao_ASE, itemEle.Aluno_Deficiente, itemEle.Despacho_502005, itemEle.Cod_CursoME, itemEle.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, itemEle.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, itemEle.reduzTurma, itemEle.aec)
                 extras = OutraInformacao(itemEle.Subsidio_SSCGA, itemEle.Numero_SSCGA, itemEle.Escalao_EIniciativas, itemEle.Escalao_AbonoFamilia, itemEle.Tem_Computador, itemEle.Tem_Internet, itemEle.NIF_Aluno, itemEle.SNS_Aluno, itemEle.NumUnicoAluno)
                 elRaiz = Me.Raiz(itemEle.ID_MatriculaMISI, elIdentificacao, elContacto, elPai, elMae, elEncarregadoEducacao, elMatricula, extras)
                 dadosAluno.Add(elRaiz)

@@ -321,18 +321,18 @@ Partial Public Class OldExport2324
         Next
 
         Dim Classificacoes2 As New List(Of XElement)
-        Dim TODAS2 As XElement = Nothing
+        Dim AvaliacaoPeriodo As XElement = Nothing
         Dim EX As XElement = Nothing
         Dim FN As XElement = Nothing
 
         ' With no subjects or a blank TipoAval, the Avaliacao element stays empty.
         If ListaDisciplinas.Count > 0 Then
             If TipoAval.Trim <> "" Then
-                TODAS2 = <AvaliacaoDesc>
+                AvaliacaoPeriodo = <AvaliacaoDesc>
                              <TipoAval><%= TipoAval %></TipoAval>
                              <%= ClassificacoesDisciplinas %>
                          </AvaliacaoDesc>
-                Classificacoes2.Add(TODAS2)
+                Classificacoes2.Add(AvaliacaoPeriodo)
                 If TipoAval = "P3" Then
                     EX = <AvaliacaoDesc>
                              <TipoAval><%= "EX" %></TipoAval>
@@ -340,7 +340,7 @@ Partial Public Class OldExport2324
                          </AvaliacaoDesc>
                     Classificacoes2.Add(EX)
 
-                    ' FN reuses the term grades already placed under TODAS2. LINQ to XML copies
+                    ' FN reuses the term grades already placed under AvaliacaoPeriodo. LINQ to XML copies
                     ' elements that already have a parent, so both blocks hold their own copies.
                     FN = <AvaliacaoDesc>
                              <TipoAval><%= "FN" %></TipoAval>

@@ -42,7 +42,7 @@ Partial Public Class OldExport2324
         Dim AnotacaoEscolar As System.Xml.Linq.XElement
         Dim TransferidoPara As System.Xml.Linq.XElement
 
-        Dim DatazinhaDaSituacaoDoAluno As String = ""
+        Dim DataAnotacao As String = ""
         Dim tipoMomentoExportacao As String = ""
 
         ' MomentoExportacao 2, 3 and 4 map to "P1", "P2" and "P3". Any other value leaves the text
@@ -115,19 +115,19 @@ Partial Public Class OldExport2324
 
                     ' 3º Momento
 
-                    Dim CADigo_MISI As Integer = 0
+                    Dim CodigoSituacaoMISI As Integer = 0
                     Dim DataSituacaoFinal As DateTime
 
                     If ProgramaProfissional = True Then
                         'ProgramaProfissional
 
-                        CADigo_MISI = ServicoMISI.DaCodMISISituacaoMatriculaConcluiuCurso(IDMatricula, IDTurma)
+                        CodigoSituacaoMISI = ServicoMISI.DaCodMISISituacaoMatriculaConcluiuCurso(IDMatricula, IDTurma)
 
                         ' The end of the school year is the default date. It is replaced only when
                         ' the code is 4 and the certificate date is set.
                         DataSituacaoFinal = DataFimAnoLectivo
 
-                        If CADigo_MISI = 4 Then
+                        If CodigoSituacaoMISI = 4 Then
 
                             Dim habilitacao As New InovarProfissionalDAL.DAL.Habilitacao(InovarProfissionalDAL.DAL.Habilitacao.Columns.Fk_Matricula, IDMatricula)
 
@@ -142,11 +142,11 @@ Partial Public Class OldExport2324
                     ElseIf ProgramaRecorrente = True Then
                         'ProgramaRecorrente
 
-                        CADigo_MISI = ServicoMISI.DaCodMISISituacaoMatriculaConcluiuCursoRecorrente(IDMatricula, IDTurma)
+                        CodigoSituacaoMISI = ServicoMISI.DaCodMISISituacaoMatriculaConcluiuCursoRecorrente(IDMatricula, IDTurma)
 
                         DataSituacaoFinal = DataFimAnoLectivo
 
-                        If CADigo_MISI = 4 Then
+                        If CodigoSituacaoMISI = 4 Then
 
                             ' This record is looked up by student, not by enrolment as in the
                             ' professional branch.
@@ -167,12 +167,12 @@ Partial Public Class OldExport2324
                         ' Both the code and the date come from this check, evaluated at the end of
                         ' the school year rather than at DataMaxima.
                         Dim situacaoAlunoDTO = New InovarServices.EnsinoSecundario.MISIService().VerificaSituacaoAluno(IDMatricula, DataFimAnoLectivo)
-                        CADigo_MISI = situacaoAlunoDTO.CodigoSituacaoMISI
+                        CodigoSituacaoMISI = situacaoAlunoDTO.CodigoSituacaoMISI
                         DataSituacaoFinal = situacaoAlunoDTO.DataSituacao
 
                     Else
 
-                        CADigo_MISI = ServicoMISI.VerificaAlunoTransitaAno_Basico(IDMatricula)
+                        CodigoSituacaoMISI = ServicoMISI.VerificaAlunoTransitaAno_Basico(IDMatricula)
 
                         ' Basic education always dates the final status at the end of the school
                         ' year.
@@ -183,7 +183,7 @@ Partial Public Class OldExport2324
                     Dim situacaoActual As XElement
                     situacaoActual = New XElement("SituacaoActual",
                                              New XAttribute("DataAnotacao", UtilXml.FormataData(DataSituacaoFinal)),
-                                             CADigo_MISI)
+                                             CodigoSituacaoMISI)
 
                     AnotacaoEscolar = situacaoActual
 
@@ -191,45 +191,45 @@ Partial Public Class OldExport2324
 
                     ' <SituacaoActual DataAnotacao="xxxxxxxxx">digito</SituacaoActual>
 
-                    Dim ato As Tuple(Of Integer, String) = ServicoMISI.VerificaAlunoTransitaAno_PIEF(IDMatricula, If(AnoLectivo >= 2012, DataMaxima, ""))
+                    Dim ResultadoPIEF As Tuple(Of Integer, String) = ServicoMISI.VerificaAlunoTransitaAno_PIEF(IDMatricula, If(AnoLectivo >= 2012, DataMaxima, ""))
                     ' Before 2012 the PIEF check receives an empty date instead of DataMaxima.
-                    Dim CADigo_MISI As Integer = ato.Item1
-                    DatazinhaDaSituacaoDoAluno = ato.Item2
+                    Dim CodigoSituacaoMISI As Integer = ResultadoPIEF.Item1
+                    DataAnotacao = ResultadoPIEF.Item2
 
                     ' A zero code falls back to status 1, dated from part 1 of the "#" string. If
                     ' that date is also empty, DataMaxima is used below.
-                    If CADigo_MISI = 0 Then
+                    If CodigoSituacaoMISI = 0 Then
                         ' Sem Resultado - Aluno está no projeto todo o ano
-                        CADigo_MISI = 1
-                        DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+                        CodigoSituacaoMISI = 1
+                        DataAnotacao = ResultadoSituacao(1)
                     End If
 
-                    If DatazinhaDaSituacaoDoAluno = "" Then
+                    If DataAnotacao = "" Then
                         ' A data é a data da exportação
-                        DatazinhaDaSituacaoDoAluno = DataMaxima
+                        DataAnotacao = DataMaxima
                     End If
 
                     AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
-                                             CADigo_MISI)
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
+                                             CodigoSituacaoMISI)
 
                 Else
 
-                    DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+                    DataAnotacao = ResultadoSituacao(1)
 
                     ' Unlike the other cases, an empty date falls back to today's date. The output
                     ' therefore depends on the day the export runs. The date goes through a String
                     ' and back through CDate, so both conversions use the current culture.
-                    If DatazinhaDaSituacaoDoAluno = "" Then
+                    If DataAnotacao = "" Then
 
                         ' Sem resultado
 
-                        DatazinhaDaSituacaoDoAluno = Date.Now.Date
+                        DataAnotacao = Date.Now.Date
 
                     End If
 
                     AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                              1)
 
                 End If
@@ -238,14 +238,14 @@ Partial Public Class OldExport2324
 
                 ' Vai transferido para destino
 
-                DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+                DataAnotacao = ResultadoSituacao(1)
 
-                If DatazinhaDaSituacaoDoAluno = "" Then
-                    DatazinhaDaSituacaoDoAluno = DataMaxima
+                If DataAnotacao = "" Then
+                    DataAnotacao = DataMaxima
                 End If
 
                 AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                               6)
 
 
@@ -253,29 +253,29 @@ Partial Public Class OldExport2324
 
                 ' Está em aberto
 
-                DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+                DataAnotacao = ResultadoSituacao(1)
 
-                If DatazinhaDaSituacaoDoAluno = "" Then
+                If DataAnotacao = "" Then
 
-                    DatazinhaDaSituacaoDoAluno = DataMaxima
+                    DataAnotacao = DataMaxima
 
                 End If
 
                 AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                               7)
 
             Case 8
 
 
-                DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+                DataAnotacao = ResultadoSituacao(1)
 
-                If DatazinhaDaSituacaoDoAluno = "" Then
-                    DatazinhaDaSituacaoDoAluno = DataMaxima
+                If DataAnotacao = "" Then
+                    DataAnotacao = DataMaxima
                 End If
 
                 AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                               8)
 
                 ' The Destino attribute is part 3 and the element text is part 2, so the string
@@ -294,39 +294,39 @@ Partial Public Class OldExport2324
 
             Case 9, 11
 
-                DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+                DataAnotacao = ResultadoSituacao(1)
 
-                If DatazinhaDaSituacaoDoAluno = "" Then
-                    DatazinhaDaSituacaoDoAluno = DataMaxima
+                If DataAnotacao = "" Then
+                    DataAnotacao = DataMaxima
                 End If
 
                 ' The code is written as the raw text of part 0, not the parsed integer.
                 AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                               ResultadoSituacao(0))
 
             Case 15
 
-                DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+                DataAnotacao = ResultadoSituacao(1)
 
-                If DatazinhaDaSituacaoDoAluno = "" Then
-                    DatazinhaDaSituacaoDoAluno = DataMaxima
+                If DataAnotacao = "" Then
+                    DataAnotacao = DataMaxima
                 End If
 
                 AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                               ResultadoSituacao(0))
 
 
             Case Else
                 ' The date variable is always empty at this point, so any unlisted code is dated
                 ' DataMaxima and exported as status 1.
-                If DatazinhaDaSituacaoDoAluno = "" Then
-                    DatazinhaDaSituacaoDoAluno = DataMaxima
+                If DataAnotacao = "" Then
+                    DataAnotacao = DataMaxima
                 End If
 
                 AnotacaoEscolar = New XElement("SituacaoActual",
-                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                             New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                               1)
 
         End Select
@@ -444,7 +444,7 @@ Partial Public Class OldExport2324
 
         Dim ResultadoSituacao() As String = Nothing
 
-        Dim DatazinhaDaSituacaoDoAluno As String = ""
+        Dim DataAnotacao As String = ""
 
         If ProgramaProfissional = True Then
 
@@ -462,14 +462,14 @@ Partial Public Class OldExport2324
 
         Dim AnotacaoEscolar As System.Xml.Linq.XElement = Nothing
 
-        DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+        DataAnotacao = ResultadoSituacao(1)
 
-        If DatazinhaDaSituacaoDoAluno = "" Then
-            DatazinhaDaSituacaoDoAluno = DataMaxima
+        If DataAnotacao = "" Then
+            DataAnotacao = DataMaxima
         End If
 
         AnotacaoEscolar = New XElement("SituacaoActual",
-                                        New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                        New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                         1)
 
         Dim RegularOuSecundario As XElement = Nothing
@@ -547,7 +547,7 @@ Partial Public Class OldExport2324
                                     CodCursoMISI As Integer) As XElement
 
 
-        Dim DatazinhaDaSituacaoDoAluno As String = ""
+        Dim DataAnotacao As String = ""
         Dim ResultadoSituacao() As String
 
         ResultadoSituacao = Split(ServicoMISI.DaValoresSituacaoMatriculaAlunoEFA(IDMatricula, DataMaxima, DataLimiteMomentoZero), "#")
@@ -555,16 +555,16 @@ Partial Public Class OldExport2324
         Dim AnotacaoEscolar As XElement = Nothing
 
 
-        DatazinhaDaSituacaoDoAluno = ResultadoSituacao(1)
+        DataAnotacao = ResultadoSituacao(1)
 
         ' An empty date falls back to DataLimiteMomentoZero, not DataMaxima as in Matricula_0M.
-        If DatazinhaDaSituacaoDoAluno = "" Then
+        If DataAnotacao = "" Then
 
-            DatazinhaDaSituacaoDoAluno = DataLimiteMomentoZero
+            DataAnotacao = DataLimiteMomentoZero
         End If
 
         AnotacaoEscolar = New XElement("SituacaoActual",
-                                        New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                        New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                         1)
 
         Dim RegularOuSecundario As XElement = Nothing
@@ -585,25 +585,25 @@ Partial Public Class OldExport2324
     ''' "#" status string.
     ''' </summary>
     Public Function Matricula_0M_DecLei357(IDMatricula As Integer, Modalidade As Integer, DataLimiteMomentoZero As String) As XElement
-        Dim DatazinhaDaSituacaoDoAluno As String = ""
+        Dim DataAnotacao As String = ""
         Dim matriculaDecLei357 = New InovarDal.DALENSINOBASICO.MatriculaDecLei357(IDMatricula)
 
         If matriculaDecLei357.DataMatriculaHasValue Then
             ' The date is turned into text here and parsed back by CDate below. The text form must
             ' be one CDate reads correctly under the current culture.
-            DatazinhaDaSituacaoDoAluno = matriculaDecLei357.DataMatricula.To_ddmmyyyy_ZeroPadded
+            DataAnotacao = matriculaDecLei357.DataMatricula.To_ddmmyyyy_ZeroPadded
         End If
 
         Dim AnotacaoEscolar As XElement = Nothing
 
         ' With no enrolment date, DataLimiteMomentoZero is used. This string must also be
         ' parseable by CDate.
-        If DatazinhaDaSituacaoDoAluno = "" Then
-            DatazinhaDaSituacaoDoAluno = DataLimiteMomentoZero
+        If DataAnotacao = "" Then
+            DataAnotacao = DataLimiteMomentoZero
         End If
 
         AnotacaoEscolar = New XElement("SituacaoActual",
-                                        New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DatazinhaDaSituacaoDoAluno))),
+                                        New XAttribute("DataAnotacao", UtilXml.FormataData(CDate(DataAnotacao))),
                                         1)
 
         Dim RegularOuSecundario As XElement = Nothing

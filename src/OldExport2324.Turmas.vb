@@ -224,7 +224,7 @@ Partial Public Class OldExport2324
 
         Dim Tabela As New DataTable
         Dim DisciplinasProcessada As New List(Of String)
-        Dim Colab As New InovarServices.GLOBAL_.UtilService
+        Dim servUtil As New InovarServices.GLOBAL_.UtilService
 
         Tabela.Columns.Add("PKDisciplina", GetType(Integer))
         Tabela.Columns.Add("CodigoDisciplina", GetType(String))
@@ -263,10 +263,10 @@ Partial Public Class OldExport2324
                         Dim ProfExtrn As String = "true"
                         ' CInt rounds half to even, so 2.5 lesson counts become 2 and 3.5 become
                         ' 4. FormadorExterno is written only for external teachers.
-                        ElemId_Prof = <ID_Professor NrTempos=<%= CInt(P("Tempos")) %> DuracaoTempos=<%= CInt(P("Duracao")) %> FormadorExterno=<%= ProfExtrn %>><%= Colab.TryGetValue(Of Integer)(P("NCProfessor"), 0) %></ID_Professor>
+                        ElemId_Prof = <ID_Professor NrTempos=<%= CInt(P("Tempos")) %> DuracaoTempos=<%= CInt(P("Duracao")) %> FormadorExterno=<%= ProfExtrn %>><%= servUtil.TryGetValue(Of Integer)(P("NCProfessor"), 0) %></ID_Professor>
 
                     Else
-                        ElemId_Prof = <ID_Professor NrTempos=<%= CInt(P("Tempos")) %> DuracaoTempos=<%= CInt(P("Duracao")) %>><%= Colab.TryGetValue(Of Integer)(P("NCProfessor"), 0) %></ID_Professor>
+                        ElemId_Prof = <ID_Professor NrTempos=<%= CInt(P("Tempos")) %> DuracaoTempos=<%= CInt(P("Duracao")) %>><%= servUtil.TryGetValue(Of Integer)(P("NCProfessor"), 0) %></ID_Professor>
                     End If
 
                     LP.Add(ElemId_Prof)

@@ -14,7 +14,7 @@ Partial Public Class OldExport2324
         Dim EscolaAec As New InovarDal.DALIDENT.Escola(IDEscola)
         ' This flag is true only when the school's Fk_Dre is 6. It is computed once and passed to
         ' every professional and recurrent Matricula.
-        Dim EscolaExportacaoAec As Boolean = (EscolaAec.Fk_Dre = 6)
+        Dim EscolaAcores As Boolean = (EscolaAec.Fk_Dre = 6)
 
         ' Adicionar os Cursos de Profissional
         ' ===================================
@@ -58,7 +58,7 @@ Partial Public Class OldExport2324
                 ' False, True, False for recurrent students. Professional absences go in the first
                 ' absence slot and recurrent absences in the second, so the slot order must stay
                 ' aligned with Matricula's parameters.
-                Dim Matricula As XElement = Me.Matricula(True, False, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, CodigoTurmaMISI, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaExportacaoAec, Aluno.reduzTurma, Aluno.aec)
+                Dim Matricula As XElement = Me.Matricula(True, False, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, CodigoTurmaMISI, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, Aluno.reduzTurma, Aluno.aec)
                 ' Criar Outra Informação
                 Dim OutraInformacao As XElement = Me.OutraInformacao(Aluno.Subsidio_SSCGA, Aluno.Numero_SSCGA, Aluno.Escalao_EIniciativas, Aluno.Escalao_AbonoFamilia, Aluno.Tem_Computador, Aluno.Tem_Internet, Aluno.NIF_Aluno, Aluno.SNS_Aluno, Aluno.NumUnicoAluno)
                 ' Criar Elemento Aluno
@@ -91,7 +91,7 @@ Partial Public Class OldExport2324
                 Dim EncEducacao As XElement = Me.EncarregadoEducacao2122(Aluno.Codigo_EE, Aluno.Naturalidade_EE, Aluno.Nacionalidade_EE, Aluno.Formacao_EE, Aluno.Profissao_EE, Aluno.Emprego_EE, Aluno.nomeEE, Aluno.tipoBIEE, Aluno.digitoControloBIEE, Aluno.BIEE, Aluno.dataNascimentoEE, Aluno.sexoEE, Aluno.nifEE, Aluno.moradaEE, Aluno.cpCompletoEE, Aluno.codFreguesiaEE, Aluno.codConcelhoEE, Aluno.codDistritoEE, Aluno.telefoneEE, Aluno.emailEE)
 
                 ' Criar Matricula
-                Dim Matricula As XElement = Me.Matricula(False, True, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, Aluno.CodigoTurma_Misi, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaExportacaoAec, Aluno.reduzTurma, Aluno.aec)
+                Dim Matricula As XElement = Me.Matricula(False, True, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, Aluno.CodigoTurma_Misi, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, Aluno.reduzTurma, Aluno.aec)
                 ' Criar Outra Informação
                 Dim OutraInformacao As XElement = Me.OutraInformacao(Aluno.Subsidio_SSCGA, Aluno.Numero_SSCGA, Aluno.Escalao_EIniciativas, Aluno.Escalao_AbonoFamilia, Aluno.Tem_Computador, Aluno.Tem_Internet, Aluno.NIF_Aluno, Aluno.SNS_Aluno, Aluno.NumUnicoAluno)
                 ' Criar Elemento Aluno

@@ -43,7 +43,7 @@ Partial Public Class OldExport2425
         Dim esc As New InovarDal.DALIDENT.Escola(IDEscola)
         ' Worked out once per call from the school row and passed to every vocational and
         ' recurrent enrolment.
-        Dim IsCooperativa As Boolean = (esc.Fk_Dre = 6)
+        Dim EscolaAcores As Boolean = (esc.Fk_Dre = 6)
 
         If Not (ListaAlunosProfissional Is Nothing) Then
             For Each Aluno In ListaAlunosProfissional
@@ -76,19 +76,19 @@ Partial Public Class OldExport2425
                 ' and the first two must convert with CInt, or this throws. The dictionary
                 ' must not be Nothing whenever there are vocational students.
                 If ListaTurmaAgrupadasMISI_Prof.ContainsKey(Aluno.PK_Turma) Then
-                    Dim _anoTurma As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(Aluno.PK_Turma)(0))
+                    Dim IDTurmaAgrupada As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(Aluno.PK_Turma)(0))
                     Dim _length As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(Aluno.PK_Turma)(1))
                     Dim _charToAdd As String = ListaTurmaAgrupadasMISI_Prof(Aluno.PK_Turma)(2)
 
                     ' ServicoMISI must be set before a grouped class is reached. Only
                     ' AnoLectivo and the class year feed the rebuilt code.
-                    CodigoTurmaMisi = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, _anoTurma, True, False, False)
+                    CodigoTurmaMisi = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)
                 End If
 
                 ' The three leading flags mark this as a vocational enrolment (True, False,
                 ' False). Vocational absences go in the first absences slot and the rebuilt
                 ' class code replaces the stored one.
-                Dim matriculaAluno As XElement = Matricula(True, False, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, CodigoTurmaMisi, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, IsCooperativa, Aluno.reduzTurma, Aluno.aec)
+                Dim matriculaAluno As XElement = Matricula(True, False, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, CodigoTurmaMisi, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, Aluno.reduzTurma, Aluno.aec)
                 Dim extras As XElement = OutraInformacao(Aluno.Subsidio_SSCGA, Aluno.Numero_SSCGA, Aluno.Escalao_EIniciativas, Aluno.Escalao_AbonoFamilia, Aluno.Tem_Computador, Aluno.Tem_Internet, Aluno.NIF_Aluno, Aluno.SNS_Aluno, Aluno.NumUnicoAluno)
 
                 ListaRaizes.Add(Raiz(Aluno.ID_MatriculaMISI, identificacaoAluno, contactoAluno, paiAluno, maeAluno, EE, matriculaAluno, extras))
@@ -117,7 +117,7 @@ Partial Public Class OldExport2425
                 ' Recurrent enrolment flags (False, True, False). Absences go in the second
                 ' absences slot. The stored class code is used as is, even though the
                 ' grouped-class dictionary is still passed on.
-                Dim matriculaAluno As XElement = Matricula(False, True, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, Aluno.CodigoTurma_Misi, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, IsCooperativa, Aluno.reduzTurma, Aluno.aec)
+                Dim matriculaAluno As XElement = Matricula(False, True, False, Aluno.FK_AnoTurma, Aluno.FK_AnoTurma, Aluno.PK_Matricula, Aluno.PK_Turma, Aluno.CodigoTurma_Misi, Aluno.Codigo_Escola, Aluno.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, Aluno.Trabalhador_Estudante, Aluno.Escalao_ASE, Aluno.Aluno_Deficiente, Aluno.Despacho_502005, Aluno.Cod_CursoME, Aluno.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, Aluno.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, Aluno.reduzTurma, Aluno.aec)
                 Dim extras As XElement = OutraInformacao(Aluno.Subsidio_SSCGA, Aluno.Numero_SSCGA, Aluno.Escalao_EIniciativas, Aluno.Escalao_AbonoFamilia, Aluno.Tem_Computador, Aluno.Tem_Internet, Aluno.NIF_Aluno, Aluno.SNS_Aluno, Aluno.NumUnicoAluno)
 
                 ListaRaizes.Add(Raiz(Aluno.ID_MatriculaMISI, identificacaoAluno, contactoAluno, paiAluno, maeAluno, EE, matriculaAluno, extras))

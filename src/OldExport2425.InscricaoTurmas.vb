@@ -246,7 +246,7 @@ Partial Public Class OldExport2425
         Dim EFA_SERVICE As New InovarServices.EducacaoFormacaoAdultos.EFAService
 
         Dim ListaTurma As New List(Of XElement)
-        Dim ClassificacoesASEMana As New List(Of XElement)
+        Dim ClassificacoesPeriodo As New List(Of XElement)
         Dim ClassificacoesEX As New List(Of XElement)
 
         Dim ListaDiscIncluidas As New List(Of Integer)
@@ -282,7 +282,7 @@ Partial Public Class OldExport2425
                 ' limit.
                 Classificacao = Classificacao.Replace(Environment.NewLine, "")
 
-                ClassificacoesASEMana.Add(<Classificacoes>
+                ClassificacoesPeriodo.Add(<Classificacoes>
                                               <Disciplina><%= Disc.CodigoDisciplina_MISI %></Disciplina>
                                               <Classificacao><%= Mid(If(Classificacao = "0", "", Classificacao), 1, 32) %></Classificacao>
                                               <FaltasJustificadas>0</FaltasJustificadas>
@@ -300,7 +300,7 @@ Partial Public Class OldExport2425
         Next
 
         Dim Avaliacao As New List(Of XElement)
-        Dim AvaliacaoASEMana As XElement = Nothing
+        Dim AvaliacaoPeriodo As XElement = Nothing
         Dim AvaliacaoFinalEFA As XElement = Nothing
         Dim AvaliacaoEX As XElement = Nothing
 
@@ -308,11 +308,11 @@ Partial Public Class OldExport2425
         ' empty.
         If ListaDisciplinas.Count > 0 AndAlso TipoAval.Trim <> "" Then
 
-            AvaliacaoASEMana = <AvaliacaoDesc>
+            AvaliacaoPeriodo = <AvaliacaoDesc>
                                    <TipoAval><%= TipoAval %></TipoAval>
-                                   <%= ClassificacoesASEMana %>
+                                   <%= ClassificacoesPeriodo %>
                                </AvaliacaoDesc>
-            Avaliacao.Add(AvaliacaoASEMana)
+            Avaliacao.Add(AvaliacaoPeriodo)
 
 
             If TipoAval = "P3" Then
@@ -322,12 +322,12 @@ Partial Public Class OldExport2425
                               </AvaliacaoDesc>
                 Avaliacao.Add(AvaliacaoEX)
 
-                ' FN repeats the period grades. The elements in ClassificacoesASEMana already have
+                ' FN repeats the period grades. The elements in ClassificacoesPeriodo already have
                 ' a parent at this point, so LINQ to XML adds copies here and both AvaliacaoDesc
                 ' keep their own children.
                 AvaliacaoFinalEFA = <AvaliacaoDesc>
                                         <TipoAval>FN</TipoAval>
-                                        <%= ClassificacoesASEMana %>
+                                        <%= ClassificacoesPeriodo %>
                                     </AvaliacaoDesc>
 
                 Avaliacao.Add(AvaliacaoFinalEFA)

@@ -204,8 +204,8 @@ Partial Public Class OldExport2425
                 ElseIf alunoPIEF Then
                     InformacaoEscolaridade = RegularPIEFEB(IDTurma, idAnoNaTurmaMatricula)
                 Else
-                    Dim vouMat As New InovarDal.DALENSINOBASICO.Matricula(IDMatricula)
-                    If vouMat.EnsinoArtisticoIntegrado Then
+                    Dim matriculaEB As New InovarDal.DALENSINOBASICO.Matricula(IDMatricula)
+                    If matriculaEB.EnsinoArtisticoIntegrado Then
                         InformacaoEscolaridade = RegularEBEnsinoArticuladoIntegrado(IDMatricula)
                     Else
                         InformacaoEscolaridade = RegularEB(IDAno)
@@ -287,8 +287,8 @@ Partial Public Class OldExport2425
                     ElseIf alunoPIEF Then
                         InformacaoEscolaridade = RegularPIEFEB(IDTurma, idAnoNaTurmaMatricula)
                     Else
-                        Dim vouMat As New InovarDal.DALENSINOBASICO.Matricula(IDMatricula)
-                        If vouMat.EnsinoArtisticoIntegrado Then
+                        Dim matriculaEB As New InovarDal.DALENSINOBASICO.Matricula(IDMatricula)
+                        If matriculaEB.EnsinoArtisticoIntegrado Then
                             InformacaoEscolaridade = RegularEBEnsinoArticuladoIntegrado(IDMatricula)
                         Else
                             InformacaoEscolaridade = RegularEB(IDAno)

@@ -44,10 +44,10 @@ Partial Public Class OldExport2425
 
         Dim ListaRetorno As New List(Of XElement)
         ' Colocação para temporário de escolas da DRE 20240816
-        Dim booleanAux As Boolean = New InovarDal.DALIDENT.Escola(IDEscola).Fk_Dre = 6
+        Dim EscolaAcores As Boolean = New InovarDal.DALIDENT.Escola(IDEscola).Fk_Dre = 6
 
         ' ListaTurmaAgrupadasMISI_Prof is read without a Nothing check inside this loop, so it
-        ' must be non-null whenever this list has students. booleanAux is computed once per call
+        ' must be non-null whenever this list has students. EscolaAcores is computed once per call
         ' and goes to Matricula for professional and recurrent students only.
         If ListaAlunosProfissional IsNot Nothing Then
             For Each AP As DALDTOs.DTODadosAlunoMISI In ListaAlunosProfissional
@@ -71,14 +71,14 @@ Partial Public Class OldExport2425
                 ' class year at 1, periodicity at 2. Fewer entries throw
                 ' ArgumentOutOfRangeException, and a non-numeric course or year makes CInt throw.
                 If ListaTurmaAgrupadasMISI_Prof.ContainsKey(AP.PK_Turma) Then
-                    Dim FK_CursoEscola As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(AP.PK_Turma)(0))
+                    Dim IDTurmaAgrupada As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(AP.PK_Turma)(0))
                     Dim FK_AnoTurma As Integer = CInt(ListaTurmaAgrupadasMISI_Prof(AP.PK_Turma)(1))
                     Dim Periodicidade As String = ListaTurmaAgrupadasMISI_Prof(AP.PK_Turma)(2)
-                    codigoTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, FK_CursoEscola, True, False, False)  ' A Matricula é uma turma Profissional, logo F = True, EFA = False
+                    codigoTurmaMISI = ServicoMISI.ConstroiCodigoTurmaParaMISI(AnoLectivo, IDTurmaAgrupada, True, False, False)  ' A Matricula é uma turma Profissional, logo F = True, EFA = False
                 End If
 
                 ' 09-12-2020 ainda estou relutante ao fim disto tudo....
-                Dim XE2020_2021 As XElement = Matricula(True, False, False, AP.FK_AnoTurma, AP.FK_AnoTurma, AP.PK_Matricula, AP.PK_Turma, codigoTurmaMISI, AP.Codigo_Escola, AP.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, AP.Trabalhador_Estudante, AP.Escalao_ASE, AP.Aluno_Deficiente, AP.Despacho_502005, AP.Cod_CursoME, AP.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, AP.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, booleanAux, AP.reduzTurma, AP.aec)
+                Dim XEMatricula As XElement = Matricula(True, False, False, AP.FK_AnoTurma, AP.FK_AnoTurma, AP.PK_Matricula, AP.PK_Turma, codigoTurmaMISI, AP.Codigo_Escola, AP.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, AP.Trabalhador_Estudante, AP.Escalao_ASE, AP.Aluno_Deficiente, AP.Despacho_502005, AP.Cod_CursoME, AP.Curriculo_Alternativo, ListaClassificacoesProfissional, Nothing, Nothing, ListaFaltasProfissional, Nothing, AP.Aluno_PIEF, ListaTurmaAgrupadasMISI_Prof, EscolaAcores, AP.reduzTurma, AP.aec)
 
 
                 Dim XEOutraInformacao As XElement = OutraInformacao(AP.Subsidio_SSCGA, AP.Numero_SSCGA, AP.Escalao_EIniciativas, AP.Escalao_AbonoFamilia, AP.Tem_Computador, AP.Tem_Internet, AP.NIF_Aluno, AP.SNS_Aluno, AP.NumUnicoAluno)
@@ -86,7 +86,7 @@ Partial Public Class OldExport2425
                 ' One root element per enrolment, in input order. The three lists are not
                 ' deduplicated against each other, so a student present in two lists yields two
                 ' records.
-                ListaRetorno.Add(Raiz(AP.ID_MatriculaMISI, XEIdentificacao, XEContacto, XEPai, XEMae, XEEncarregadoEducacao, XE2020_2021, XEOutraInformacao))
+                ListaRetorno.Add(Raiz(AP.ID_MatriculaMISI, XEIdentificacao, XEContacto, XEPai, XEMae, XEEncarregadoEducacao, XEMatricula, XEOutraInformacao))
             Next
         End If
 
@@ -109,11 +109,11 @@ Partial Public Class OldExport2425
                 ' only handed on to Matricula. The flags are False, True, False, against True,
                 ' False, False for professional. The classification and absence dictionaries sit
                 ' in the recurrent slots, and the professional slots get Nothing.
-                Dim XE2020_2021 As XElement = Matricula(False, True, False, AR.FK_AnoTurma, AR.FK_AnoTurma, AR.PK_Matricula, AR.PK_Turma, AR.CodigoTurma_Misi, AR.Codigo_Escola, AR.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, AR.Trabalhador_Estudante, AR.Escalao_ASE, AR.Aluno_Deficiente, AR.Despacho_502005, AR.Cod_CursoME, AR.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, AR.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, booleanAux, AR.reduzTurma, AR.aec)
+                Dim XEMatricula As XElement = Matricula(False, True, False, AR.FK_AnoTurma, AR.FK_AnoTurma, AR.PK_Matricula, AR.PK_Turma, AR.CodigoTurma_Misi, AR.Codigo_Escola, AR.PK_Aluno, AnoLectivo, MomentoExportacao, DataInicio, DataFim, DataMaxima, AR.Trabalhador_Estudante, AR.Escalao_ASE, AR.Aluno_Deficiente, AR.Despacho_502005, AR.Cod_CursoME, AR.Curriculo_Alternativo, ListaClassificacoesRecorrente, Nothing, Nothing, Nothing, ListaFaltasRecorrente, AR.Aluno_PIEF, ListaTurmaAgrupadasMISI_Rec, EscolaAcores, AR.reduzTurma, AR.aec)
 
                 Dim XEOutraInformacao As XElement = OutraInformacao(AR.Subsidio_SSCGA, AR.Numero_SSCGA, AR.Escalao_EIniciativas, AR.Escalao_AbonoFamilia, AR.Tem_Computador, AR.Tem_Internet, AR.NIF_Aluno, AR.SNS_Aluno, AR.NumUnicoAluno)
 
-                ListaRetorno.Add(Raiz(AR.ID_MatriculaMISI, XEIdentificacao, XEContacto, XEPai, XEMae, XEEncarregadoEducacao, XE2020_2021, XEOutraInformacao))
+                ListaRetorno.Add(Raiz(AR.ID_MatriculaMISI, XEIdentificacao, XEContacto, XEPai, XEMae, XEEncarregadoEducacao, XEMatricula, XEOutraInformacao))
             Next
         End If
 
@@ -125,25 +125,25 @@ Partial Public Class OldExport2425
             ' place of it.
             Dim DataMaximaDecLei357 As String = "20-08-" & AnoLectivo
 
-            For Each ALEFA As DALDTOs.DTODadosAlunoMISI In ListaAlunosDecLei357
-                Dim XEIdentificacao As XElement = Identificacao(ALEFA.Nome_Aluno, ALEFA.Tipo_Identificacao, ALEFA.Numero_Identificacao, IIf(ALEFA.Data_Nascimento = "", Date.Now(), ALEFA.Data_Nascimento), ALEFA.Nacionalidade_Aluno, ALEFA.Naturalidade_Aluno, ALEFA.Sexo_Aluno)
-                Dim XEContacto As XElement = Contacto(ALEFA.Morada_Aluno, ALEFA.Codigo_Postal, ALEFA.Cod_DistritoResidencia, ALEFA.Cod_ConcelhoResidencia, ALEFA.Cod_FreguesiaResidencia, ALEFA.Telefone_Aluno, ALEFA.Email_Aluno)
+            For Each AlunoDecLei357 As DALDTOs.DTODadosAlunoMISI In ListaAlunosDecLei357
+                Dim XEIdentificacao As XElement = Identificacao(AlunoDecLei357.Nome_Aluno, AlunoDecLei357.Tipo_Identificacao, AlunoDecLei357.Numero_Identificacao, IIf(AlunoDecLei357.Data_Nascimento = "", Date.Now(), AlunoDecLei357.Data_Nascimento), AlunoDecLei357.Nacionalidade_Aluno, AlunoDecLei357.Naturalidade_Aluno, AlunoDecLei357.Sexo_Aluno)
+                Dim XEContacto As XElement = Contacto(AlunoDecLei357.Morada_Aluno, AlunoDecLei357.Codigo_Postal, AlunoDecLei357.Cod_DistritoResidencia, AlunoDecLei357.Cod_ConcelhoResidencia, AlunoDecLei357.Cod_FreguesiaResidencia, AlunoDecLei357.Telefone_Aluno, AlunoDecLei357.Email_Aluno)
                 Dim XEPai As XElement = Nothing
-                If ALEFA.Tem_Pai Then XEPai = Pai(ALEFA.Naturalidade_Pai, ALEFA.Nacionalidade_Pai, ALEFA.Formacao_Pai, ALEFA.Profissao_Pai, ALEFA.Emprego_Pai)
+                If AlunoDecLei357.Tem_Pai Then XEPai = Pai(AlunoDecLei357.Naturalidade_Pai, AlunoDecLei357.Nacionalidade_Pai, AlunoDecLei357.Formacao_Pai, AlunoDecLei357.Profissao_Pai, AlunoDecLei357.Emprego_Pai)
                 Dim XEMae As XElement = Nothing
-                If ALEFA.Tem_Mae Then XEMae = Mae(ALEFA.Naturalidade_Mae, ALEFA.Nacionalidade_Mae, ALEFA.Formacao_Mae, ALEFA.Profissao_Mae, ALEFA.Emprego_Mae)
-                Dim XEEncarregadoEducacao As XElement = EncarregadoEducacao2122(ALEFA.Codigo_EE, ALEFA.Naturalidade_EE, ALEFA.Nacionalidade_EE, ALEFA.Formacao_EE, ALEFA.Profissao_EE, ALEFA.Emprego_EE,
-                                                                                ALEFA.nomeEE, ALEFA.tipoBIEE, ALEFA.digitoControloBIEE, ALEFA.BIEE, ALEFA.dataNascimentoEE, ALEFA.sexoEE, ALEFA.nifEE,
-                                                                                ALEFA.moradaEE, ALEFA.cpCompletoEE, ALEFA.codFreguesiaEE, ALEFA.codConcelhoEE, ALEFA.codDistritoEE, ALEFA.telefoneEE, ALEFA.emailEE)
+                If AlunoDecLei357.Tem_Mae Then XEMae = Mae(AlunoDecLei357.Naturalidade_Mae, AlunoDecLei357.Nacionalidade_Mae, AlunoDecLei357.Formacao_Mae, AlunoDecLei357.Profissao_Mae, AlunoDecLei357.Emprego_Mae)
+                Dim XEEncarregadoEducacao As XElement = EncarregadoEducacao2122(AlunoDecLei357.Codigo_EE, AlunoDecLei357.Naturalidade_EE, AlunoDecLei357.Nacionalidade_EE, AlunoDecLei357.Formacao_EE, AlunoDecLei357.Profissao_EE, AlunoDecLei357.Emprego_EE,
+                                                                                AlunoDecLei357.nomeEE, AlunoDecLei357.tipoBIEE, AlunoDecLei357.digitoControloBIEE, AlunoDecLei357.BIEE, AlunoDecLei357.dataNascimentoEE, AlunoDecLei357.sexoEE, AlunoDecLei357.nifEE,
+                                                                                AlunoDecLei357.moradaEE, AlunoDecLei357.cpCompletoEE, AlunoDecLei357.codFreguesiaEE, AlunoDecLei357.codConcelhoEE, AlunoDecLei357.codDistritoEE, AlunoDecLei357.telefoneEE, AlunoDecLei357.emailEE)
 
                 ' Decree-law enrolments use their own builder, which gets neither the
-                ' classification, absence nor grouped-class dictionaries, nor booleanAux.
-                Dim XE2020_2021 As XElement = Matricula_DecLei357(MomentoExportacao, ALEFA.Codigo_Escola, AnoLectivo, ALEFA.PK_Matricula, ALEFA.PK_Turma, ALEFA.CodigoTurma_Misi, DataMaxima, DataMaximaDecLei357)
+                ' classification, absence nor grouped-class dictionaries, nor EscolaAcores.
+                Dim XEMatricula As XElement = Matricula_DecLei357(MomentoExportacao, AlunoDecLei357.Codigo_Escola, AnoLectivo, AlunoDecLei357.PK_Matricula, AlunoDecLei357.PK_Turma, AlunoDecLei357.CodigoTurma_Misi, DataMaxima, DataMaximaDecLei357)
 
                 ' The EFA variant takes no initiatives or family-allowance brackets.
-                Dim XEOutraInformacao As XElement = OutraInformacaoEFA(ALEFA.Subsidio_SSCGA, ALEFA.Numero_SSCGA, ALEFA.Tem_Computador, ALEFA.Tem_Internet, ALEFA.NIF_Aluno, ALEFA.SNS_Aluno, ALEFA.NumUnicoAluno)
+                Dim XEOutraInformacao As XElement = OutraInformacaoEFA(AlunoDecLei357.Subsidio_SSCGA, AlunoDecLei357.Numero_SSCGA, AlunoDecLei357.Tem_Computador, AlunoDecLei357.Tem_Internet, AlunoDecLei357.NIF_Aluno, AlunoDecLei357.SNS_Aluno, AlunoDecLei357.NumUnicoAluno)
 
-                ListaRetorno.Add(Raiz(ALEFA.ID_MatriculaMISI, XEIdentificacao, XEContacto, XEPai, XEMae, XEEncarregadoEducacao, XE2020_2021, XEOutraInformacao))
+                ListaRetorno.Add(Raiz(AlunoDecLei357.ID_MatriculaMISI, XEIdentificacao, XEContacto, XEPai, XEMae, XEEncarregadoEducacao, XEMatricula, XEOutraInformacao))
             Next
         End If
 

@@ -83,7 +83,6 @@ Public Class OutraInformacoes
               </OutraInformacao>
     End Sub
 
-    'UC 319
     Sub New(ByVal niss As String, ByVal ncga As String, ByVal escalao As Integer, ByVal nif As Integer)
         Dim lstobjs As New List(Of XElement)
 
@@ -177,7 +176,6 @@ Public Class OutraInformacoes
               </OutraInformacao>
     End Sub
 
-    'UC 319
     Sub New(ByVal computador As String, ByVal internet As String, ByVal niss As String, ByVal ncga As String, ByVal escalao As String, ByVal ensinoArtisticoMusica As OutrasInfosEnsinoArtisticoMusica, ByVal nif As Integer, ByVal sns As String, ByVal numUnicoAluno As String)
 
         Dim lstobjs As New List(Of XElement)
