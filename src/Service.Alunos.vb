@@ -283,8 +283,8 @@ Partial Public Class Service
                 Dim matriculaTransferida As DALENSINOBASICO.MatriculaTransferida = listaMatriculasTransferidasParaCalculo.Find(Function(m) m.Fk_Matricula = pkMatricula)
                 'erro a excepctionar + tr
                 Dim dr2 As DataRow() = dtMatriculas.Select(DALENSINOBASICO.Matricula.Columns.Pk_Matricula & " <> " & pkMatricula & " AND " & DALENSINOBASICO.Matricula.Columns.Fk_Aluno & " = " & pkAluno)
-                Dim aproveitaTresmessais21 As Boolean = dr2.Where(Function(x) x.Try(Of Date)(DALENSINOBASICO.Matricula.Columns.DataMatricula, New Date(1900, 1, 1)).IsBetween(SharedVars.DataInicioExportacao, SharedVars.DataExportacao)).Any()
-                If dataSituacao.IsBetween(SharedVars.DataInicioExportacao, SharedVars.DataExportacao) = False And aproveitaTresmessais21 Then Continue For
+                Dim outraMatriculaNaJanela As Boolean = dr2.Where(Function(x) x.Try(Of Date)(DALENSINOBASICO.Matricula.Columns.DataMatricula, New Date(1900, 1, 1)).IsBetween(SharedVars.DataInicioExportacao, SharedVars.DataExportacao)).Any()
+                If dataSituacao.IsBetween(SharedVars.DataInicioExportacao, SharedVars.DataExportacao) = False And outraMatriculaNaJanela Then Continue For
                 If matriculaTransferida IsNot Nothing Then
                     alunoNovo.destino = matriculaTransferida.Fk_TipologiaEscolaMISI
                     alunoNovo.transferidoPara = matriculaTransferida.NomeEscola
@@ -321,22 +321,22 @@ Partial Public Class Service
             Dim turmasFiltradasRegular = New List(Of MomentoXInfo.AlunosExportacaoMomentoX.InscricaoTurma)()
 
             Dim pkTurmaAux As Integer = drMatricula.Try(DALENSINOBASICO.Matricula.Columns.Fk_Turma, 0)
-            Dim avaliacoesAlunoNoModuloQueTouchamAsDatas As List(Of AvaliacaoAlunoModulo) = listaAvaliacoeAlunoModulo.FindAll(Function(x) x.AlunoId = pkAluno)
+            Dim avaliacoesModulosAluno As List(Of AvaliacaoAlunoModulo) = listaAvaliacoeAlunoModulo.FindAll(Function(x) x.AlunoId = pkAluno)
 
 
             ' When the student has vocational module assessments in the window, classes come from
             ' those assessments and the regular grade rows are not used.
-            If avaliacoesAlunoNoModuloQueTouchamAsDatas.Count > 0 Then
+            If avaliacoesModulosAluno.Count > 0 Then
                 'Como ja temos a turma independete de se foi com troca ou não, id da turma, seleciona-se so em baixo
-                Dim turmaPrincial = avaliacoesAlunoNoModuloQueTouchamAsDatas.First.TurmaId
-                Dim turmas As IEnumerable(Of Integer) = avaliacoesAlunoNoModuloQueTouchamAsDatas.Select(Function(x) x.TurmaId).Distinct
+                Dim turmaPrincial = avaliacoesModulosAluno.First.TurmaId
+                Dim turmas As IEnumerable(Of Integer) = avaliacoesModulosAluno.Select(Function(x) x.TurmaId).Distinct
                 For Each t As Integer In turmas
-                    Dim modulosQueTouchamAsDatas = avaliacoesAlunoNoModuloQueTouchamAsDatas.Where(Function(x) x.TurmaId = t)
+                    Dim avaliacoesModulosDaTurma = avaliacoesModulosAluno.Where(Function(x) x.TurmaId = t)
                     Dim pkTurma2 = t
                     ' Classes with no MISI equivalence row are left out altogether.
                     If dtEquiMISITurmas.Select(DALENSINOBASICO.Turma.Columns.Pk_Turma & " = " & pkTurma2).Any() Then
                         Dim designac = dtEquiMISITurmas.Select(DALENSINOBASICO.Turma.Columns.Pk_Turma & " = " & pkTurma2).First().Try(Of String)(DALENSINOBASICO.Turma.Columns.Designacao, "")
-                        Dim pkanoFormacao As Integer = modulosQueTouchamAsDatas.First.AnoId
+                        Dim pkanoFormacao As Integer = avaliacoesModulosDaTurma.First.AnoId
                         Dim turmasComAvaliacao As New MomentoXInfo.AlunosExportacaoMomentoX.InscricaoTurma()
                         turmasComAvaliacao.id = d.ConstroiCodigoTurmaParaMISI(SharedVars.AnoExportar, pkTurma2, False, False, False)
                         turmasComAvaliacao.pkTurma = pkTurma2
@@ -352,12 +352,12 @@ Partial Public Class Service
                         End Select
                         turmasComAvaliacao.principal = (pkTurma2 = turmaPrincial)
 
-                        For Each amp As AvaliacaoAlunoModulo In modulosQueTouchamAsDatas
+                        For Each amp As AvaliacaoAlunoModulo In avaliacoesModulosDaTurma
 
                             ' Module absences are keyed by student and module joined with "#",
                             ' e.g. student 1520 and module 37 give "1520#37". A missing key counts
                             ' as 0.
-                            Dim stringQQVaiSerChaveEFk As String = amp.AlunoId & "#" & amp.MatrizModuloVocacionalId
+                            Dim chaveAlunoModulo As String = amp.AlunoId & "#" & amp.MatrizModuloVocacionalId
                             Dim equi = dtEquiMISITurmas.Select(DALENSINOBASICO.Turma.Columns.Pk_Turma & " = " & pkTurma2 & " AND " & DALENSINOBASICO.MatrizCurricular.Columns.Pk_MatrizCurricular & " = " & amp.MatrizCurricularId)
                             ' A nonzero count converts to True. Modules whose curricular matrix
                             ' has no equivalence for this class are dropped.
@@ -367,8 +367,8 @@ Partial Public Class Service
                                 nota.modulo = Left(amp.Modulo, 16)
                                 nota.classificacao = amp.Nota
 
-                                nota.fi = numFIm.Try(stringQQVaiSerChaveEFk, 0)
-                                nota.fj = numFJm.Try(stringQQVaiSerChaveEFk, 0)
+                                nota.fi = numFIm.Try(chaveAlunoModulo, 0)
+                                nota.fj = numFJm.Try(chaveAlunoModulo, 0)
                                 nota.parametro = equi.First().Try(Of String)(DALENSINOBASICO.DisciplinaTurmaMISI.Columns.ParametroDisciplinaMISI, "")
                                 turmasComAvaliacao.avalicoes.Add(nota)
                             End If

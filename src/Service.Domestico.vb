@@ -111,85 +111,85 @@ Partial Public Class Service
             ' A registration whose process number has no identity row is left out of the export.
             If aux_rows.Count = 0 Then Continue For
 
-            Dim alunooo = aux_rows.FirstOrDefault
+            Dim rowIdentAluno = aux_rows.FirstOrDefault
 
             ' Stays 0 when the key is missing, so situation and grade lookups for that row find
             ' nothing.
-            Dim pkAlunoAtual As Integer = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Pk_IdentAluno, 0)
+            Dim pkAlunoAtual As Integer = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Pk_IdentAluno, 0)
 
             aluno = New AlunosExportacaoMomentoX
-            aluno.nome = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Nome)
+            aluno.nome = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Nome)
 
             ' For a BI the control digit is derived from the stored number. For a CC, DaControloCC
             ' returns the control digit first and the number last. Any other document type is
             ' copied as stored, with no control digit.
-            aluno.tipoBi = CType(alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_TipoDocIdent, 0), TipoDocumento)
+            aluno.tipoBi = CType(rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_TipoDocIdent, 0), TipoDocumento)
             If aluno.tipoBi = TipoDocumento.bi Then
-                aluno.bi = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.OutroDocIdent)
+                aluno.bi = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.OutroDocIdent)
                 aluno.digitoControlo = DaDigitoBI(aluno.bi)
             ElseIf aluno.tipoBi = TipoDocumento.cc Then
-                Dim tt = DaControloCC(alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.OutroDocIdent))
+                Dim tt = DaControloCC(rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.OutroDocIdent))
                 aluno.digitoControlo = tt.First
                 aluno.bi = tt.Last
             Else
-                aluno.bi = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.OutroDocIdent)
+                aluno.bi = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.OutroDocIdent)
             End If
 
             ' A missing birth date is exported as 01/01/1900.
-            aluno.nascimento = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded
-            aluno.sexo = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Sexo)
+            aluno.nascimento = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded
+            aluno.sexo = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Sexo)
             aluno.nivel = niveisDomestico.Find(Function(a) a.pkIdent = pkAlunoAtual)
-            aluno.rContacto.morada = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Residencia)
-            Dim aux_codPostal = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Codigo_Postal, 0)
+            aluno.rContacto.morada = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Residencia)
+            Dim aux_codPostal = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Codigo_Postal, 0)
             aluno.rContacto.cp = GetFullCP(aux_codPostal, codigosPostais)
 
-            Dim aux_freguesia = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Freguesia_Residencia, 0)
+            Dim aux_freguesia = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Freguesia_Residencia, 0)
             ' The tuple comes back as parish, municipality, district, in that order.
             Dim t = GetDistritoConcelhoFreguesia(aux_freguesia, freguesias)
             aluno.rContacto.freguesia = t.Item1
             aluno.rContacto.concelho = t.Item2
             aluno.rContacto.distrito = t.Item3
 
-            Dim aux_naturalidade = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_NaturalidadePais, 0)
+            Dim aux_naturalidade = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_NaturalidadePais, 0)
             aluno.naturalidade = GetNacionalidade(aux_naturalidade, paises)
-            Dim aux_Nacionalidade = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Nacionalidade, 0)
+            Dim aux_Nacionalidade = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Nacionalidade, 0)
             aluno.nacionalidade = GetNacionalidade(aux_Nacionalidade, paises)
 
             ' Spaces are stripped and the value must be numeric before it is used. Only the first
             ' 9 characters are kept, so "912 345 678 (casa)" is skipped, while "912 345 678"
             ' becomes 912345678. A non-numeric phone, or one starting with + or 00, leaves telefone unset.
-            If (IsNumeric(alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim) AndAlso Not alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("+") AndAlso Not alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("00")) Then
-                aluno.rContacto.telefone = CType(Left(alunooo.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9), Integer)
+            If (IsNumeric(rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim) AndAlso Not rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("+") AndAlso Not rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("00")) Then
+                aluno.rContacto.telefone = CType(Left(rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9), Integer)
 
             End If
-            aluno.rContacto.email = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Email)
+            aluno.rContacto.email = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Email)
 
-            Dim aux_naturalidade_pai = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Naturalidade_Pai, 0)
+            Dim aux_naturalidade_pai = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Naturalidade_Pai, 0)
             aluno.rPai.naturalidade = GetNacionalidade(aux_naturalidade_pai, paises)
-            Dim aux_Nacionalidade_pai = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Pai, 0)
+            Dim aux_Nacionalidade_pai = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Pai, 0)
             aluno.rPai.nacionalidade = GetNacionalidade(aux_Nacionalidade_pai, paises)
 
-            Dim aux_NivelPai = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Nivel_Pai, 0)
+            Dim aux_NivelPai = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Nivel_Pai, 0)
             aluno.rPai.formacaoAcademica = GetFormacaoAcademica(aux_NivelPai, formAc)
-            Dim aux_prof_pai = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Socio_Pai, 0)
+            Dim aux_prof_pai = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Socio_Pai, 0)
             aluno.rPai.profissao = GetProfissao(aux_prof_pai, profissao)
-            Dim aux_sitEmp_pai = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Pai, 0)
+            Dim aux_sitEmp_pai = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Pai, 0)
             aluno.rPai.sitEmprego = GetSituacaoEmprego(aux_sitEmp_pai, sitEmp)
-            aluno.rPai.falecido = alunooo.Try(Of Boolean)(InovarDal.DALIDENT.IdentAluno.Columns.Falecido_Pai, False)
+            aluno.rPai.falecido = rowIdentAluno.Try(Of Boolean)(InovarDal.DALIDENT.IdentAluno.Columns.Falecido_Pai, False)
 
 
-            Dim aux_naturalidade_mae = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Naturalidade_Mae, 0)
+            Dim aux_naturalidade_mae = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Naturalidade_Mae, 0)
             aluno.rMae.naturalidade = GetNacionalidade(aux_naturalidade_mae, paises)
-            Dim aux_Nacionalidade_mae = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Mae, 0)
+            Dim aux_Nacionalidade_mae = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Mae, 0)
             aluno.rMae.nacionalidade = GetNacionalidade(aux_Nacionalidade_mae, paises)
 
-            Dim aux_NivelEscolar_Mae = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Nivel_Mae, 0)
+            Dim aux_NivelEscolar_Mae = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Nivel_Mae, 0)
             aluno.rMae.formacaoAcademica = GetFormacaoAcademica(aux_NivelEscolar_Mae, formAc)
-            Dim aux_prof_mae = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Socio_Mae, 0)
+            Dim aux_prof_mae = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Codigo_Socio_Mae, 0)
             aluno.rMae.profissao = GetProfissao(aux_prof_mae, profissao)
-            Dim aux_sitEmp_mae = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Mae, 0)
+            Dim aux_sitEmp_mae = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Mae, 0)
             aluno.rMae.sitEmprego = GetSituacaoEmprego(aux_sitEmp_mae, sitEmp)
-            aluno.rMae.falecido = alunooo.Try(Of Boolean)(InovarDal.DALIDENT.IdentAluno.Columns.Falecido_Mae, False)
+            aluno.rMae.falecido = rowIdentAluno.Try(Of Boolean)(InovarDal.DALIDENT.IdentAluno.Columns.Falecido_Mae, False)
 
 
             ' The guardian comes from the registration, not the identity record. When no guardian
@@ -352,13 +352,13 @@ Partial Public Class Service
             aluno.pc = False
             aluno.net = False
 
-            Dim aux_tipoSubsidio = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.SubsidioEntidade, 0)
+            Dim aux_tipoSubsidio = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.SubsidioEntidade, 0)
             ' Subsidy entity 2 stores the subsidy number as niss, and 3 stores it as ncga. Any
             ' other entity sets neither field.
             If aux_tipoSubsidio = 2 Then
-                aluno.niss = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.SubsidioNumero)
+                aluno.niss = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.SubsidioNumero)
             ElseIf aux_tipoSubsidio = 3 Then
-                aluno.ncga = alunooo.Try(InovarDal.DALIDENT.IdentAluno.Columns.SubsidioNumero)
+                aluno.ncga = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.SubsidioNumero)
             End If
 
             aluno.escalao = 0

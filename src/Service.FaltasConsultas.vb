@@ -331,7 +331,7 @@ Partial Public Class Service
                     situacao = 10 'caso de alunos de exames
                 Else
                     ' For these years an unrecognised outcome gives 5 instead of 3.
-                    Dim ltransitaAverbtmpNormal() As Int32 = {8, 10, 13, 16, 19, 20, 22, 23, 43, 44, 45, 47, 48, 49, 51, 53, 56, 59, 62}
+                    Dim anosFinais() As Int32 = {8, 10, 13, 16, 19, 20, 22, 23, 43, 44, 45, 47, 48, 49, 51, 53, 56, 59, 62}
                     ' For these years a text other than the four final outcomes means the student
                     ' is still being assessed (10), even "Transita".
                     Dim alunoAverbTmp As Boolean = {48, 49, 50, 51, 52, 53, 54, 55, 56, 57, 58, 59, 60, 61, 62}.Contains(idAno)
@@ -360,7 +360,7 @@ Partial Public Class Service
                                 Case 4 'Não Concluiu
                                     situacao = 5
                                 Case Else
-                                    If ltransitaAverbtmpNormal.Contains(idAno) Then
+                                    If anosFinais.Contains(idAno) Then
                                         situacao = 5 'Alunos fora do tempo normal
                                     Else
                                         situacao = 3 'Nao Apto
@@ -402,7 +402,7 @@ Partial Public Class Service
                                     Case "EM PROC. AVALIAÇÃO".ToUpper
                                         situacao = 10 'Aluno em Avaliação
                                     Case Else
-                                        If ltransitaAverbtmpNormal.Contains(idAno) Then
+                                        If anosFinais.Contains(idAno) Then
                                             situacao = 5 'Alunos fora do tempo normal
                                         Else
                                             situacao = 3 'Nao Apto

@@ -64,11 +64,10 @@ Partial Public Class Service1920
                 Next
             Next
         End If
-        ' Despite the name, this holds the distinct school keys, used to load the schools in one
-        ' query.
-        Dim turmasUnicas As List(Of Integer) = DataTables.Distinct(matriculasTurmas, Turma.Columns.Fk_Escola)
+        ' The distinct school keys, used to load the schools in one query.
+        Dim idsEscolas As List(Of Integer) = DataTables.Distinct(matriculasTurmas, Turma.Columns.Fk_Escola)
 
-        Dim ageGroups As List(Of DALIDENT.EscolasAgrupamento) = (New DALIDENT.EscolasAgrupamentoCollection).Where(DALIDENT.EscolasAgrupamento.Columns.Pk_EscolaAgrupamento, Comparison.[In], turmasUnicas).Load().GetList()
+        Dim listaEscolasAgrupamento As List(Of DALIDENT.EscolasAgrupamento) = (New DALIDENT.EscolasAgrupamentoCollection).Where(DALIDENT.EscolasAgrupamento.Columns.Pk_EscolaAgrupamento, Comparison.[In], idsEscolas).Load().GetList()
 
         Dim professores As List(Of Integer) = DataTables.Distinct(matriculasTurmas, OfertaProfessor.Columns.Fk_Professor).ToList()
         ' Directors are loaded together with subject teachers, so the director lookup below can
@@ -131,9 +130,9 @@ Partial Public Class Service1920
                     discips.Add(discipline)
                 End If
             Next
-            Dim instance_1 As DALIDENT.EscolasAgrupamento = ageGroups.Find(Function(p) p.Pk_EscolaAgrupamento = PK_Escola)
+            Dim escolaDaTurma As DALIDENT.EscolasAgrupamento = listaEscolasAgrupamento.Find(Function(p) p.Pk_EscolaAgrupamento = PK_Escola)
             ' One class without a known school stops the whole listing.
-            If (instance_1 Is Nothing) Then Throw New Exception("Turma sem escola associada.")
+            If (escolaDaTurma Is Nothing) Then Throw New Exception("Turma sem escola associada.")
             Dim pkProfessor As Integer = 0
             ' A zero director key means no director, and dt stays 0.
             If (PK_DirectorTurma) Then
@@ -143,7 +142,7 @@ Partial Public Class Service1920
             Dim nt As New MomentoXInfo1920.TurmasEscola
             nt.disciplinas = discips
             nt.dt = pkProfessor
-            nt.escola = CType(instance_1.CodigoEscolaMISI, Integer)
+            nt.escola = CType(escolaDaTurma.CodigoEscolaMISI, Integer)
             nt.id = misi.ConstroiCodigoTurmaParaMISI(SharedVars.AnoExportar, localPkTurma, False, False, False)
             nt.pkTurma = localPkTurma
 

@@ -53,8 +53,8 @@ Partial Public Class Service1920
         Dim FaltasInjustificadas = GetFaltasInjustificadas(allPk_Matricula)
         Dim FaltasJustificadas = GetFaltasJustificadas(allPk_Matricula)
 
-        Dim jallF1 = GetFaltasInjustificadasTotais(allPk_Matricula)
-        Dim jallF2 = GetFaltasJustificadasTotais(allPk_Matricula)
+        Dim faltasInjustificadasTotais = GetFaltasInjustificadasTotais(allPk_Matricula)
+        Dim faltasJustificadasTotais = GetFaltasJustificadasTotais(allPk_Matricula)
 
         Dim FaltasInjustificadasModulos = GetFaltasInjustificadasModulos(allPk_Matricula)
         Dim FaltasJustificadasModulos = GetFaltasJustificadasModulos(allPk_Matricula)
@@ -64,10 +64,10 @@ Partial Public Class Service1920
         ' Situation 3 marks transferred enrolments. Their transfer records are loaded once here
         ' and matched per enrolment inside the loop.
         Dim idsMatriculasTransferidas = matriculas.Select(DALENSINOBASICO.Matricula.Columns.Fk_SituacaoDaMatricula & " = 3").Select(Function(x) x.Try(DALENSINOBASICO.Matricula.Columns.Pk_Matricula, 0)).Distinct
-        Dim allBULMatriTransferidasTEB = New DALENSINOBASICO.MatriculaTransferidaCollection().Where(DALENSINOBASICO.MatriculaTransferida.Columns.Fk_Matricula, SubSonic.Comparison.In, idsMatriculasTransferidas).Load.GetList()
+        Dim allMatriculasTransferidas = New DALENSINOBASICO.MatriculaTransferidaCollection().Where(DALENSINOBASICO.MatriculaTransferida.Columns.Fk_Matricula, SubSonic.Comparison.In, idsMatriculasTransferidas).Load.GetList()
 
-        Dim apoioInfro = New ExportacaoMISI.Niveis.Loader()
-        Dim allNiveis = apoioInfro.GetAllNivelData1920(SharedVars.AnoExportar)
+        Dim loaderNiveis = New ExportacaoMISI.Niveis.Loader()
+        Dim allNiveis = loaderNiveis.GetAllNivelData1920(SharedVars.AnoExportar)
 
         Dim allIdentAlunos = GetIdentificacoes(allAlunos)
         Dim allCP = DataTables.Distinct(allIdentAlunos, DALIDENT.IdentAluno.Columns.Id_Codigo_Postal)
@@ -120,79 +120,79 @@ Partial Public Class Service1920
 
             ' A student with no identity row is skipped.
             If identAluno.Count = 0 Then Continue For
-            Dim rowNewship = identAluno.FirstOrDefault
+            Dim rowIdentAluno = identAluno.FirstOrDefault
             Dim infoAluno As New AlunosExportacaoMomentoX
-            infoAluno.nome = rowNewship.Try(DALIDENT.IdentAluno.Columns.Nome)
-            infoAluno.tipoBi = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_TipoDocIdent, 0)
+            infoAluno.nome = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Nome)
+            infoAluno.tipoBi = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_TipoDocIdent, 0)
 
             ' For bi, the check digit is computed from the stored number. For cc, DaControloCC
             ' returns the check digit first and the number last. Any other document type keeps the
             ' number as entered.
             If infoAluno.tipoBi = TipoDocumento.bi Then
-                infoAluno.bi = rowNewship.Try(DALIDENT.IdentAluno.Columns.OutroDocIdent)
+                infoAluno.bi = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.OutroDocIdent)
                 infoAluno.digitoControlo = DaDigitoBI(infoAluno.bi)
             ElseIf infoAluno.tipoBi = TipoDocumento.cc Then
-                Dim valores = DaControloCC(rowNewship.Try(DALIDENT.IdentAluno.Columns.OutroDocIdent))
+                Dim valores = DaControloCC(rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.OutroDocIdent))
                 infoAluno.digitoControlo = valores.First
                 infoAluno.bi = valores.Last
             Else
-                infoAluno.bi = rowNewship.Try(DALIDENT.IdentAluno.Columns.OutroDocIdent)
+                infoAluno.bi = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.OutroDocIdent)
             End If
 
             infoAluno.numMatriculaEletronica = Service.DaIdMatriculaMISIStringToInteger(dr.Try(Of String)(DALENSINOBASICO.Matricula.Columns.IDMatriculaMISI, "0"), "-")
             ' A missing birth date becomes 01/01/1900. Dates are written as zero-padded
             ' dd/mm/yyyy, for example 05/03/2008, and the GetSituacao calls below receive this
             ' string.
-            infoAluno.nascimento = rowNewship.Try(Of Date)(DALIDENT.IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded
-            infoAluno.sexo = rowNewship.Try(DALIDENT.IdentAluno.Columns.Sexo)
+            infoAluno.nascimento = rowIdentAluno.Try(Of Date)(DALIDENT.IdentAluno.Columns.Nascimento, New Date(1900, 1, 1)).To_ddmmyyyy_ZeroPadded
+            infoAluno.sexo = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Sexo)
             infoAluno.nivel = allNiveis.Find(Function(f) f.pkMatricula = pk_Matricula)
-            infoAluno.rContacto.morada = rowNewship.Try(DALIDENT.IdentAluno.Columns.Residencia)
-            Dim codPostal = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Codigo_Postal, 0)
+            infoAluno.rContacto.morada = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Residencia)
+            Dim codPostal = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_Codigo_Postal, 0)
             infoAluno.rContacto.cp = GetFullCP(codPostal, tableCPOS)
-            Dim freguesia = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Freguesia_Residencia, 0)
+            Dim freguesia = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_Freguesia_Residencia, 0)
             Dim id_Freguesia = GetDistritoConcelhoFreguesia(freguesia, tableFreguesias)
             infoAluno.rContacto.freguesia = id_Freguesia.Item1
             infoAluno.rContacto.concelho = id_Freguesia.Item2
             infoAluno.rContacto.distrito = id_Freguesia.Item3
-            Dim natuPais = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_NaturalidadePais, 0)
+            Dim natuPais = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_NaturalidadePais, 0)
             infoAluno.naturalidade = GetNacionalidade(natuPais, tableNacionalidades)
-            Dim nacionalidade = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Nacionalidade, 0)
+            Dim nacionalidade = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_Nacionalidade, 0)
             infoAluno.nacionalidade = GetNacionalidade(nacionalidade, tableNacionalidades)
 
             ' Spaces are removed and the phone is kept only if the result is numeric, cut to 9
             ' characters. For example, "912 345 678" gives "912345678". Otherwise the phone stays
             ' unset.
-            Dim telefone = rowNewship.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim
+            Dim telefone = rowIdentAluno.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim
 
             If IsNumeric(telefone) Then
-                infoAluno.rContacto.telefone = Left(rowNewship.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9)
+                infoAluno.rContacto.telefone = Left(rowIdentAluno.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9)
             End If
 
-            infoAluno.rContacto.email = rowNewship.Try(DALIDENT.IdentAluno.Columns.Email)
+            infoAluno.rContacto.email = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Email)
 
-            Dim idNatPai = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Naturalidade_Pai, 0)
+            Dim idNatPai = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_Naturalidade_Pai, 0)
             infoAluno.rPai.naturalidade = GetNacionalidade(idNatPai, tableNacionalidades)
-            Dim idNacPai = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Pai, 0)
+            Dim idNacPai = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Pai, 0)
             infoAluno.rPai.nacionalidade = GetNacionalidade(idNacPai, tableNacionalidades)
-            Dim fAPai = rowNewship.Try(DALIDENT.IdentAluno.Columns.Codigo_Nivel_Pai, 0)
+            Dim fAPai = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Codigo_Nivel_Pai, 0)
             infoAluno.rPai.formacaoAcademica = GetFormacaoAcademica(fAPai, tableFormacoesAcademicas)
-            Dim idProf = rowNewship.Try(DALIDENT.IdentAluno.Columns.Codigo_Socio_Pai, 0)
+            Dim idProf = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Codigo_Socio_Pai, 0)
             infoAluno.rPai.profissao = GetProfissao(idProf, tableProfissoes)
-            Dim idSitEmp = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Pai, 0)
+            Dim idSitEmp = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Pai, 0)
             infoAluno.rPai.sitEmprego = GetSituacaoEmprego(idSitEmp, tableSituacoesEmprego)
-            infoAluno.rPai.falecido = rowNewship.Try(Of Boolean)(DALIDENT.IdentAluno.Columns.Falecido_Pai, False)
+            infoAluno.rPai.falecido = rowIdentAluno.Try(Of Boolean)(DALIDENT.IdentAluno.Columns.Falecido_Pai, False)
 
-            Dim idNatMae = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Naturalidade_Mae, 0)
+            Dim idNatMae = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_Naturalidade_Mae, 0)
             infoAluno.rMae.naturalidade = GetNacionalidade(idNatMae, tableNacionalidades)
-            Dim idNacMae = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Mae, 0)
+            Dim idNacMae = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_Nacionalidade_Mae, 0)
             infoAluno.rMae.nacionalidade = GetNacionalidade(idNacMae, tableNacionalidades)
-            Dim fAMae = rowNewship.Try(DALIDENT.IdentAluno.Columns.Codigo_Nivel_Mae, 0)
+            Dim fAMae = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Codigo_Nivel_Mae, 0)
             infoAluno.rMae.formacaoAcademica = GetFormacaoAcademica(fAMae, tableFormacoesAcademicas)
-            Dim idProfMae = rowNewship.Try(DALIDENT.IdentAluno.Columns.Codigo_Socio_Mae, 0)
+            Dim idProfMae = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Codigo_Socio_Mae, 0)
             infoAluno.rMae.profissao = GetProfissao(idProfMae, tableProfissoes)
-            Dim idSitEmpMae = rowNewship.Try(DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Mae, 0)
+            Dim idSitEmpMae = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.Id_SituacaoEmp_Mae, 0)
             infoAluno.rMae.sitEmprego = GetSituacaoEmprego(idSitEmpMae, tableSituacoesEmprego)
-            infoAluno.rMae.falecido = rowNewship.Try(Of Boolean)(DALIDENT.IdentAluno.Columns.Falecido_Mae, False)
+            infoAluno.rMae.falecido = rowIdentAluno.Try(Of Boolean)(DALIDENT.IdentAluno.Columns.Falecido_Mae, False)
 
             ' The guardian is optional. Without a matching row, rEE keeps its defaults.
             Dim rowEE = allEEsT.Select(DALIDENT.EncarregadoEducacao.Columns.Pk_EncarregadoEducacao & " = " & pk_EE).FirstOrDefault
@@ -287,7 +287,7 @@ Partial Public Class Service1920
             End If
 
             If idSitMat = 3 Then
-                Dim matriculaBULTeb = allBULMatriTransferidasTEB.Find(Function(f) f.Fk_Matricula = pk_Matricula)
+                Dim transferencia = allMatriculasTransferidas.Find(Function(f) f.Fk_Matricula = pk_Matricula)
                 Dim existe As Boolean
 
                 ' existe is true when the same student has another enrolment whose DataMatricula
@@ -300,9 +300,9 @@ Partial Public Class Service1920
                 If Not dataSit.IsBetween(SharedVars.DataInicioExportacao, SharedVars.DataExportacao) And existe Then
                     Continue For
                 Else
-                    If matriculaBULTeb IsNot Nothing Then
-                        infoAluno.destino = matriculaBULTeb.Fk_TipologiaEscolaMISI
-                        infoAluno.transferidoPara = matriculaBULTeb.NomeEscola
+                    If transferencia IsNot Nothing Then
+                        infoAluno.destino = transferencia.Fk_TipologiaEscolaMISI
+                        infoAluno.transferidoPara = transferencia.NomeEscola
                     End If
                 End If
             End If
@@ -499,12 +499,12 @@ Partial Public Class Service1920
 
 
                                 ' The period entry carries absences for the period. The final
-                                ' entry carries the totals from jallF1 and jallF2.
+                                ' entry carries the totals from faltasInjustificadasTotais and faltasJustificadasTotais.
                                 newAvaliao1P.fi = FaltasInjustificadas.Try(idLM, 0)
                                 newAvaliao1P.fj = FaltasJustificadas.Try(idLM, 0)
 
-                                newAvaliao3P.fi = jallF1.Try(idLM, 0)
-                                newAvaliao3P.fj = jallF2.Try(idLM, 0)
+                                newAvaliao3P.fi = faltasInjustificadasTotais.Try(idLM, 0)
+                                newAvaliao3P.fj = faltasJustificadasTotais.Try(idLM, 0)
 
                                 newAvaliao1P.parametro = rowLM.Try(Of String)(DALENSINOBASICO.DisciplinaTurmaMISI.Columns.ParametroDisciplinaMISI, "")
                                 newAvaliao2P.parametro = rowLM.Try(Of String)(DALENSINOBASICO.DisciplinaTurmaMISI.Columns.ParametroDisciplinaMISI, "")
@@ -559,17 +559,17 @@ Partial Public Class Service1920
             infoAluno.rTurmas = tabelaInscricoesTurmas
             infoAluno.pc = dr.Try(Of Boolean)(DALENSINOBASICO.Matricula.Columns.TemComputador, False)
             infoAluno.net = dr.Try(Of Boolean)(DALENSINOBASICO.Matricula.Columns.TemInternet, False)
-            Dim idSub = rowNewship.Try(DALIDENT.IdentAluno.Columns.SubsidioEntidade, 0)
+            Dim idSub = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.SubsidioEntidade, 0)
 
             ' SubsidioEntidade 2 fills niss and 3 fills ncga. Any other value fills neither.
             If idSub = 2 Then
-                infoAluno.niss = rowNewship.Try(DALIDENT.IdentAluno.Columns.SubsidioNumero)
+                infoAluno.niss = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.SubsidioNumero)
             ElseIf idSub = 3 Then
-                infoAluno.ncga = rowNewship.Try(DALIDENT.IdentAluno.Columns.SubsidioNumero)
+                infoAluno.ncga = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.SubsidioNumero)
             End If
 
             infoAluno.escalao = dr.Try(DALENSINOBASICO.Matricula.Columns.EscalaoAbonoFamilia, 0)
-            infoAluno.nif = rowNewship.Try(DALIDENT.IdentAluno.Columns.NFiscal, 0)
+            infoAluno.nif = rowIdentAluno.Try(DALIDENT.IdentAluno.Columns.NFiscal, 0)
 
             allInfoAlunos.Add(infoAluno)
         Next

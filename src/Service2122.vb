@@ -516,7 +516,6 @@ Partial Public Class Service2122
             Dim avaliacoesU As List(Of InovarServices.EnsinoBasico.Vocacional.AvaliacaoService.AvaliacaoAlunoModulo) = avaliacoesNota.FindAll(Function(x) x.MatriculaId = idMatricula)
             'Enter a turma for each one he has to keep the system running
             If avaliacoesU.Count > 0 Then
-                'Hystorical Reasons
                 'Needs to be before any values are alterada
                 Dim turmaPrincipal As Int32 = avaliacoesU.First.TurmaId
                 'List
@@ -544,7 +543,7 @@ Partial Public Class Service2122
                         inscricaoTurmaAluno.pkTurma = turmaId
 
 
-                        'included just for tranquility
+                        ' Assessment type of the moment
                         Select Case momento
                             ' Moments other than 2, 3 and 4 leave tipoAval unset.
                             Case 2
@@ -555,7 +554,7 @@ Partial Public Class Service2122
                                 inscricaoTurmaAluno.tipoAval = "P3"
                         End Select
 
-                        'Main turm for the kid
+                        ' Principal class of the student
                         inscricaoTurmaAluno.principal = (turmaId = turmaPrincipal)
 
                         For Each avaliacao In avaliacoesDoAluno
@@ -601,7 +600,7 @@ Partial Public Class Service2122
 
                 ' Turma Principal
                 Dim turmaPrincipal As Int32 = linhasturmas(0).Try("TurmaPrincipal", 0)
-                Dim novoPkTurma As Integer = anoTurma.Try(turmaPrincipal, 0)
+                Dim anoTurmaPrincipal As Integer = anoTurma.Try(turmaPrincipal, 0)
 
                 Dim turmas As List(Of Int32) = InovarMais.Core.Extensions.Data.DataTables.Distinct(linhasturmas, DALENSINOBASICO.Turma.Columns.Pk_Turma)
                 For Each idTurma As Int32 In turmas
@@ -633,11 +632,10 @@ Partial Public Class Service2122
                     End If
 
                     ' With nifBrirelin on, a turma whose ano equals the principal turma's ano
-                    ' (novoPkTurma, from anoTurma) is exported under the principal turma's code.
+                    ' (anoTurmaPrincipal, from anoTurma) is exported under the principal turma's code.
                     ' If the principal record already exists, the disciplines are appended to it.
-                    If SharedVars.nifBrirelin AndAlso pkTurmaAgrupador <> turmaPrincipal AndAlso fkAno = novoPkTurma Then
+                    If SharedVars.nifBrirelin AndAlso pkTurmaAgrupador <> turmaPrincipal AndAlso fkAno = anoTurmaPrincipal Then
                         pkTurmaAgrupador = turmaPrincipal
-                        'locate neweraser
                         Dim turmaPrincipalAluno = turmasDoAluno.Find(Function(x) x.pkTurma = pkTurmaAgrupador)
 
                         If Not turmaPrincipalAluno Is Nothing Then
@@ -654,7 +652,7 @@ Partial Public Class Service2122
                     inscricaoTurmaAluno.id = misiService.ConstroiCodigoTurmaParaMISI(SharedVars.AnoExportar, pkTurmaAgrupador, False, False, False)
                     inscricaoTurmaAluno.pkTurma = pkTurmaAgrupador
 
-                    'included just for tranquility
+                    ' Assessment type of the moment
                     Select Case momento
                         Case 2
                             inscricaoTurmaAluno.tipoAval = "P1"
@@ -664,7 +662,7 @@ Partial Public Class Service2122
                             inscricaoTurmaAluno.tipoAval = "P3"
                     End Select
 
-                    'Main turm for the kid
+                    ' Principal class of the student
                     inscricaoTurmaAluno.principal = pkTurma = turmaPrincipal
 
                     For Each linha In linhaTurma
@@ -676,7 +674,6 @@ Partial Public Class Service2122
                         ' como não colocámos as turmas para estes cursos apenas as disciplinas recebemos mais informação e 
                         ' escrevemos muito mais informação do que a que precisamos
                         If fkAno.IsIn(5, 6, 7) Then
-                            'Fazer apenas como hasih
                             inscricaoTurmaAluno.tipoAval = ""
                             Continue For
                         End If

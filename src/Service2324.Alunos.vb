@@ -266,10 +266,10 @@ Partial Public Class Service2324
                 Dim cpEEId = dRowEE.Try(DALIDENT.EncarregadoEducacao.Columns.Fk_CodigoPostal, 0)
                 aluno.rEE.cpCompleto = GetFullCP(cpEEId, listaCPsMISI)
                 Dim freguesiaEEId = dRowEE.Try(DALIDENT.EncarregadoEducacao.Columns.Fk_Freguesia, 0)
-                Dim arrFrgseiDistConc = GetDistritoConcelhoFreguesia(freguesiaEEId, listaFreguesiasMISI)
-                aluno.rEE.codFreguesia = arrFrgseiDistConc.Item1
-                aluno.rEE.codConcelho = arrFrgseiDistConc.Item2
-                aluno.rEE.codDistrito = arrFrgseiDistConc.Item3
+                Dim freguesiaConcelhoDistritoEE = GetDistritoConcelhoFreguesia(freguesiaEEId, listaFreguesiasMISI)
+                aluno.rEE.codFreguesia = freguesiaConcelhoDistritoEE.Item1
+                aluno.rEE.codConcelho = freguesiaConcelhoDistritoEE.Item2
+                aluno.rEE.codDistrito = freguesiaConcelhoDistritoEE.Item3
                 aluno.rEE.telefone = dRowEE.Try(DALIDENT.EncarregadoEducacao.Columns.Telefone)
                 aluno.rEE.email = dRowEE.Try(DALIDENT.EncarregadoEducacao.Columns.Email)
             End If
@@ -428,7 +428,7 @@ Partial Public Class Service2324
                             ' The key has the form "alunoId#matrizModuloId", e.g. "123#45".
                             ' Module absences are only found when the dictionaries use the
                             ' same format.
-                            Dim prsID = avalialuno.AlunoId & "#" & avalialuno.MatrizModuloVocacionalId
+                            Dim chaveAlunoModulo = avalialuno.AlunoId & "#" & avalialuno.MatrizModuloVocacionalId
                             Dim arrMI = dtEquivalenciasMISIVocacional.Select(DALENSINOBASICO.Turma.Columns.Pk_Turma & " = " & turmaID & " AND " & DALENSINOBASICO.MatrizCurricular.Columns.Pk_MatrizCurricular & " = " & avalialuno.MatrizCurricularId)
                             ' This skips only the module result whose curricular matrix has no
                             ' MISI equivalence for this class. The class entry is still added.
@@ -439,8 +439,8 @@ Partial Public Class Service2324
                             ' Module names are cut to 16 characters.
                             aval.modulo = Strings.Left(avalialuno.Modulo, 16)
                             aval.classificacao = avalialuno.Nota
-                            aval.fi = dicFaltasInjusModulos.Try(prsID, 0)
-                            aval.fj = dicFaltasJustiModulos.Try(prsID, 0)
+                            aval.fi = dicFaltasInjusModulos.Try(chaveAlunoModulo, 0)
+                            aval.fj = dicFaltasJustiModulos.Try(chaveAlunoModulo, 0)
                             aval.parametro = arrMI.First.Try(Of String)(DALENSINOBASICO.DisciplinaTurmaMISI.Columns.ParametroDisciplinaMISI, "")
 
                             item.avalicoes.Add(aval)

@@ -110,7 +110,7 @@ Partial Public Class Service2324
         ' Parentesco is loaded in full because the guardian type is not among the gathered codes.
         Dim Parentesco_Misi = New Parentesco_MisiCollection().Load.GetList
 
-        '------------Add uni - 18062016 - Dom--------------------
+        ' Alunos do ensino doméstico
         For Each pk In RegistosEnsinoDomestico
 
             ' Localiza no datatable principal de alunos do 2º ano que a informação do aluno
@@ -158,8 +158,8 @@ Partial Public Class Service2324
             Dim cp = ds.Try(IdentAluno.Columns.Id_Codigo_Postal, 0)
             ItemLista.rContacto.cp = GetFullCP(cp, T_Codigos_Postai)
 
-            Dim fguesiaR = ds.Try(IdentAluno.Columns.Id_Freguesia_Residencia, 0)
-            Dim dcf = GetDistritoConcelhoFreguesia(fguesiaR, Freguesia_Misi)
+            Dim idFreguesiaResidencia = ds.Try(IdentAluno.Columns.Id_Freguesia_Residencia, 0)
+            Dim dcf = GetDistritoConcelhoFreguesia(idFreguesiaResidencia, Freguesia_Misi)
 
             ItemLista.rContacto.freguesia = dcf.Item1
             ItemLista.rContacto.concelho = dcf.Item2

@@ -121,7 +121,7 @@ Partial Public Class Service2324
             Dim historicos = New InovarDal.DALENSINOBASICO.RegistoExameCollection() _
                                     .Where(Modelos.RegistoExame.Columns.AnoLectivo, anoLe).Load().GetList()
 
-            Dim dome As New InovarServices.EnsinoBasico.ExamesService
+            Dim servicoExames As New InovarServices.EnsinoBasico.ExamesService
 
             For Each rw As DataRow In dtSec.Rows
                 Dim idLM As Int32 = rw.Try(Modelos.LinhaMatricula.Columns.Pk_LinhaMatricula, CType(0, Int32))
@@ -137,7 +137,7 @@ Partial Public Class Service2324
 
                     ' With no exam record, the final grade is computed with both phases empty, and
                     ' the exam grade stays blank.
-                    Dim finalScore As String = dome.GetFinalScoreByLinhaMatricula("", "", False, nivelEnsino, False, idLM)
+                    Dim finalScore As String = servicoExames.GetFinalScoreByLinhaMatricula("", "", False, nivelEnsino, False, idLM)
 
                     dic(idLM) = New ClassificacaoExameEFinal With {.NotaExame = "", .NotaFinal = finalScore}
 
@@ -168,7 +168,7 @@ Partial Public Class Service2324
 
                     End If
 
-                    Dim finalScore As String = dome.GetFinalScoreByLinhaMatricula(nf1, nf2, False, nivelEnsino, externo, idLM)
+                    Dim finalScore As String = servicoExames.GetFinalScoreByLinhaMatricula(nf1, nf2, False, nivelEnsino, externo, idLM)
                     ' A negative numeric final grade is exported as empty. A non-numeric result is
                     ' kept as returned.
                     If IsNumeric(finalScore) AndAlso finalScore < 0 Then finalScore = ""
@@ -219,7 +219,7 @@ Partial Public Class Service2324
             Dim historicos = New Modelos.RegistoExameCollection() _
                              .Where(Modelos.RegistoExame.Columns.AnoLectivo, anoLe).Load().GetList()
 
-            Dim dome As New InovarServices.EnsinoBasico.ExamesService
+            Dim servicoExames As New InovarServices.EnsinoBasico.ExamesService
 
             For Each rw As DataRow In dtSec.Rows
                 Dim idLM As Int32 = rw.Try(Modelos.LinhaMatricula.Columns.Pk_LinhaMatricula, CType(0, Int32))
@@ -251,7 +251,7 @@ Partial Public Class Service2324
 
                 End If
 
-                Dim finalScore As String = dome.GetFinalScoreByLinhaMatricula(nf1, nf2, False, nivelEnsino, externo, idLM)
+                Dim finalScore As String = servicoExames.GetFinalScoreByLinhaMatricula(nf1, nf2, False, nivelEnsino, externo, idLM)
 
                 dic(idLM) = New ClassificacaoExameEFinal With {.NotaExame = notaExame, .NotaFinal = finalScore}
 

@@ -98,7 +98,7 @@ Partial Public Class Service2324
 
         Dim lMatriculasAremover As New List(Of Integer)
         Dim lIdAlunoDesconsiderarOutrasMatriculas As New List(Of Integer)
-        Dim annuladosComEstadoPosterior As New List(Of Integer)
+        Dim anuladosComEstadoPosterior As New List(Of Integer)
 
         ' identificar matriculas anuladas a remover
         For Each dRow As DataRow In drAnulados
@@ -114,7 +114,7 @@ Partial Public Class Service2324
             If dateSituacaoMatricula < SharedVars.DataFinalPeriodoParaMT Then
                 lMatriculasAremover.Add(pkMatricula)
             Else
-                annuladosComEstadoPosterior.Add(pkMatricula)
+                anuladosComEstadoPosterior.Add(pkMatricula)
                 lIdAlunoDesconsiderarOutrasMatriculas.Add(fkAluno)
             End If
         Next
@@ -131,7 +131,7 @@ Partial Public Class Service2324
             result.Rows.Remove(dRow)
         Next
 
-        Dim drsAnulados As DataRow() = result.Select(DALENSINOBASICO.Matricula.Columns.Pk_Matricula & " IN (-1, " & annuladosComEstadoPosterior.ToCsv() & ")")
+        Dim drsAnulados As DataRow() = result.Select(DALENSINOBASICO.Matricula.Columns.Pk_Matricula & " IN (-1, " & anuladosComEstadoPosterior.ToCsv() & ")")
 
         For Each dRow As DataRow In drsAnulados
             ' Late cancellations are exported as active with no situation date.

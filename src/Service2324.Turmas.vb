@@ -132,7 +132,7 @@ Partial Public Class Service2324
         For Each turmaId As Integer In listaTurmas
             Dim _ro = ds.Select(Turma.Columns.Pk_Turma & " = " & turmaId)
             Dim anoId As Integer = _ro.FirstOrDefault.Try(Turma.Columns.Fk_Ano, 0)
-            Dim idEscolaGalmelio As Integer = _ro.FirstOrDefault.Try(Turma.Columns.Fk_Escola, 0)
+            Dim idEscola As Integer = _ro.FirstOrDefault.Try(Turma.Columns.Fk_Escola, 0)
             Dim designacao As String = _ro.FirstOrDefault.Try(Turma.Columns.Designacao, "")
 
             Dim pkProfessorDirectorTurma As Integer = _ro.FirstOrDefault.Try(Turma.Columns.Fk_ProfessorDirectorTurma, 0)
@@ -146,34 +146,34 @@ Partial Public Class Service2324
             End If
             Dim listaDisciplinas = _ro.Distinct(DisciplinaTurmaMISI.Columns.CodigoMISI)
             Dim listaDisciplinas_ = New List(Of MomentoXInfo2122.TurmasEscola.Disciplina)
-            For Each ddd As Integer In listaDisciplinas
-                Dim rows = _ro.Where(Function(row) row.Try(DisciplinaTurmaMISI.Columns.CodigoMISI, 0) = ddd)
+            For Each codigoDisciplinaMISI As Integer In listaDisciplinas
+                Dim rows = _ro.Where(Function(row) row.Try(DisciplinaTurmaMISI.Columns.CodigoMISI, 0) = codigoDisciplinaMISI)
 
                 Dim rowsProfessores = New List(Of MomentoXInfo2122.TurmasEscola.Disciplina.Professor)
 
-                For Each nnn In rows
-                    Dim pkProfessor = nnn.Try(OfertaProfessor.Columns.Fk_Professor, 0)
+                For Each rowProfessor In rows
+                    Dim pkProfessor = rowProfessor.Try(OfertaProfessor.Columns.Fk_Professor, 0)
                     ' Rows whose teacher is not in the loaded list are skipped. This includes a
                     ' null teacher from the left join, which is read as 0.
-                    Dim jjj = dicProfessores.Find(Function(p) p.Pk_Professor = pkProfessor)
-                    If Not jjj Is Nothing Then
+                    Dim dbProfessor = dicProfessores.Find(Function(p) p.Pk_Professor = pkProfessor)
+                    If Not dbProfessor Is Nothing Then
 
                         ' If the same teacher appears in several shifts of one subject, their
                         ' periods are summed. For example, 3 and 2 give nTempos 5, and the period
                         ' length set first is kept.
-                        Dim kkk = rowsProfessores.Find(Function(z) z.idProfessor = pkProfessor)
-                        If kkk Is Nothing Then
+                        Dim professorExistente = rowsProfessores.Find(Function(z) z.idProfessor = pkProfessor)
+                        If professorExistente Is Nothing Then
 
                             Dim prof = New MomentoXInfo2122.TurmasEscola.Disciplina.Professor
                             ' The exported teacher id is the tax number. It becomes 0 when that
                             ' number is not numeric.
-                            prof.idProfessor = If(IsNumeric(jjj.NumeroContribuinte), CInt(jjj.NumeroContribuinte), 0)
-                            prof.externo = jjj.ProfessorExternoEscola
-                            prof.nTempos = nnn.Try(ProfessorCargaHorarium.Columns.CargaHoraria, 0)
+                            prof.idProfessor = If(IsNumeric(dbProfessor.NumeroContribuinte), CInt(dbProfessor.NumeroContribuinte), 0)
+                            prof.externo = dbProfessor.ProfessorExternoEscola
+                            prof.nTempos = rowProfessor.Try(ProfessorCargaHorarium.Columns.CargaHoraria, 0)
                             prof.duracaoTempo = duracaoTempoLectivo
                             rowsProfessores.Add(prof)
                         Else
-                            kkk.nTempos += nnn.Try(ProfessorCargaHorarium.Columns.CargaHoraria, 0)
+                            professorExistente.nTempos += rowProfessor.Try(ProfessorCargaHorarium.Columns.CargaHoraria, 0)
                         End If
 
                     End If
@@ -182,14 +182,14 @@ Partial Public Class Service2324
                 ' A subject with no matched teacher is left out of the class.
                 If rowsProfessores.Count <> 0 Then
                     Dim sDisciplina = New MomentoXInfo2122.TurmasEscola.Disciplina()
-                    sDisciplina.disciplina = ddd
+                    sDisciplina.disciplina = codigoDisciplinaMISI
                     sDisciplina.professores = rowsProfessores
                     listaDisciplinas_.Add(sDisciplina)
                 End If
 
             Next
 
-            Dim escola As EscolasAgrupamento = dicEscolas.Find(Function(i) i.Pk_EscolaAgrupamento = idEscolaGalmelio)
+            Dim escola As EscolasAgrupamento = dicEscolas.Find(Function(i) i.Pk_EscolaAgrupamento = idEscola)
             ' One class whose school is missing from the loaded schools stops the whole listing.
             If escola Is Nothing Then
                 Throw New Exception("Turma sem escola associada.")

@@ -577,9 +577,9 @@ Partial Public Class Service2425
                     i.pkTurma = codigoTurmaMisi
 
                     ' The semester check uses the ungrouped class, not codigoTurmaMisi.
-                    Dim momentoAC As Boolean = MomentosAvaliacaoHelper.VerificaConfiguracaoUsaSemestresByTurmaId(codigoTurma)
+                    Dim usaSemestres As Boolean = MomentosAvaliacaoHelper.VerificaConfiguracaoUsaSemestresByTurmaId(codigoTurma)
 
-                    If momentoAC Then
+                    If usaSemestres Then
                         Select Case momento
                             Case 3
                                 i.tipoAval = "S1"
@@ -637,7 +637,7 @@ Partial Public Class Service2425
                             ' Grade column per period: with semesters, momento 3 reads Nota1P and
                             ' momento 4 reads Nota3P. With periods, momentos 2, 3 and 4 read
                             ' Nota1P, Nota2P and Nota3P. Any other momento leaves the grade unset.
-                            If momentoAC Then
+                            If usaSemestres Then
                                 Select Case momento
                                     Case 3
                                         av.classificacao = avalicao.Try(Of String)(InovarDal.DALENSINOBASICO.LinhaMatriculaNota.Columns.Nota1P, "")

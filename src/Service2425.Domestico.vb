@@ -257,8 +257,8 @@ Partial Public Class Service2425
                     preenchido.rEE.nif = rowEE.Try(EncarregadoEducacao.Columns.Nif)
 
                     preenchido.rEE.morada = rowEE.Try(EncarregadoEducacao.Columns.Residencia)
-                    Dim fkCP_eee = rowEE.Try(EncarregadoEducacao.Columns.Fk_CodigoPostal, 0)
-                    preenchido.rEE.cpCompleto = GetFullCP(fkCP_eee, listcp)
+                    Dim fkCPEE = rowEE.Try(EncarregadoEducacao.Columns.Fk_CodigoPostal, 0)
+                    preenchido.rEE.cpCompleto = GetFullCP(fkCPEE, listcp)
                     Dim fkFreg_EE = rowEE.Try(EncarregadoEducacao.Columns.Fk_Freguesia, 0)
                     Dim distConcFreg_EE = GetDistritoConcelhoFreguesia(fkFreg_EE, listFreg)
                     preenchido.rEE.codFreguesia = distConcFreg_EE.Item1

@@ -105,9 +105,9 @@ Partial Public Class Service2425
         Dim listaEscolasDistintas = lista2.Distinct(Turma.Columns.Fk_Escola)
         Dim listaSelectAgrupamento = (New EscolasAgrupamentoCollection).Where(EscolasAgrupamento.Columns.Pk_EscolaAgrupamento, SubSonic.Comparison.In, listaEscolasDistintas).Load.GetList
 
-        Dim listaFilhos = lista2.Distinct(OfertaProfessor.Columns.Fk_Professor).ToList
-        listaFilhos.AddRange(lista2.Distinct(Turma.Columns.Fk_ProfessorDirectorTurma))
-        Dim listaSelectProfessoresTurma = (New ProfessorCollection).Where(Professor.Columns.Pk_Professor, SubSonic.Comparison.In, listaFilhos).Load.GetList
+        Dim idsProfessores = lista2.Distinct(OfertaProfessor.Columns.Fk_Professor).ToList
+        idsProfessores.AddRange(lista2.Distinct(Turma.Columns.Fk_ProfessorDirectorTurma))
+        Dim listaSelectProfessoresTurma = (New ProfessorCollection).Where(Professor.Columns.Pk_Professor, SubSonic.Comparison.In, idsProfessores).Load.GetList
 
         Dim listaTurmas As List(Of Integer) = lista2.Distinct(Turma.Columns.Pk_Turma)
 
