@@ -443,7 +443,7 @@ Public Class Exp2122
                 Dim TComp As Boolean = False
                 Dim TIntern As Boolean = False
 
-                Dim transpEstudante As Boolean = False
+                Dim TrabEstudante As Boolean = False
                 Dim AlunoComNee As Boolean = False
                 Dim escA As Integer = 0
                 Dim dispEsp As Integer = 0
@@ -469,7 +469,7 @@ Public Class Exp2122
 
                 If row("TemComputador") IsNot DBNull.Value Then TComp = row("TemComputador")
                 If row("TemInternet") IsNot DBNull.Value Then TIntern = row("TemInternet")
-                If row("TrabEstudante") IsNot DBNull.Value Then transpEstudante = row("TrabEstudante")
+                If row("TrabEstudante") IsNot DBNull.Value Then TrabEstudante = row("TrabEstudante")
                 If row("NEE") IsNot DBNull.Value Then AlunoComNee = row("NEE")
 
                 ' Only the last letter counts. A value ending in A gives 2 and B gives 1; C gives
@@ -569,7 +569,7 @@ Public Class Exp2122
                                                            EscalaoAbono,
                                                            TComp,
                                                            TIntern,
-                                                           transpEstudante,
+                                                           TrabEstudante,
                                                            escA,
                                                            AlunoComNee,
                                                            dispEsp,
@@ -892,7 +892,7 @@ Public Class Exp2122
                 Dim TComp As Boolean = False
                 Dim TIntern As Boolean = False
 
-                Dim transpEstudante As Boolean = False
+                Dim TrabEstudante As Boolean = False
                 Dim AlunoComNee As Boolean = False
                 Dim escA As Integer = 0
                 Dim dispEsp As Integer = 0
@@ -916,7 +916,7 @@ Public Class Exp2122
 
                 If row("TemComputador") IsNot DBNull.Value Then TComp = row("TemComputador")
                 If row("TemInternet") IsNot DBNull.Value Then TIntern = row("TemInternet")
-                If row("TrabEstudante") IsNot DBNull.Value Then transpEstudante = row("TrabEstudante")
+                If row("TrabEstudante") IsNot DBNull.Value Then TrabEstudante = row("TrabEstudante")
                 If row("NEE") IsNot DBNull.Value Then AlunoComNee = row("NEE")
 
                 If row("EscalaoAse") IsNot DBNull.Value Then
@@ -1004,7 +1004,7 @@ Public Class Exp2122
                                                            EscalaoAbono,
                                                            TComp,
                                                            TIntern,
-                                                           transpEstudante,
+                                                           TrabEstudante,
                                                            escA,
                                                            AlunoComNee,
                                                            dispEsp,
@@ -1122,7 +1122,7 @@ Public Class Exp2122
 
             Dim sClubeAberto As String = ""
 
-            Dim transpEstudante As Boolean = False
+            Dim TrabEstudante As Boolean = False
             Dim AlunoComNee As Boolean = False
             Dim escA As Integer = 0
             Dim dispEsp As Integer = 0
@@ -1300,7 +1300,7 @@ Public Class Exp2122
                                                 ExportarMae, Trim(NaturalidadeMae), Trim(NacionalidadeMae), FormacaoMae, ProfissaoMae, SituacaoMae,
                                                 curso, Trim(NaturPais), Trim(NacPais), CodigoCursoMISI, CodigoCursoCientificoHum, CodigoDeficienciaMISI,
                                                 CodDistritoResidenciaMisi, CodConcelhoResidenciaMisi, CodFregResMisi, IDServicoSocial, NumeroServicoSocial,
-                                                IDEducacao, EscalaoAbono, TComp, TIntern, transpEstudante, escA, AlunoComNee, dispEsp, AlunoTemplano, IDAnoCurricularDoAluno, IDAnoReferencia, 0, AlunoEscalaoCEI, sClubeAberto, TipoContrato, False, 2, False,
+                                                IDEducacao, EscalaoAbono, TComp, TIntern, TrabEstudante, escA, AlunoComNee, dispEsp, AlunoTemplano, IDAnoCurricularDoAluno, IDAnoReferencia, 0, AlunoEscalaoCEI, sClubeAberto, TipoContrato, False, 2, False,
                                                 NomeEE, TipoDocCodEE, DigitoEE, DocumentoEE, NacimentoEE,
                                                 SexoEE, NifEE, ResidenciaEE, CP4EE, FreguesiaEE, ConcelhoEE, DistritoEE, TelefoneEE, EmailEE,
                                                ID.NFiscal, Nbenef, ID.NumUnicoMISI))

@@ -586,9 +586,9 @@ Public Class Exp2324
                     ' is found in ListaoAgrupamentos. A blank or "0" code is then sent back to
                     ' the default.
                     If IDAgrupamento <> 0 Then
-                        Dim iae = ListaoAgrupamentos.Find(Function(V) V.Pk_EscolaAgrupamento = IDAgrupamento)
+                        Dim escolaAgrupamento = ListaoAgrupamentos.Find(Function(V) V.Pk_EscolaAgrupamento = IDAgrupamento)
                         ' substituir o código que vem por defeito por aquele que está definido no agrupamento
-                        If iae IsNot Nothing Then CodigoEscola = iae.CodigoEscolaMISI
+                        If escolaAgrupamento IsNot Nothing Then CodigoEscola = escolaAgrupamento.CodigoEscolaMISI
                     End If
 
                     ' Substituir os códigos nulos ou vazios pelo código de defeito
@@ -1415,7 +1415,7 @@ Public Class Exp2324
                 Dim TurmaOuParticular As Boolean = False
                 ' Every record from the same school and year shares one class code. Example:
                 ' AnoLectivo 2023 with CodigoEscola "401234" gives "DL357_2023_401234".
-                Dim IDTuma As String = "DL357_" & AnoLectivo & "_" & CodigoEscola
+                Dim CodigoTurmaDecLei357 As String = "DL357_" & AnoLectivo & "_" & CodigoEscola
 
                 Dim IdTipoContrato As Integer = 6
 
@@ -1433,7 +1433,7 @@ Public Class Exp2324
                 Dim oE As New DTODadosAlunoMISI(AlunoIdent.Pk_IdentAluno,
                                                 CInt(dr("Pk_MatriculaDecLei357")),
                                                 CInt(dr("FK_Modalidade")),
-                                                IDTuma, CodigoEscola,
+                                                CodigoTurmaDecLei357, CodigoEscola,
                                                 AlunoIdent.Nome,
                                                 AlunoIdent.NumeroProcesso,
                                                 NumDoc, TipoDoc, DataNasc, Trim(Nacionalidade), Trim(Naturalidade),

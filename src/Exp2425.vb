@@ -220,7 +220,7 @@ Public Class Exp2425
             Dim FamParMaNEEFormProf As Integer = 0
             Dim FamParMaNEEProf As String = ""
             Dim FamParMaNEESitEmp As Integer = 0
-            Dim PrimNomeEE As String = CodigoEscolaPorDefeito
+            Dim CodigoEscolaMISI As String = CodigoEscolaPorDefeito
             Dim EENome As String = ""
             Dim EETipoDocIdent As String = ""
             Dim EENumDoc As String = ""
@@ -475,22 +475,22 @@ Public Class Exp2425
                         HasNEE = CBool(dr("NEE"))
                     End If
 
-                    Dim nomeescalatest2 = ""
+                    Dim nomeEscalaoAse = ""
 
                     ' The ASE level is taken from the last letter after trimming and
                     ' upper-casing. A gives 2 and B gives 1. C gives 3 only when AnoLectivo is
                     ' above 2019, and earlier it stays 0. For example, "escalão b " gives 1.
                     If Not dr("EscalaoAse") Is DBNull.Value Then
-                        nomeescalatest2 = dr("EscalaoAse")
-                        If Trim(UCase(nomeescalatest2)).EndsWith("A") Then
+                        nomeEscalaoAse = dr("EscalaoAse")
+                        If Trim(UCase(nomeEscalaoAse)).EndsWith("A") Then
                             IDEscalaoASE2 = 2
                         End If
 
-                        If Trim(UCase(nomeescalatest2)).EndsWith("B") Then
+                        If Trim(UCase(nomeEscalaoAse)).EndsWith("B") Then
                             IDEscalaoASE2 = 1
                         End If
 
-                        If Trim(UCase(nomeescalatest2)).EndsWith("C") AndAlso AnoLectivo > 2019 Then
+                        If Trim(UCase(nomeEscalaoAse)).EndsWith("C") AndAlso AnoLectivo > 2019 Then
                             IDEscalaoASE2 = 3
                         End If
                     End If
@@ -514,13 +514,13 @@ Public Class Exp2425
                     If IDEscolaAgrup <> 0 Then
                         Dim Ea As EscolasAgrupamento = ListaEscolaAgrupamento.Find(Function(V) V.Pk_EscolaAgrupamento = IDEscolaAgrup)
                         If Not Ea Is Nothing Then
-                            PrimNomeEE = Ea.CodigoEscolaMISI
+                            CodigoEscolaMISI = Ea.CodigoEscolaMISI
                         End If
                     End If
 
                     ' An empty or "0" school code falls back to the default code passed in.
                     ' This also covers a class with no school, or a school that is not found.
-                    If Trim(PrimNomeEE) = "" Or PrimNomeEE = "0" Then PrimNomeEE = CodigoEscolaPorDefeito
+                    If Trim(CodigoEscolaMISI) = "" Or CodigoEscolaMISI = "0" Then CodigoEscolaMISI = CodigoEscolaPorDefeito
 
                     ' The professional flag selects the professional class-code map, which is
                     ' built on the first call.
@@ -551,7 +551,7 @@ Public Class Exp2425
                     ' The DTO constructor is positional, so each argument must stay in its
                     ' place. IDAnoFrequencia2 fills both year slots, and a null ReduzTurma is
                     ' sent as 2.
-                    ListaFinal.Add(New DTODadosAlunoMISI(CInt(dr("IDAluno")), CInt(dr("IDMatricula")), CInt(dr("IDTurma")), CodigoTurmaParaMISI, PrimNomeEE,
+                    ListaFinal.Add(New DTODadosAlunoMISI(CInt(dr("IDAluno")), CInt(dr("IDMatricula")), CInt(dr("IDTurma")), CodigoTurmaParaMISI, CodigoEscolaMISI,
                                            AlunoIdent.Nome, AlunoIdent.NumeroProcesso, NumDocIdent, IDTipoDocIdent, DataNasc, Trim(NacionCD), Trim(NaturalidadeCD), AlunoIdent.Sexo, Replace(AlunoIdent.Residencia, ControlChars.CrLf, " "), ResidenciaCP, Telefone, AlunoIdent.Email, FamParNEE, Trim(FamParNENatural), Trim(FamParNENac), FamParNEETel, FamParNEEProfissao,
                                            FamParNEESitEmp, HasFamParNEE, Trim(FamParMaNEENatural), Trim(FamParMaeNENac), FamParMaNEEFormProf, FamParMaNEEProf, FamParMaNEESitEmp, TipoEE, Trim(NaturalidadeEE), Trim(NacionalidadeEE), IDFormacaoEE,
                                            CodigoProfissaoEE, SituacaoEmpEE, CodAlunoDistrito, CodAlunoConcelho, AlunoFreguesia, IDEntidade, NumSegSoc, EscInicia, EscAbono, TemComputador,
@@ -905,21 +905,21 @@ Public Class Exp2425
                         HasNEE = CBool(dr("NEE"))
                     End If
 
-                    Dim nomeescalatest2 = ""
+                    Dim nomeEscalaoAse = ""
 
                     If Not dr("EscalaoAse") Is DBNull.Value Then
 
-                        nomeescalatest2 = dr("EscalaoAse")
+                        nomeEscalaoAse = dr("EscalaoAse")
 
-                        If Trim(UCase(nomeescalatest2)).EndsWith("A") Then
+                        If Trim(UCase(nomeEscalaoAse)).EndsWith("A") Then
                             IDEscalaoASE2 = 2
                         End If
 
-                        If Trim(UCase(nomeescalatest2)).EndsWith("B") Then
+                        If Trim(UCase(nomeEscalaoAse)).EndsWith("B") Then
                             IDEscalaoASE2 = 1
                         End If
 
-                        If Trim(UCase(nomeescalatest2)).EndsWith("C") AndAlso AnoLectivo > 2019 Then
+                        If Trim(UCase(nomeEscalaoAse)).EndsWith("C") AndAlso AnoLectivo > 2019 Then
                             IDEscalaoASE2 = 3
                         End If
                     End If
@@ -1073,7 +1073,7 @@ Public Class Exp2425
             Dim EETelefone As String = ""
             Dim EEMail As String = ""
 
-            Dim PrimNomeEE As String = DataRows.Try(dr, BasicoDAL.MatriculaDecLei357.Columns.CodigoEscola)
+            Dim CodigoEscolaMISI As String = DataRows.Try(dr, BasicoDAL.MatriculaDecLei357.Columns.CodigoEscola)
 
             If Not AlunoIdent Is Nothing AndAlso Not AlunoIdent.IsNew Then
 
@@ -1229,7 +1229,7 @@ Public Class Exp2425
                 Dim ContratoEMFB As Boolean = False
                 ' The class designation is built from year and school. For example, AnoLectivo
                 ' 2024 with school "123456" gives "DL357_2024_123456".
-                Dim Desgnaio As String = "DL357_" & AnoLectivo & "_" & PrimNomeEE
+                Dim CodigoTurmaDecLei357 As String = "DL357_" & AnoLectivo & "_" & CodigoEscolaMISI
                 Dim ContratoID As Integer = 6
 
                 Dim NumBeneficiarioSS As String = "999999999"
@@ -1240,7 +1240,7 @@ Public Class Exp2425
 
                 ' The slot for the class id receives FK_Modalidade. The course is 0,
                 ' ReduzTurma is 2, the contract is 6 and the CEI flag is False.
-                ListaFinal.Add(New DTODadosAlunoMISI(AlunoIdent.Pk_IdentAluno, CInt(dr("Pk_MatriculaDecLei357")), CInt(dr("FK_Modalidade")), Desgnaio, PrimNomeEE, AlunoIdent.Nome, AlunoIdent.NumeroProcesso, NumDocIdent,
+                ListaFinal.Add(New DTODadosAlunoMISI(AlunoIdent.Pk_IdentAluno, CInt(dr("Pk_MatriculaDecLei357")), CInt(dr("FK_Modalidade")), CodigoTurmaDecLei357, CodigoEscolaMISI, AlunoIdent.Nome, AlunoIdent.NumeroProcesso, NumDocIdent,
                                 IDTipoDocIdent, DataNasc, Trim(NacionCD), Trim(NaturalidadeCD),
                                 AlunoIdent.Sexo, Replace(AlunoIdent.Residencia, ControlChars.CrLf, " "), ResidenciaCP, Telefone, AlunoIdent.Email, FamParNEE,
                                 Trim(FamParNENatural), Trim(FamParNENac), FamParNEETel, FamParNEEProfissao, FamParNEESitEmp, HasFamParNEE,

@@ -190,7 +190,7 @@ Public Class XMLBuilder
         ' somente as turmas pertencentes a esta exportação, e cruzar com turmas efa a exportar
         ' inicio e fim de periodo de exportação
 
-        Dim dataIinicioAnoLectivo = CDate("01-08-" & CStr(AnoLectivo))
+        Dim dataInicioAnoLectivo = CDate("01-08-" & CStr(AnoLectivo))
         Dim dataFimAnoLectivo = CDate("31-07-" & CStr(AnoLectivo + 1))
 
         Dim dret1, dret2 As DateTime
@@ -235,7 +235,7 @@ Public Class XMLBuilder
         If AnoLectivo >= 2019 Then
             dicTurmasEFA = BusinessEFA.DaListaTurmasEntreDatasInicioTermo(dret1, dret2)
         Else
-            dicTurmasEFA = BusinessEFA.DaListaTurmasEntreDatasInicioTermo(dataIinicioAnoLectivo, dret2)
+            dicTurmasEFA = BusinessEFA.DaListaTurmasEntreDatasInicioTermo(dataInicioAnoLectivo, dret2)
         End If
 
         ' Constroi a lista de alunos EFA + codigos postais tb EFA

@@ -150,7 +150,7 @@ Public Class XMLBuilder1920
                 FimMatricula = CDate("31-07-" & (AnoLectivo + 1))
         End Select
 
-        Dim claseeEFA As InovarServices.EducacaoFormacaoAdultos.EFAService = New InovarServices.EducacaoFormacaoAdultos.EFAService()
+        Dim servicoEFA As InovarServices.EducacaoFormacaoAdultos.EFAService = New InovarServices.EducacaoFormacaoAdultos.EFAService()
 
 
         ' Retorna Dictionary(Of TID_Turma, TPK_Modalidade)
@@ -158,9 +158,9 @@ Public Class XMLBuilder1920
         ' From 2019 onward, classes are taken only from the current point's window. Earlier years
         ' count from 1 August up to FimMatricula, which makes the set cumulative.
         If AnoLectivo >= 2019 Then
-            turmasEFA = claseeEFA.DaListaTurmasEntreDatasInicioTermo(InicioMatricula, FimMatricula)
+            turmasEFA = servicoEFA.DaListaTurmasEntreDatasInicioTermo(InicioMatricula, FimMatricula)
         Else
-            turmasEFA = claseeEFA.DaListaTurmasEntreDatasInicioTermo(dataInicioAnoCivil, FimMatricula)
+            turmasEFA = servicoEFA.DaListaTurmasEntreDatasInicioTermo(dataInicioAnoCivil, FimMatricula)
         End If
 
 

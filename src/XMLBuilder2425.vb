@@ -405,13 +405,12 @@ Public Class XMLBuilder2425
 
         Dim listaAlunos As New List(Of Aluno)
 
-        ' Despite its name, this holds each distinct bi of the input once, not failure
-        ' messages.
-        Dim Erros = dadosAno.[Select](Function(x) x.bi).Distinct().ToList()
+        ' Each distinct bi of the input once.
+        Dim bisDistintos = dadosAno.[Select](Function(x) x.bi).Distinct().ToList()
 
         For Each t In dadosAno
 
-            Dim idAluno = New Identificacao(t.nome, t.tipoBi, t.digitoControlo, t.bi, t.nascimento, t.sexo, t.nacionalidade, t.naturalidade, True)
+            Dim identificacaoAluno = New Identificacao(t.nome, t.tipoBi, t.digitoControlo, t.bi, t.nascimento, t.sexo, t.nacionalidade, t.naturalidade, True)
             Dim pai = New Pai(t.rPai.naturalidade, t.rPai.nacionalidade, t.rPai.formacaoAcademica, t.rPai.profissao, t.rPai.sitEmprego, t.rPai.falecido)
             Dim mae = New Mae(t.rMae.naturalidade, t.rMae.nacionalidade, t.rMae.formacaoAcademica, t.rMae.profissao, t.rMae.sitEmprego, t.rMae.falecido)
 
@@ -464,7 +463,7 @@ Public Class XMLBuilder2425
             Dim info = New InformacaoEscolar(nivelEnsino, t.numeroMatriculas, t.dataSituacao, t.situacaoAtual, t.transferidoPara, t.destino, t.tabalhadorEstudante, t.beneficiarioSASE, t.ne, lTurmas)
             Dim nmec = t.numMatriculaEletronica
 
-            listaAlunos.Add(New Aluno(nmec, idAluno, contactoAluno, filiacaoAluno, info, outraInfo))
+            listaAlunos.Add(New Aluno(nmec, identificacaoAluno, contactoAluno, filiacaoAluno, info, outraInfo))
 
         Next
 
@@ -478,7 +477,7 @@ Public Class XMLBuilder2425
 
         End If
 
-        Return Tuple.Create(dadosAlunos, Erros)
+        Return Tuple.Create(dadosAlunos, bisDistintos)
 
     End Function
 
