@@ -158,8 +158,9 @@ Partial Public Class Service
             ' Spaces are stripped and the value must be numeric before it is used. Only the first
             ' 9 characters are kept, so "912 345 678 (casa)" is skipped, while "912 345 678"
             ' becomes 912345678. A non-numeric phone, or one starting with + or 00, leaves telefone unset.
-            If (IsNumeric(rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim) AndAlso Not rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("+") AndAlso Not rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("00")) Then
-                aluno.rContacto.telefone = CType(Left(rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9), Integer)
+            Dim telefoneAluno As String = rowIdentAluno.Try(Of String)(InovarDal.DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim
+            If (IsNumeric(telefoneAluno) AndAlso Not telefoneAluno.StartsWith("+") AndAlso Not telefoneAluno.StartsWith("00")) Then
+                aluno.rContacto.telefone = CType(Left(telefoneAluno, 9), Integer)
 
             End If
             aluno.rContacto.email = rowIdentAluno.Try(InovarDal.DALIDENT.IdentAluno.Columns.Email)

@@ -208,11 +208,9 @@ Partial Public Class Service1920
                 ' Spaces are stripped and only a numeric value is kept, cut to its first 9
                 ' characters. For example, "912 345 678" becomes 912345678. A non-numeric phone,
                 ' or one starting with + or 00, leaves telefone unset.
-                If IsNumeric(
-                    dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim()) AndAlso Not dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim().StartsWith("+") AndAlso Not dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim().StartsWith("00") Then
-                    aluno.rContacto.telefone =
-                        CInt(Left(dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim(),
-                                  9))
+                Dim telefoneAluno As String = dataRowAluno.Try(Of String)(IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim()
+                If IsNumeric(telefoneAluno) AndAlso Not telefoneAluno.StartsWith("+") AndAlso Not telefoneAluno.StartsWith("00") Then
+                    aluno.rContacto.telefone = CInt(Left(telefoneAluno, 9))
 
                 End If
                 aluno.rContacto.email = dataRowAluno.Try(IdentAluno.Columns.Email)

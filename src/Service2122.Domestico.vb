@@ -169,8 +169,9 @@ Partial Public Class Service2122
 
             ' The phone is kept only if it is numeric once spaces are removed, and is cut to 9
             ' characters. Otherwise, or when it starts with + or 00, it stays unset.
-            If IsNumeric(rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim) AndAlso Not rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("+") AndAlso Not rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim.StartsWith("00") Then
-                aluno.rContacto.telefone = Left(rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim, 9)
+            Dim telefoneAluno As String = rowAlu.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim
+            If IsNumeric(telefoneAluno) AndAlso Not telefoneAluno.StartsWith("+") AndAlso Not telefoneAluno.StartsWith("00") Then
+                aluno.rContacto.telefone = Left(telefoneAluno, 9)
             End If
             aluno.rContacto.email = rowAlu.Try(DALIDENT.IdentAluno.Columns.Email)
 

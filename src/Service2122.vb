@@ -252,11 +252,12 @@ Partial Public Class Service2122
             AlunoAtual.nacionalidade = GetNacionalidade(idNacionalidade, nacionalidades)
 
             'standardize telephone numbers
-            If IsNumeric(identificacao.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim()) AndAlso Not identificacao.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim().StartsWith("+") AndAlso Not identificacao.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim().StartsWith("00") Then
+            Dim telefoneAluno As String = identificacao.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim()
+            If IsNumeric(telefoneAluno) AndAlso Not telefoneAluno.StartsWith("+") AndAlso Not telefoneAluno.StartsWith("00") Then
                 ' Spaces are removed and the first 9 characters kept, so "912 345 678" becomes
                 ' "912345678". A non-numeric value, or one starting with + or 00, leaves the phone
                 ' unset.
-                AlunoAtual.rContacto.telefone = Left(identificacao.Try(Of String)(DALIDENT.IdentAluno.Columns.TELEFONE1, "").Replace(" ", "").Trim(), 9)
+                AlunoAtual.rContacto.telefone = Left(telefoneAluno, 9)
             End If
 
             AlunoAtual.rContacto.email = identificacao.Try(DALIDENT.IdentAluno.Columns.Email)
