@@ -283,7 +283,7 @@ Public Class XMLBuilder2122
             Dim encEE As New EncEducacao2122(aluno.rEE.parentesco, aluno.rEE.naturalidade, aluno.rEE.nacionalidade, aluno.rEE.formacaoAcademica, aluno.rEE.profissao, aluno.rEE.sitEmprego, aluno.rEE.nome, aluno.rEE.tipoBI, aluno.rEE.digitoControloBI, aluno.rEE.BI, _
                                 aluno.rEE.dataNascimento, aluno.rEE.sexo, aluno.rEE.nif, aluno.rEE.morada, aluno.rEE.cpCompleto, aluno.rEE.codFreguesia, aluno.rEE.codConcelho, aluno.rEE.codDistrito, aluno.rEE.telefone, aluno.rEE.email)
 
-            If aluno.rEE.parentesco = EncEducacao.ParentescoEE.Pai Then
+            If aluno.rEE.parentesco = 0 Then
                 encEE = New EncEducacao2122(EncEducacao.ParentescoEE.Mae, aluno.rMae.naturalidade, aluno.rMae.nacionalidade, aluno.rMae.formacaoAcademica, aluno.rMae.profissao, aluno.rMae.sitEmprego, "", "", "", "", _
                                 New DateTime(), "", "", "", "", "", "", "", "", "")
             End If
@@ -380,7 +380,7 @@ Public Class XMLBuilder2122
             Dim encM As New Mae(aluno.rMae.naturalidade, aluno.rMae.nacionalidade, aluno.rMae.formacaoAcademica, aluno.rMae.profissao, aluno.rMae.sitEmprego, aluno.rMae.falecido)
             Dim encEE As New EncEducacao2122(aluno.rEE.parentesco, aluno.rEE.naturalidade, aluno.rEE.nacionalidade, aluno.rEE.formacaoAcademica, aluno.rEE.profissao, aluno.rEE.sitEmprego, aluno.rEE.nome, aluno.rEE.tipoBI, aluno.rEE.digitoControloBI, aluno.rEE.BI,
                                                  aluno.rEE.dataNascimento, aluno.rEE.sexo, aluno.rEE.nif, aluno.rEE.morada, aluno.rEE.cpCompleto, aluno.rEE.codConcelho)
-            If aluno.rEE.parentesco = EncEducacao.ParentescoEE.Pai Then
+            If aluno.rEE.parentesco = 0 Then
                 encEE = New EncEducacao2122(EncEducacao.ParentescoEE.Mae, aluno.rMae.naturalidade, aluno.rMae.nacionalidade, aluno.rMae.formacaoAcademica, aluno.rMae.profissao, aluno.rMae.sitEmprego, "", "", "", "",
                                                  New DateTime(), "", "", "", "", "")
             End If

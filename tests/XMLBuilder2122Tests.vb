@@ -103,6 +103,19 @@ Public Class XMLBuilder2122Tests
     End Sub
 
     <Fact>
+    Public Sub AGuardianWhoIsTheFatherIsPrintedAsTheFatherWithTheirOwnData()
+        AbreEscola(("ident", "UPDATE EncarregadoEducacao SET Tipo = 30001;"))
+
+        Dim ee = Aluno(Example.Program.Momento("2122", 2021, 2, Opcoes), "Luis Moura").Descendants("EncarregadoEducacao").Single()
+        Assert.Equal("1", ee.Element("Parentesco").Value)
+        Assert.Equal("EE de Luis Moura", ee.Element("DadosEE").Element("Nome").Value)
+
+        ee = Example.Program.Domestico("2122", 2021, 1, Opcoes).Item1.Single().Descendants("EncarregadoEducacao").Single()
+        Assert.Equal("1", ee.Element("Parentesco").Value)
+        Assert.Equal("EE de Dinis Pais", ee.Element("DadosEE").Element("Nome").Value)
+    End Sub
+
+    <Fact>
     Public Sub EachMomentTakesTheEnrolmentsUpToItsDateAndTheGradesAndAbsencesOfItsPeriod()
         ' Rita enrols after moment 1's date (the first day of period 1); Luis misses two more
         ' classes in period 2.
